@@ -60,7 +60,7 @@ Implements I1400ComPort
         Return res
     End Function
 
-    Private Sub WasteTime(ByVal MilliSeconds As [Integer])
+    Private Sub WasteTime(ByVal MilliSeconds As Integer)
         Dim durationTimeSpan As TimeSpan = TimeSpan.FromMilliseconds(MilliSeconds)
         Dim startTime As DateTime = DateAndTime.Now
         Dim timeout As Boolean = False

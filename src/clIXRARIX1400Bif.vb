@@ -7,6 +7,7 @@ Public Class clIXRARIX1400Bif
         success
         pending
         failed
+        abort
     End Enum
     Private Enum tComPorts
         NONE
@@ -491,7 +492,7 @@ Public Class clIXRARIX1400Bif
         AkkuTimer.Enabled = False
     End Sub
 
-    Private Sub WasteTime(ByVal MilliSeconds As [Integer])
+    Private Sub WasteTime(ByVal MilliSeconds As Integer)
         Dim durationTimeSpan As TimeSpan = TimeSpan.FromMilliseconds(MilliSeconds)
         Dim startTime As DateTime = DateAndTime.Now
         Dim timeout As Boolean = False

@@ -430,6 +430,9 @@ Public Class clIXRARIX1400Core
         IXRARIX1403
         IXRARIX1404
         Unknown
+        IXRARIX1401Avoc
+        IXRARIX1405H
+        PCLogger
     End Enum
 
     ''' <summary>

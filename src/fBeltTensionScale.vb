@@ -195,6 +195,10 @@ Public Class fBeltTensionScale
         ResizeTensionScale(New Rectangle(0, 0, Me.Width, Me.Height), 1)
     End Sub
 
+    ' # Lay out the scale inside DisplayRect ...
+    Private Sub ResizeTensionScale(ByVal DisplayRect As Rectangle, ByVal Border As Integer)
+    End Sub
+
     Public Overloads Sub Dispose()
         MyBase.Dispose()
     End Sub

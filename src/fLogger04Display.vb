@@ -222,7 +222,7 @@ Public Class fLogger04Display
 
             ' Readout in progress
             ' ===================
-            Case clIXRARIX1400Bif.eBifStatus.InProgress
+            Case clIXRARIX1400Bif.eBifStatus.pending
                 ProgressBar1.Minimum = 0
                 ProgressBar1.Maximum = 100
 
@@ -240,7 +240,7 @@ Public Class fLogger04Display
 
                 ' Readout finished
                 ' ================
-            Case clIXRARIX1400Bif.eBifStatus.Complete
+            Case clIXRARIX1400Bif.eBifStatus.success
                 ProgressBar1.Value = ProgressBar1.Maximum
                 If mIsQuicklookEnabled Then
                     GraphDisplayProgress(SensorsInProgress)
@@ -255,7 +255,7 @@ Public Class fLogger04Display
 
                 ' Readout failed
                 ' ==============
-            Case clIXRARIX1400Bif.eBifStatus.Failure
+            Case clIXRARIX1400Bif.eBifStatus.failed
                 ProgressBar1.Visible = False
                 ComboBox1.Enabled = True
                 Button1.Enabled = False

@@ -173,7 +173,7 @@ Public Class fLoggerDisplay
 
     Private Sub Logger_ReadoutProgress(ByVal Status As clIXRARIX1400Bif.eBifStatus, ByVal DataPointsCompleted As Integer, ByVal DataPointsRequested As Integer) Handles Logger.ReadoutProgress
         Select Case Status
-            Case clIXRARIX1400Bif.eBifStatus.Running
+            Case clIXRARIX1400Bif.eBifStatus.pending
                 'Measurement is taking place => Update progress bar
                 ProgressBar1.Minimum = 0
                 ' Set Maximum before Value. A Value above Maximum throws
@@ -189,7 +189,7 @@ Public Class fLoggerDisplay
                     GraphDisplayProgress(DataPointsCompleted)
                 End If
 
-            Case clIXRARIX1400Bif.eBifStatus.Done
+            Case clIXRARIX1400Bif.eBifStatus.success
                 'Readout successfully finished
                 ProgressBar1.Value = ProgressBar1.Maximum
                 If mIsQuicklookEnabled Then
@@ -200,7 +200,7 @@ Public Class fLoggerDisplay
                 Button1.Enabled = True
                 Me.Cursor = Cursors.Default
 
-            Case clIXRARIX1400Bif.eBifStatus.Faulted
+            Case clIXRARIX1400Bif.eBifStatus.failed
                 'Error during readout process
                 ProgressBar1.Visible = False
                 ComboBox1.Enabled = True

@@ -307,6 +307,18 @@ Public Class fTVmain
         End If
     End Sub
 
+    ' # Start Tilt-Measurement: one bubble window per tilt sensor ...
+    Public Sub TvStartTiltMeasurement()
+    End Sub
+
+    ' # Stop Tilt-Measurement, close the bubble windows and CSV files ...
+    Public Sub TvStopTiltMeasurement()
+    End Sub
+
+    ' # Start Belt-Measurement: one tension scale per belt sensor ...
+    Public Sub TvStartBeltMeasurement()
+    End Sub
+
     ' # Stop Belt-Measurement, close any belt-tension-dialogs ...
     Private Sub TvStopBeltMeasurement()
         Dim IxrarixB As clIXRARIX1403, pos As String

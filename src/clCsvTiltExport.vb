@@ -1,0 +1,2 @@
+Public Class clCsvTiltExport
+End Class
