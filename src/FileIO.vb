@@ -1,4 +1,3 @@
-Option Explicit On
 
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32.SafeHandles

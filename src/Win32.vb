@@ -1,4 +1,3 @@
-Option Explicit On
 
 Imports System.Runtime.InteropServices
 

@@ -1,0 +1,498 @@
+' Stand-in for the Windows API (kernel32, setupapi) on Linux: the members and signatures of src/Win32.vb, acting on the simulated bus of SensorBus.vb.
+
+Imports System.Runtime.InteropServices
+
+' What it does:
+' - CreateFile opens "COMn" and the one USB bulk device the SetupDi functions list (the device
+'   itself, "\PIPE00" for reading, "\PIPE01" for writing) on the simulated bus, while the bus
+'   file named by TV_SENSORBUS exists. Anything else fails as a missing port does. A COM port
+'   opens once at a time (share mode 0).
+' - All handles open at the same time share one bus; the first open loads it from the file.
+' - Sleep and the performance counter are real.
+
+Friend NotInheritable Class Win32
+
+    ' =======================
+    '  Constants
+    ' =======================
+
+    Friend Const GENERIC_READ As Integer = &H80000000
+    Friend Const GENERIC_WRITE As Integer = &H40000000
+    Friend Const FILE_SHARE_READ As Integer = &H1
+    Friend Const FILE_SHARE_WRITE As Integer = &H2
+    Friend Const OPEN_EXISTING As Integer = 3
+    Friend Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
+
+    Friend Const ERROR_NO_MORE_ITEMS As Integer = 259
+    Friend Const ERROR_IO_INCOMPLETE As Integer = 996
+    Friend Const ERROR_IO_PENDING As Integer = 997
+
+    Friend Const DIGCF_PRESENT As Integer = &H2
+    Friend Const DIGCF_DEVICEINTERFACE As Integer = &H10
+
+    Private Const SerialChunk As Integer = 256
+
+    Private Const ERROR_FILE_NOT_FOUND As Integer = 2
+    Private Const ERROR_ACCESS_DENIED As Integer = 5
+    Private Const ERROR_INVALID_HANDLE As Integer = 6
+    Private Const ERROR_INVALID_PARAMETER As Integer = 87
+    Private Const ERROR_INSUFFICIENT_BUFFER As Integer = 122
+    Private Const ERROR_INVALID_USER_BUFFER As Integer = 1784
+
+    ' =======================
+    '  Structures
+    ' =======================
+
+    <StructLayout(LayoutKind.Sequential)> Friend Structure tDCB
+        Friend Enum cPARITY As Byte
+            NOPARITY = 0
+            ODDPARITY = 1
+            EVENPARITY = 2
+            MARKPARITY = 3
+            SPACEPARITY = 4
+        End Enum
+        Friend Enum cSTOPBITS As Byte
+            ONESTOPBIT = 0
+            ONE5STOPBITS = 1
+            TWOSTOPBITS = 2
+        End Enum
+        <Flags()> Friend Enum cFLAGS As Integer
+            fBinary = &H1
+            fParity = &H2
+            fOutxCtsFlow = &H4
+            fOutxDsrFlow = &H8
+        End Enum
+        Friend DCBlength As Integer
+        Friend BaudRate As Integer
+        Friend flags As cFLAGS
+        Friend wReserved As Short
+        Friend XonLim As Short
+        Friend XoffLim As Short
+        Friend ByteSize As Byte
+        Friend Parity As cPARITY
+        Friend StopBits As cSTOPBITS
+        Friend XonChar As Byte
+        Friend XoffChar As Byte
+        Friend ErrorChar As Byte
+        Friend EofChar As Byte
+        Friend EvtChar As Byte
+        Friend wReserved1 As Short
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)> Friend Structure tCOMMTIMEOUTS
+        Friend ReadIntervalTimeout As Integer
+        Friend ReadTotalTimeoutMultiplier As Integer
+        Friend ReadTotalTimeoutConstant As Integer
+        Friend WriteTotalTimeoutMultiplier As Integer
+        Friend WriteTotalTimeoutConstant As Integer
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)> Friend Structure tCOMSTATUS
+        Friend flags As Integer
+        Friend cbInQue As Integer
+        Friend cbOutQue As Integer
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)> Friend Structure tOVERLAPPED
+        Friend pInternal As IntPtr
+        Friend pInternalHigh As IntPtr
+        Friend Offset As Integer
+        Friend OffsetHigh As Integer
+        Friend hEvent As IntPtr
+    End Structure
+
+    ' =======================
+    '  Stand-in state
+    ' =======================
+
+    ''' <summary>
+    ''' The device interface listed for the bulk GUID, as the real driver names it.
+    ''' </summary>
+    Friend Const USB_DEVICE_PATH As String = "\\?\usb#vid_1538&pid_0001#sensorbus#{37538c66-9584-42d3-9632-ebad0a230d13}"
+    Private Shared ReadOnly BulkGuid As New Guid("{37538C66-9584-42d3-9632-EBAD0A230D13}")
+
+    Private Enum eHandleKind
+        Port
+        UsbDevice
+        UsbRead
+        UsbWrite
+        Events
+        DevInfo
+    End Enum
+
+    Private Class tHandle
+        Friend Kind As eHandleKind
+        Friend Name As String
+        Friend IsOverlapped As Boolean
+        Friend Dcb As tDCB
+        Friend Timeouts As tCOMMTIMEOUTS
+        ' An overlapped read left pending: the buffer it fills and the bytes asked for.
+        Friend PendingBuffer() As Byte
+        Friend PendingCount As Integer
+        ' SetupDi: the class GUID asked for.
+        Friend ClassGuid As Guid
+    End Class
+
+    Private Shared ReadOnly BusLock As New Object
+    Private Shared HandleTable As New Dictionary(Of Integer, tHandle)
+    Private Shared NextHandle As Integer = &H100
+    Private Shared Bus As SensorBus
+    Private Shared BusUsers As Integer = 0
+    Private Shared LastError As Integer = 0
+
+    Private Shared Function NewHandle(ByVal h As tHandle) As Integer
+        NextHandle += 4
+        HandleTable(NextHandle) = h
+        Return NextHandle
+    End Function
+
+    Private Shared Function Fail(ByVal ErrorCode As Integer) As Integer
+        LastError = ErrorCode
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The handle's entry, or Nothing (last error ERROR_INVALID_HANDLE).
+    ''' </summary>
+    Private Shared Function GetHandle(ByVal hFile As IntPtr) As tHandle
+        Dim h As tHandle = Nothing
+        If Not HandleTable.TryGetValue(hFile.ToInt32, h) Then
+            LastError = ERROR_INVALID_HANDLE
+            Return Nothing
+        End If
+        Return h
+    End Function
+
+    ''' <summary>
+    ''' Copies the bytes ready on the bus into buffer, at most count. Returns how many.
+    ''' </summary>
+    Private Shared Function TakeBytes(ByVal buffer() As Byte, ByVal count As Integer) As Integer
+        If buffer Is Nothing Then Return 0
+        If count > buffer.Length Then count = buffer.Length
+        Return Bus.Read(buffer, count)
+    End Function
+
+    ' =======================
+    '  kernel32
+    ' =======================
+
+    Friend Shared Function CreateFile(ByVal lpFileName As String, _
+                                      ByVal dwDesiredAccess As Integer, _
+                                      ByVal dwShareMode As UInt32, _
+                                      ByVal lpSecurityAttributes As IntPtr, _
+                                      ByVal dwCreationDisposition As UInt32, _
+                                      ByVal dwFlagsAndAttributes As UInt32, _
+                                      ByVal hTemplateFile As IntPtr) As IntPtr
+        SyncLock BusLock
+            Dim name As String = ("" & lpFileName).TrimEnd(vbNullChar(0))
+            Dim h As New tHandle
+            h.Name = name.ToUpperInvariant
+            h.IsOverlapped = (CInt(dwFlagsAndAttributes) And FILE_FLAG_OVERLAPPED) <> 0
+
+            If h.Name Like "COM#" Or h.Name Like "COM##" Then
+                h.Kind = eHandleKind.Port
+                For Each other As tHandle In HandleTable.Values
+                    If other.Kind = eHandleKind.Port And other.Name = h.Name Then
+                        LastError = ERROR_ACCESS_DENIED
+                        Return New IntPtr(-1)
+                    End If
+                Next
+            ElseIf h.Name = USB_DEVICE_PATH.ToUpperInvariant Then
+                h.Kind = eHandleKind.UsbDevice
+            ElseIf h.Name = USB_DEVICE_PATH.ToUpperInvariant & "\PIPE00" Then
+                h.Kind = eHandleKind.UsbRead
+            ElseIf h.Name = USB_DEVICE_PATH.ToUpperInvariant & "\PIPE01" Then
+                h.Kind = eHandleKind.UsbWrite
+            Else
+                LastError = ERROR_FILE_NOT_FOUND
+                Return New IntPtr(-1)
+            End If
+
+            If BusUsers = 0 Then
+                Bus = SensorBus.Load(h.Name)
+                If Bus Is Nothing Then
+                    LastError = ERROR_FILE_NOT_FOUND
+                    Return New IntPtr(-1)
+                End If
+            End If
+            BusUsers += 1
+            h.Dcb.DCBlength = Marshal.SizeOf(GetType(tDCB))
+            h.Dcb.BaudRate = 9600
+            h.Dcb.ByteSize = 8
+            LastError = 0
+            Return New IntPtr(NewHandle(h))
+        End SyncLock
+    End Function
+
+    Friend Shared Function CloseHandle(ByVal hObject As IntPtr) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hObject)
+            If h Is Nothing Then Return 0
+            HandleTable.Remove(hObject.ToInt32)
+            If h.Kind <> eHandleKind.Events And h.Kind <> eHandleKind.DevInfo Then
+                BusUsers -= 1
+                If BusUsers = 0 Then Bus = Nothing
+            End If
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function CancelIo(ByVal hFile As IntPtr) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return 0
+            h.PendingBuffer = Nothing
+            h.PendingCount = 0
+            Return 1
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Events are only handed out: a name already given returns the same handle.
+    ''' </summary>
+    Friend Shared Function CreateEvent(ByVal lpEventAttributes As IntPtr, _
+                                       ByVal bManualReset As UInt32, _
+                                       ByVal bInitialState As UInt32, _
+                                       ByVal lpName As String) As IntPtr
+        SyncLock BusLock
+            If lpName <> "" Then
+                For Each kv As KeyValuePair(Of Integer, tHandle) In HandleTable
+                    If kv.Value.Kind = eHandleKind.Events And kv.Value.Name = lpName Then Return New IntPtr(kv.Key)
+                Next
+            End If
+            Dim h As New tHandle
+            h.Kind = eHandleKind.Events
+            h.Name = lpName
+            Return New IntPtr(NewHandle(h))
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Copies the bytes ready, at most nNumberOfBytesToRead; a read never waits. On an
+    ''' overlapped handle with nothing ready the read is left pending (ERROR_IO_PENDING) and
+    ''' GetOverlappedResult completes it into the same buffer.
+    ''' </summary>
+    Friend Shared Function ReadFile(ByVal hFile As IntPtr, _
+                                    ByVal lpBuffer() As Byte, _
+                                    ByVal nNumberOfBytesToRead As Integer, _
+                                    ByRef lpNumberOfBytesRead As Integer, _
+                                    ByRef lpOverlapped As tOVERLAPPED) As Boolean
+        SyncLock BusLock
+            lpNumberOfBytesRead = 0
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return False
+            If h.Kind <> eHandleKind.Port And h.Kind <> eHandleKind.UsbRead Then
+                LastError = ERROR_ACCESS_DENIED
+                Return False
+            End If
+            If h.IsOverlapped And nNumberOfBytesToRead > 0 And Bus.BytesReady = 0 Then
+                h.PendingBuffer = lpBuffer
+                h.PendingCount = nNumberOfBytesToRead
+                LastError = ERROR_IO_PENDING
+                Return False
+            End If
+            lpNumberOfBytesRead = TakeBytes(lpBuffer, nNumberOfBytesToRead)
+            LastError = 0
+            Return True
+        End SyncLock
+    End Function
+
+    Friend Shared Function WriteFile(ByVal hFile As IntPtr, _
+                                     ByVal lpBuffer() As Byte, _
+                                     ByVal nNumberOfBytesToWrite As Integer, _
+                                     ByRef lpNumberOfBytesWritten As Integer, _
+                                     ByVal lpOverlapped As IntPtr) As Boolean
+        SyncLock BusLock
+            lpNumberOfBytesWritten = 0
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return False
+            If h.Kind <> eHandleKind.Port And h.Kind <> eHandleKind.UsbWrite Then
+                LastError = ERROR_ACCESS_DENIED
+                Return False
+            End If
+            If lpBuffer Is Nothing OrElse nNumberOfBytesToWrite > lpBuffer.Length Then
+                LastError = ERROR_INVALID_PARAMETER
+                Return False
+            End If
+            Bus.Write(lpBuffer, nNumberOfBytesToWrite)
+            lpNumberOfBytesWritten = nNumberOfBytesToWrite
+            LastError = 0
+            Return True
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Completes a pending read once bytes are ready; until then False with
+    ''' ERROR_IO_INCOMPLETE. bWait is not honoured: it never blocks.
+    ''' </summary>
+    Friend Shared Function GetOverlappedResult(ByVal hFile As IntPtr, _
+                                               ByRef lpOverlapped As tOVERLAPPED, _
+                                               ByRef lpNumberOfBytesTransferred As Integer, _
+                                               ByVal bWait As Integer) As Boolean
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return False
+            If h.PendingBuffer Is Nothing Then
+                LastError = ERROR_INVALID_PARAMETER
+                Return False
+            End If
+            If Bus.BytesReady = 0 Then
+                LastError = ERROR_IO_INCOMPLETE
+                Return False
+            End If
+            lpNumberOfBytesTransferred = TakeBytes(h.PendingBuffer, h.PendingCount)
+            h.PendingBuffer = Nothing
+            h.PendingCount = 0
+            LastError = 0
+            Return True
+        End SyncLock
+    End Function
+
+    Friend Shared Function FlushFileBuffers(ByVal hFile As IntPtr) As Integer
+        SyncLock BusLock
+            If GetHandle(hFile) Is Nothing Then Return 0
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function GetCommState(ByVal hFile As IntPtr, ByRef lpDCB As tDCB) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return 0
+            lpDCB = h.Dcb
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function SetCommState(ByVal hFile As IntPtr, ByRef lpDCB As tDCB) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return 0
+            h.Dcb = lpDCB
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function SetCommTimeouts(ByVal hFile As IntPtr, ByRef lpCommTimeouts As tCOMMTIMEOUTS) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return 0
+            h.Timeouts = lpCommTimeouts
+            Return 1
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' No line errors here; lpStat.cbInQue is the count of bytes ready. Like a serial line, where
+    ''' a long answer arrives over time, one call reports at most SerialChunk of them.
+    ''' </summary>
+    Friend Shared Function ClearCommError(ByVal hFile As IntPtr, ByRef lpErrors As Integer, ByRef lpStat As tCOMSTATUS) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(hFile)
+            If h Is Nothing Then Return 0
+            lpErrors = 0
+            lpStat = New tCOMSTATUS
+            lpStat.cbInQue = Math.Min(Bus.BytesReady, SerialChunk)
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function QueryPerformanceCounter(ByRef lpPerformanceCount As Long) As Integer
+        lpPerformanceCount = Stopwatch.GetTimestamp()
+        Return 1
+    End Function
+
+    Friend Shared Function QueryPerformanceFrequency(ByRef lpFrequency As Long) As Integer
+        lpFrequency = Stopwatch.Frequency
+        Return 1
+    End Function
+
+    Friend Shared Sub Sleep(ByVal dwMilliseconds As Integer)
+        System.Threading.Thread.Sleep(dwMilliseconds)
+    End Sub
+
+    Friend Shared Function GetLastError() As Integer
+        Return LastError
+    End Function
+
+    ' =======================
+    '  setupapi
+    ' =======================
+
+    Friend Shared Function SetupDiGetClassDevs(ByVal ClassGuid() As Byte, _
+                                               ByVal Enumerator As Integer, _
+                                               ByVal hwndParent As Integer, _
+                                               ByVal Flags As Integer) As Integer
+        SyncLock BusLock
+            If ClassGuid Is Nothing OrElse ClassGuid.Length < 16 Then
+                LastError = ERROR_INVALID_PARAMETER
+                Return -1
+            End If
+            Dim h As New tHandle
+            h.Kind = eHandleKind.DevInfo
+            h.ClassGuid = New Guid(ClassGuid)
+            LastError = 0
+            Return NewHandle(h)
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Member 0 of the bulk GUID is the one device; everything else is ERROR_NO_MORE_ITEMS.
+    ''' DeviceInterfaceData gets the 28-byte record: size, class GUID, flags (active), reserved.
+    ''' </summary>
+    Friend Shared Function SetupDiEnumDeviceInterfaces(ByVal DeviceInfoSet As Integer, _
+                                                       ByVal DeviceInfoData As Integer, _
+                                                       ByVal InterfaceClassGuid() As Byte, _
+                                                       ByVal MemberIndex As Integer, _
+                                                       ByVal DeviceInterfaceData() As Byte) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(New IntPtr(DeviceInfoSet))
+            If h Is Nothing Then Return 0
+            If DeviceInterfaceData Is Nothing OrElse DeviceInterfaceData.Length < 28 _
+                    OrElse BitConverter.ToInt32(DeviceInterfaceData, 0) <> 28 Then
+                Return Fail(ERROR_INVALID_USER_BUFFER)
+            End If
+            If MemberIndex <> 0 Or h.ClassGuid <> BulkGuid Then Return Fail(ERROR_NO_MORE_ITEMS)
+            Array.Copy(BulkGuid.ToByteArray, 0, DeviceInterfaceData, 4, 16)
+            Array.Copy(BitConverter.GetBytes(1), 0, DeviceInterfaceData, 20, 4)
+            Array.Copy(BitConverter.GetBytes(0), 0, DeviceInterfaceData, 24, 4)
+            LastError = 0
+            Return 1
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' SP_DEVICE_INTERFACE_DETAIL_DATA_W: size field (6), then the path in two-byte characters
+    ''' and a two-byte terminator. Without a large enough buffer only RequiredSize is set.
+    ''' </summary>
+    Friend Shared Function SetupDiGetDeviceInterfaceDetail(ByVal DeviceInfoSet As Integer, _
+                                                           ByVal DeviceInterfaceData() As Byte, _
+                                                           ByVal DeviceInterfaceDetailData() As Byte, _
+                                                           ByVal DeviceInterfaceDetailDataSize As Integer, _
+                                                           ByRef RequiredSize As Integer, _
+                                                           ByVal DeviceInfoData As IntPtr) As Integer
+        SyncLock BusLock
+            If GetHandle(New IntPtr(DeviceInfoSet)) Is Nothing Then Return 0
+            Dim path() As Byte = System.Text.Encoding.Unicode.GetBytes(USB_DEVICE_PATH & vbNullChar)
+            RequiredSize = 4 + path.Length
+            If DeviceInterfaceDetailData Is Nothing OrElse DeviceInterfaceDetailDataSize < RequiredSize _
+                    OrElse DeviceInterfaceDetailData.Length < RequiredSize Then
+                Return Fail(ERROR_INSUFFICIENT_BUFFER)
+            End If
+            If BitConverter.ToInt32(DeviceInterfaceDetailData, 0) <> 6 Then Return Fail(ERROR_INVALID_USER_BUFFER)
+            Array.Copy(path, 0, DeviceInterfaceDetailData, 4, path.Length)
+            LastError = 0
+            Return 1
+        End SyncLock
+    End Function
+
+    Friend Shared Function SetupDiDestroyDeviceInfoList(ByVal DeviceInfoSet As Integer) As Integer
+        SyncLock BusLock
+            Dim h As tHandle = GetHandle(New IntPtr(DeviceInfoSet))
+            If h Is Nothing OrElse h.Kind <> eHandleKind.DevInfo Then Return 0
+            HandleTable.Remove(DeviceInfoSet)
+            Return 1
+        End SyncLock
+    End Function
+
+End Class
