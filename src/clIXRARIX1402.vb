@@ -48,6 +48,11 @@ Public Class clIXRARIX1402
     'Writing the Teds to the sensor
     Public Overrides Sub WriteTedsToSensor(ByVal SensAdr As Char)
         Dim Answer As String = ""
+        ' The old checksum is zeroed so it does not count toward the sum; the new one tops the
+        ' total up to a multiple of 256, as CalcTedsChecksum expects of a stored record.
+        BaseTeds.ChkSum = 0
+        Dim CsTmp As Integer = CalcTedsChecksum()
+        If CsTmp <> 0 Then BaseTeds.ChkSum = 256 - CsTmp
         ' The write command starts with a space and ends with a line feed. Any answer other than
         ' exactly "OK" counts as a failed write.
         Bif.Query(" #" + SensAdr + "$" + TedsToString() + ControlChars.Lf, Answer, 2000)
