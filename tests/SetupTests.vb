@@ -10,7 +10,7 @@ Public Class SetupTests
     Private Messages As Integer
 
     Private Shared Function StartOnStockBus() As fTVmain
-        Dim Main As fTVmain = Behind.StartMainForm(File.ReadAllText(Path.Combine(BusTests.SourceDir(), "stubs", "SensorBus.ini")))
+        Dim Main As fTVmain = Behind.StartMainForm(File.ReadAllText(Path.Combine(BusTests.SourceDir(), "stubs", "SensorBus.ini")), "[BUSIF]" & vbLf & "BUSSCANMAX=5" & vbLf)
         Main.TvScanSensors()
         Return Main
     End Function
@@ -40,6 +40,8 @@ Public Class SetupTests
                                     For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal And Not TypeOf x Is T).ToArray()
                                         Messages += 1
                                         f.Close()
+                                        ' Mono keeps a closed message box among its owner's forms, where the finalizer fails on it.
+                                        f.Owner = Nothing
                                     Next
                                 End Sub
         Driver.Start()
@@ -141,7 +143,6 @@ Public Class SetupTests
                                                     End Sub)
                         Assert.Equal(New String() {"0", "True|1", "True|1", "True|2"}, Results.ToArray)
 
-                        Main.TvScanSensors()
                         For Each i As Integer In New Integer() {0, 2, 4}
                             Dim Sensor As clIXRARIX1400Sensor = clIXRARIX1400Core.ScannedSensors(i).Sensor
                             Sensor.ReadTedsFromSensor()
