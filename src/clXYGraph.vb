@@ -36,8 +36,8 @@ Public Class clXYGraph
 
     Public Sub New(ByVal Target As PictureBox, ByVal PlotRectangle As Rectangle)
         Box = Target
-        ' Room for the tick labels below the plot.
-        Plot = New Rectangle(PlotRectangle.X, PlotRectangle.Y + 5, PlotRectangle.Width, PlotRectangle.Height - 20)
+        ' Room for the top tick label above the plot and the tick labels below it.
+        Plot = New Rectangle(PlotRectangle.X, PlotRectangle.Y + 7, PlotRectangle.Width, PlotRectangle.Height - 22)
         If Box.Image Is Nothing Then Box.Image = New Bitmap(Math.Max(Box.Width, 1), Math.Max(Box.Height, 1))
     End Sub
 
@@ -101,7 +101,8 @@ Public Class clXYGraph
             g.DrawString(v.ToString("0.##"), LabelFont, Brushes.Black, p - 8, Plot.Bottom + 3)
         Next
         g.DrawString(XAxis.UnitStr, LabelFont, Brushes.Black, Plot.Right - 10, Plot.Bottom - 12)
-        ' Y axes: even ones on the left edge, odd ones on the right edge.
+        ' Y axes: even ones on the left edge, labelled outside; odd ones on the right edge, labelled
+        ' inside, as the displays leave only 10 px right of the plot.
         For k = 0 To YAxis.Count - 1
             Dim a As clAxis = YAxis(k)
             Dim x As Single = IIf(k Mod 2 = 0, Plot.Left, Plot.Right)
@@ -111,16 +112,17 @@ Public Class clXYGraph
                 v = a.Min + i * (a.Max - a.Min) / divs
                 p = PixelY(k, v)
                 g.DrawLine(Pens.Black, x, p, x + 4 * side, p)
-                g.DrawString(v.ToString("0.#"), LabelFont, a.AxBrush, IIf(side < 0, x - 28, x + 2), p - 6)
+                g.DrawString(v.ToString("0.#"), LabelFont, a.AxBrush, IIf(side < 0, x - 28, x - 22), p - 6)
                 If i < divs Then
                     For j As Integer = 1 To a.NumSubDivs
                         g.FillRectangle(a.AxBrush, x + side, CSng(p - j * (Plot.Height / divs) / (a.NumSubDivs + 1)), 1.0F, 1.0F)
                     Next
                 End If
             Next
-            g.DrawString(a.UnitStr, LabelFont, a.AxBrush, IIf(side < 0, x + 2, x - 24), Plot.Top)
+            g.DrawString(a.UnitStr, LabelFont, a.AxBrush, IIf(side < 0, x + 2, x - 24), Plot.Top + IIf(side < 0, 0, 10))
         Next
-        ' Curves, each on its own axis.
+        ' Curves, each on its own axis, clipped to the plot.
+        g.SetClip(Plot)
         For Each c As clCurve In Curves
             If c.DataPoints IsNot Nothing AndAlso c.DataPoints.Length > 1 Then
                 Dim pts(c.DataPoints.Length - 1) As PointF
@@ -138,5 +140,6 @@ Public Class clXYGraph
                 If p >= Plot.Top And p <= Plot.Bottom Then g.DrawLine(CursorPen, Plot.Left, p, Plot.Right, p)
             Next
         End Using
+        g.ResetClip()
     End Sub
 End Class
