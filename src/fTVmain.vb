@@ -393,7 +393,7 @@ Public Class fTVmain
                     ListView1.Items(SensorIndex).SubItems.Add("Tilt")
                 Case clIXRARIX1400Core.eSensorTypes.IXRARIX1401H
                     ListView1.Items(SensorIndex).SubItems.Add("Temp/Humi")
-                Case clIXRARIX1400Core.eSensorTypes.IXRARIX1405H
+                Case clIXRARIX1400Core.eSensorTypes.IXRARIX1405H, clIXRARIX1400Core.eSensorTypes.IXRARIX1404
                     ListView1.Items(SensorIndex).SubItems.Add("Temp/Humi")
                 Case clIXRARIX1400Core.eSensorTypes.IXRARIX1403
                     ListView1.Items(SensorIndex).SubItems.Add("Belt")

@@ -42,17 +42,21 @@ Public Class BusTests
                         Assert.Equal("6 Sensors total.", Main.StatusBar1.Panels(0).Text)
                         Assert.Equal(6, Main.ListView1.Items.Count)
                         Assert.Equal("Belt", Main.ListView1.Items(2).SubItems(1).Text)
+                        Assert.Equal("Temp/Humi", Main.ListView1.Items(3).SubItems(1).Text)
                         Assert.Equal("Temp/Humi", Main.ListView1.Items(4).SubItems(1).Text)
                     End Sub)
     End Sub
 
     <Fact>
-    Public Sub ScanThroughUsbAndEmptyBus()
+    Public Sub ScanThroughUsbRadioAndEmptyBus()
         Behind.OnUi(Sub()
                         Dim Main As fTVmain = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=USB" & vbLf & "BUSSCANMAX=4" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal(4, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Equal(clIXRARIX1400Core.eSensorTypes.IXRARIX1404, clIXRARIX1400Core.ScannedSensors(3).Type)
+                        Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=WLU4" & vbLf & "BUSSCANMAX=2" & vbLf)
+                        Main.TvScanSensors()
+                        Assert.Equal(2, clIXRARIX1400Core.NumSensors.Total)
                         Main = Behind.StartMainForm("[A]" & vbLf & "i=IXRARIX-IF 1.2" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal(0, clIXRARIX1400Core.NumSensors.Total)
