@@ -423,14 +423,12 @@ Public MustInherit Class clIXRARIXLogger
             ' A channel already listed in the .CHN file is matched by code, ignoring case. It
             ' keeps its number, so its file is rewritten rather than duplicated.
             For IsoIdx = 0 To NumExistingIsoChannels - 1 Step +1
-                If IsoChannels(IsoIdx).ChannelCode.ToUpper = ChannelList(0).ChannelCode.ToUpper Then
-                    OverwriteExistingFiles = True
-                    ChannelList(0).ChannelNumber = IsoChannels(IsoIdx).ChannelNumber
-                End If
-                If IsoChannels(IsoIdx).ChannelCode.ToUpper = ChannelList(1).ChannelCode.ToUpper Then
-                    OverwriteExistingFiles = True
-                    ChannelList(1).ChannelNumber = IsoChannels(IsoIdx).ChannelNumber
-                End If
+                For CurrentChannelNum = 0 To ChannelList.Length - 1
+                    If IsoChannels(IsoIdx).ChannelCode.ToUpper = ChannelList(CurrentChannelNum).ChannelCode.ToUpper Then
+                        OverwriteExistingFiles = True
+                        ChannelList(CurrentChannelNum).ChannelNumber = IsoChannels(IsoIdx).ChannelNumber
+                    End If
+                Next
             Next
             If OverwriteExistingFiles Then
                 ' Cancel returns False before any file is opened, so the existing data stays

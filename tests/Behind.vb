@@ -40,7 +40,7 @@ Public Module Behind
 
     ''' <summary>
     ''' Writes Bus as the stand-in's bus file and Ini as TiltView.ini, then does what TV_Load does
-    ''' after the licence check: settings loaded, bus port opened, scan limit set. Call on the UI thread.
+    ''' after the licence check: settings loaded, bus port opened, root directory and scan limit set. Call on the UI thread.
     ''' </summary>
     Public Function StartMainForm(ByVal Bus As String, Optional ByVal Ini As String = "") As fTVmain
         Dim Dir As String = Path.Combine(Path.GetTempPath(), "tv-" & Guid.NewGuid().ToString("N"))
@@ -53,6 +53,7 @@ Public Module Behind
         Main.Settings = New clSettings(clSettings.eStorageMethod.INI, Path.Combine(Dir, "TiltView.ini"))
         Main.Settings.Load()
         Main.Bif.Open(Main.Settings.GetItem("BUSIF", "PORT", "COM1"))
+        GetType(fTVmain).GetField("RootDirectory", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Main, Main.Settings.GetItem("TILTVIEW", "ROOTDIR", Application.StartupPath))
         Main.Core.BusScanUpperLimit = Integer.Parse(Main.Settings.GetItem("BUSIF", "BUSSCANMAX", "9"))
         Return Main
     End Function
