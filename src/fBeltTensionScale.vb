@@ -197,6 +197,24 @@ Public Class fBeltTensionScale
 
     ' # Lay out the scale inside DisplayRect ...
     Private Sub ResizeTensionScale(ByVal DisplayRect As Rectangle, ByVal Border As Integer)
+        Dim ScaleTop As Integer = DisplayRect.Top + DisplayRect.Height \ 2
+        Dim ScaleHeight As Integer = DisplayRect.Height \ 8
+
+        Me.DisplayRect = DisplayRect
+        ' 20 steps of f pixels span centre -2 to +2 tolerances, 5 steps per tolerance; 20 pixels
+        ' either side are left for the labels.
+        f = CSng((DisplayRect.Width - 2 * Border - 40) / 20)
+        ScaleRectL = New Rectangle(DisplayRect.Left + Border + 20, ScaleTop, CInt(5 * f), ScaleHeight)
+        ScaleRectM = New Rectangle(ScaleRectL.Right, ScaleTop, CInt(10 * f), ScaleHeight)
+        ScaleRectR = New Rectangle(ScaleRectM.Right, ScaleTop, CInt(5 * f), ScaleHeight)
+        ' The pointer's tip touches the scale from above, the digits stand over its base.
+        TriCorners(0).Y = ScaleTop
+        TriCorners(1).Y = ScaleTop - DisplayRect.Height \ 10
+        TriCorners(2).Y = TriCorners(1).Y
+        LocFont = New Font("Arial", 12, FontStyle.Bold)
+        AxFont = New Font("Arial", 8)
+        DigitsFont = New Font("Arial", 24, FontStyle.Bold)
+        IsVisible = True
     End Sub
 
     Public Overloads Sub Dispose()

@@ -317,6 +317,32 @@ Public Class fTVmain
 
     ' # Start Belt-Measurement: one tension scale per belt sensor ...
     Public Sub TvStartBeltMeasurement()
+        Dim IxrarixB As clIXRARIX1403, pos() As String, dlg As fBeltTensionScale, n As Integer = 0
+
+        ' LoadCells.ini lies beside TiltView.ini: "Center/Tol=50/5,75/5", then "name=mV/kN" lines.
+        BeltLoadCells.ReadFromIni("LoadCells.ini")
+        ' The TEDS (and so the locations) are read here, before the scales are made.
+        Core.BeginBeltMeasurementCycles()
+        ReDim BeltTensionScales(clIXRARIX1400Core.NumSensors.IXRARIX1403 - 1)
+        For Each ts As clIXRARIX1400Core.tScanSensor In clIXRARIX1400Core.ScannedSensors
+            If ts.Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1403 Then
+                IxrarixB = CType(ts.Sensor, clIXRARIX1403)
+                dlg = New fBeltTensionScale(Me, BeltLoadCells)
+                dlg.SensorIndex = IxrarixB.SensorIndex
+                dlg.LocationString = IxrarixB.BaseTeds.Location
+                dlg.Text = dlg.LocationString
+                ' The position was stored as "top,left" by TvStopBeltMeasurement.
+                pos = Settings.GetItem("BELTTOPLEFT", IxrarixB.BaseTeds.Location, "").Split(","c)
+                If pos.Length = 2 Then
+                    dlg.StartPosition = FormStartPosition.Manual
+                    dlg.Location = New Point(CInt(pos(1)), CInt(pos(0)))
+                End If
+                AddHandler IxrarixB.MeasurementResult, AddressOf dlg.UpdateDisplay
+                dlg.Show()
+                BeltTensionScales(n) = dlg
+                n += 1
+            End If
+        Next
     End Sub
 
     ' # Stop Belt-Measurement, close any belt-tension-dialogs ...
