@@ -73,7 +73,7 @@ Public Class fBeltTensionScale
     Private BlackBrush As New SolidBrush(Color.Black)
     Private RedBrush As New SolidBrush(Color.OrangeRed)
     Private GreenBrush As New SolidBrush(Color.LimeGreen)
-    Private TriBrush As SolidBrush '(Enthaelt Tension-Status, Farbe usw.)
+    Private TriBrush As SolidBrush = GrayBrush '(Enthaelt Tension-Status, Farbe usw.)
     Private ScaleRectL As Rectangle
     Private ScaleRectM As Rectangle
     Private ScaleRectR As Rectangle

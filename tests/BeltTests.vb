@@ -110,7 +110,8 @@ Public Class BeltTests
                         Scale.ComboBox1.SelectedIndex = 2
                         Scale.Button1.PerformClick()
                         Assert.Equal("Zero", Scale.Button1.Text)
-                        ' Not zeroed: no value shown.
+                        ' Not zeroed: a grey pointer before any reading, then no value shown.
+                        Assert.True(Pixels(Scale, Color.Gray) > 0)
                         Scale.UpdateDisplay(0, 275)
                         Assert.Equal("--", Shown(Scale))
                         Scale.Button1.PerformClick()
