@@ -39,55 +39,58 @@ Public Class BeltTests
     <Fact>
     Public Sub BeltButtonShowsScalesZeroesAndStoresPositions()
         Dim Here As String = Environment.CurrentDirectory
-        Behind.OnUi(Sub()
-                        Dim Main As fTVmain = Behind.StartMainForm(Bus, "[BELTTOPLEFT]" & vbCrLf & "Front left=100,200" & vbCrLf)
-                        ' The program reads LoadCells.ini beside TiltView.ini; the shipped one is used.
-                        Dim Dir As String = Path.Combine(Path.GetTempPath(), "tv-belt-" & Guid.NewGuid().ToString("N"))
-                        Directory.CreateDirectory(Dir)
-                        File.Copy(Path.Combine(Path.GetDirectoryName(GetType(BeltTests).Assembly.Location), "LoadCells.ini"), Path.Combine(Dir, "LoadCells.ini"))
-                        Environment.CurrentDirectory = Dir
-                        ClickBelt(Main, True)
-                        Dim Scales As New List(Of fBeltTensionScale)
-                        For Each Form As Form In Application.OpenForms
-                            If TypeOf Form Is fBeltTensionScale Then Scales.Add(Form)
-                        Next
-                        Assert.Equal(2, Scales.Count)
-                        Dim Left As fBeltTensionScale = Scales.Find(Function(s) s.LocationString = "Front left")
-                        Dim Right As fBeltTensionScale = Scales.Find(Function(s) s.LocationString = "Front right")
-                        Assert.Equal(New Point(200, 100), Left.Location)
-                        Assert.Equal(1, Right.SensorIndex)
-                        Assert.Equal({"none", "Load cell 1", "Load cell 2"}, Left.ComboBox1.Items.Cast(Of String)())
-                        ' Load cell 1 (2 mV/kN), range 50 N ± 5 N.
-                        For Each Scale As fBeltTensionScale In Scales
-                            Scale.ComboBox1.SelectedIndex = 1
-                            Scale.ComboBox2.SelectedIndex = 0
-                            Scale.Button1.PerformClick()
-                            Assert.Equal("Zero", Scale.Button1.Text)
-                            Assert.False(Scale.ComboBox1.Visible)
-                            Scale.Button1.PerformClick()
-                        Next
-                        ' Left: five zero readings of 0, 2, 4, 2, 2 µV give 1 N; four are not enough.
-                        For Each MicroVolts As Double In {0, 2, 4, 2}
-                            Left.UpdateDisplay(0, MicroVolts)
-                        Next
-                        Assert.Equal("==", Shown(Left))
-                        Left.UpdateDisplay(0, 2)
-                        ' Right zeroes on its own five readings from the sensor.
-                        Behind.Pump(2500)
-                        Assert.Equal("49", Shown(Left))
-                        Assert.True(Pixels(Left, Color.LimeGreen) > 0)
-                        Assert.Equal(0, Pixels(Left, Color.OrangeRed))
-                        Assert.Equal("0", Shown(Right))
-                        Assert.True(Pixels(Right, Color.OrangeRed) > 0)
-                        Assert.Equal(0, Pixels(Right, Color.LimeGreen))
-                        Right.Location = New Point(30, 40)
-                        ClickBelt(Main, False)
-                        Assert.Equal("100,200", Main.Settings.GetItem("BELTTOPLEFT", "Front left", ""))
-                        Assert.Equal("40,30", Main.Settings.GetItem("BELTTOPLEFT", "Front right", ""))
-                        Assert.True(Left.IsDisposed And Right.IsDisposed)
-                        Assert.Equal(clIXRARIX1400Core.eTvStatus.idle, Main.Core.TvStatus)
-                    End Sub)
-        Environment.CurrentDirectory = Here
+        Try
+            Behind.OnUi(Sub()
+                            Dim Main As fTVmain = Behind.StartMainForm(Bus, "[BELTTOPLEFT]" & vbCrLf & "Front left=100,200" & vbCrLf)
+                            ' The program reads LoadCells.ini beside TiltView.ini; the shipped one is used.
+                            Dim Dir As String = Path.Combine(Path.GetTempPath(), "tv-belt-" & Guid.NewGuid().ToString("N"))
+                            Directory.CreateDirectory(Dir)
+                            File.Copy(Path.Combine(Path.GetDirectoryName(GetType(BeltTests).Assembly.Location), "LoadCells.ini"), Path.Combine(Dir, "LoadCells.ini"))
+                            Environment.CurrentDirectory = Dir
+                            ClickBelt(Main, True)
+                            Dim Scales As New List(Of fBeltTensionScale)
+                            For Each Form As Form In Application.OpenForms
+                                If TypeOf Form Is fBeltTensionScale Then Scales.Add(Form)
+                            Next
+                            Assert.Equal(2, Scales.Count)
+                            Dim Left As fBeltTensionScale = Scales.Find(Function(s) s.LocationString = "Front left")
+                            Dim Right As fBeltTensionScale = Scales.Find(Function(s) s.LocationString = "Front right")
+                            Assert.Equal(New Point(200, 100), Left.Location)
+                            Assert.Equal(1, Right.SensorIndex)
+                            Assert.Equal({"none", "Load cell 1", "Load cell 2"}, Left.ComboBox1.Items.Cast(Of String)())
+                            ' Load cell 1 (2 mV/kN), range 50 N ± 5 N.
+                            For Each Scale As fBeltTensionScale In Scales
+                                Scale.ComboBox1.SelectedIndex = 1
+                                Scale.ComboBox2.SelectedIndex = 0
+                                Scale.Button1.PerformClick()
+                                Assert.Equal("Zero", Scale.Button1.Text)
+                                Assert.False(Scale.ComboBox1.Visible)
+                                Scale.Button1.PerformClick()
+                            Next
+                            ' Left: five zero readings of 0, 2, 4, 2, 2 µV give 1 N; four are not enough.
+                            For Each MicroVolts As Double In {0, 2, 4, 2}
+                                Left.UpdateDisplay(0, MicroVolts)
+                            Next
+                            Assert.Equal("==", Shown(Left))
+                            Left.UpdateDisplay(0, 2)
+                            ' Right zeroes on its own five readings from the sensor.
+                            Behind.Pump(2500)
+                            Assert.Equal("49", Shown(Left))
+                            Assert.True(Pixels(Left, Color.LimeGreen) > 0)
+                            Assert.Equal(0, Pixels(Left, Color.OrangeRed))
+                            Assert.Equal("0", Shown(Right))
+                            Assert.True(Pixels(Right, Color.OrangeRed) > 0)
+                            Assert.Equal(0, Pixels(Right, Color.LimeGreen))
+                            Right.Location = New Point(30, 40)
+                            ClickBelt(Main, False)
+                            Assert.Equal("100,200", Main.Settings.GetItem("BELTTOPLEFT", "Front left", ""))
+                            Assert.Equal("40,30", Main.Settings.GetItem("BELTTOPLEFT", "Front right", ""))
+                            Assert.True(Left.IsDisposed And Right.IsDisposed)
+                            Assert.Equal(clIXRARIX1400Core.eTvStatus.idle, Main.Core.TvStatus)
+                        End Sub)
+        Finally
+            Environment.CurrentDirectory = Here
+        End Try
     End Sub
 
     <Fact>
