@@ -309,10 +309,60 @@ Public Class fTVmain
 
     ' # Start Tilt-Measurement: one bubble window per tilt sensor ...
     Public Sub TvStartTiltMeasurement()
+        Dim IxrarixT As clIXRARIXTiltSensor, n As Integer = 0
+
+        ' The TEDS are read here, before the bubbles take centre, tolerance and texts from them.
+        Core.BeginTiltMeasurementCycles()
+        ReDim TiltBubbles(clIXRARIX1400Core.NumSensors.IXRARIX1401AT + clIXRARIX1400Core.NumSensors.IXRARIX1402 - 1)
+        ReDim TiltCsvExport(TiltBubbles.Length - 1)
+        For Each ts As clIXRARIX1400Core.tScanSensor In clIXRARIX1400Core.ScannedSensors
+            If TypeOf ts.Sensor Is clIXRARIXTiltSensor Then
+                IxrarixT = CType(ts.Sensor, clIXRARIXTiltSensor)
+                TiltBubbles(n) = New fTiltBubble
+                With TiltBubbles(n)
+                    .SensorIndex = IxrarixT.SensorIndex
+                    .LocationString = IxrarixT.BaseTeds.Location
+                    .LocationVisible = True
+                    .UserString = IxrarixT.BaseTeds.UserStr
+                    .UserStrVisible = True
+                    .RoundStyle = Settings.GetItem("BUBBLE", "ROUNDSTYLE", "0.1")
+                    .BigDigitsVisible = True
+                    .StatusBarVisible = True
+                    .SensorTypeSerial = ts.TypeString & ts.Serial
+                    .SensorCalDate = IxrarixT.BaseTeds.CalDate.ToString("yyyy-MM-dd")
+                    .CenterX = IxrarixT.TiltTeds.CenterX
+                    .CenterY = IxrarixT.TiltTeds.CenterY
+                    .Tolerance = IxrarixT.TiltTeds.LevelTol
+                    .Show()
+                End With
+                TiltCsvExport(n) = New clCsvTiltExport(RootDirectory, ts.TypeString, IxrarixT)
+                ' Each reading goes to the bubble, the CSV file and, while it runs, the TVserver.
+                AddHandler IxrarixT.TiltMeasured, AddressOf TiltBubbles(n).UpdateDisplay
+                AddHandler IxrarixT.TiltMeasured, AddressOf TiltCsvExport(n).WriteReading
+                If DuPos.IsTVserverRunning Then AddHandler IxrarixT.TiltMeasured, AddressOf DuPos.Update
+                n += 1
+            End If
+        Next
+        ' ViewPointChanged is shared, so one handler hears the car icon of every bubble.
+        AddHandler fTiltBubble.ViewPointChanged, AddressOf TiltBubbles_ViewPointChanged
     End Sub
 
     ' # Stop Tilt-Measurement, close the bubble windows and CSV files ...
     Public Sub TvStopTiltMeasurement()
+        Dim IxrarixT As clIXRARIXTiltSensor, k As Integer
+
+        Core.EndTiltMeasurementCycles()
+        RemoveHandler fTiltBubble.ViewPointChanged, AddressOf TiltBubbles_ViewPointChanged
+        For k = 0 To TiltBubbles.Length - 1
+            ' As for the belt dialogs, SensorIndex must still point into the current ScannedSensors.
+            IxrarixT = CType(clIXRARIX1400Core.ScannedSensors(TiltBubbles(k).SensorIndex).Sensor, clIXRARIXTiltSensor)
+            RemoveHandler IxrarixT.TiltMeasured, AddressOf TiltBubbles(k).UpdateDisplay
+            RemoveHandler IxrarixT.TiltMeasured, AddressOf TiltCsvExport(k).WriteReading
+            RemoveHandler IxrarixT.TiltMeasured, AddressOf DuPos.Update
+            TiltBubbles(k).Close()
+            TiltCsvExport(k).Close()
+        Next k
+        ToolBar1.Buttons(0).Pushed = False
     End Sub
 
     ' # Start Belt-Measurement: one tension scale per belt sensor ...

@@ -4,6 +4,24 @@
 ''' </summary>
 Public Class fTiltBubble
 
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+        'Add any initialization after the InitializeComponent() call
+        LevelBorderPen = New Pen(Color.Black, 2)
+        BlackPen = New Pen(Color.Black)
+        GrayPen = New Pen(Color.Gray)
+        GrayBrush = New SolidBrush(Color.Gray)
+        BlackBrush = New SolidBrush(Color.Black)
+        BubbleRedBrush = New SolidBrush(Color.Red)
+        BubbleGreenBrush = New SolidBrush(Color.LimeGreen)
+        ReDim MeanTiltX(MeanCount - 1)
+        ReDim MeanTiltY(MeanCount - 1)
+    End Sub
+
 #Region "  WinForm DesignView interface "
     Public Delegate Sub ViewPointChangedEventHandler(ByVal IsViewFromDriverside As Boolean)
     ''' <summary>
@@ -222,7 +240,7 @@ Public Class fTiltBubble
         Invalidate()
     End Sub
 
-    Private Sub TiltBubble_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+    Private Sub TiltBubble_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
     Dim g As Graphics : g = e.Graphics
     Dim StrSize As SizeF, LSize As SizeF
     Dim BorderPen As Pen, LinePen As Pen
@@ -344,7 +362,7 @@ Public Class fTiltBubble
         RoundNearest = x / scale
     End Function
 
-    Private Sub fTiltBubble_Resize(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub fTiltBubble_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         If (StatusBarVisible) Then
             ' Height is set so the client area above the status bar stays square.
             Height = ClientSize.Width + (Height - ClientSize.Height) + StatusBar1.Height
