@@ -40,7 +40,7 @@ Public Module Behind
 
     ''' <summary>
     ''' Writes Bus as the stand-in's bus file and Ini as TiltView.ini, then does what TV_Load does
-    ''' after the licence check: settings loaded, bus port opened, scan limit set. Call on the UI thread.
+    ''' after the licence check: settings loaded, bus port opened, scan limit, root folder and TVserver set. Call on the UI thread.
     ''' </summary>
     Public Function StartMainForm(ByVal Bus As String, Optional ByVal Ini As String = "") As fTVmain
         Dim Dir As String = Path.Combine(Path.GetTempPath(), "tv-" & Guid.NewGuid().ToString("N"))
@@ -54,6 +54,11 @@ Public Module Behind
         Main.Settings.Load()
         Main.Bif.Open(Main.Settings.GetItem("BUSIF", "PORT", "COM1"))
         Main.Core.BusScanUpperLimit = Integer.Parse(Main.Settings.GetItem("BUSIF", "BUSSCANMAX", "9"))
+        ' Without ROOTDIR the files go under the temporary folder, not the program folder.
+        GetType(fTVmain).GetField("RootDirectory", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Main, Main.Settings.GetItem("TILTVIEW", "ROOTDIR", Dir))
+        Main.DuPos.Close()
+        Main.DuPos = New clDuPosInterface
+        If Main.Settings.GetItem("DUPOS", "SERVER", "OFF") = "ON" Then Main.DuPos.StartServer()
         Return Main
     End Function
 
