@@ -648,7 +648,7 @@ Public Class clIXRARIX1401H
                     RaiseEvent ReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, DataPointsAvailable, DataPointsRequested)
                     DoAbort = True
                 End If
-            Case clIXRARIX1400Bif.eBifStatus.abort
+            Case clIXRARIX1400Bif.eBifStatus.abort, clIXRARIX1400Bif.eBifStatus.failed
                 RaiseEvent ReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, DataPointsAvailable, DataPointsRequested)
             Case clIXRARIX1400Bif.eBifStatus.success
                 DPCount = DecodeRecords(RetStr, 32 * CurrentRecord)
