@@ -230,14 +230,14 @@ Public Class clIXRARIX1401H
         ' of 100 - 70 = 30. TedsToString encodes the same way.
         period = CByte(10 * period + Val("&H" + Mid(s, 30, 1)))
         Teds1401H.LogIntervalValue = 100 - period
-        ' A code below 2 makes CByte throw OverflowException. Codes other than 2, 3 and 4 (the
-        ' unit plus 2, as TedsToString writes it) leave LogIntervalUnit at its previous value.
+        ' A code below 2 makes CByte throw OverflowException. Codes other than 2, 3 and 5
+        ' leave LogIntervalUnit at its previous value.
         period = CByte(Val("&H" + Mid(s, 31, 2)) - 2)
         If period = 0 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.seconds
         ElseIf period = 1 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.minutes
-        ElseIf period = 2 Then
+        ElseIf period = 3 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.hours
         End If
         period = CByte(Val("&H" + Mid(s, 33, 2)))
@@ -422,6 +422,7 @@ Public Class clIXRARIX1401H
         loginterv = CByte(16 * high + low)
         cycles = cycles + loginterv
         lu = CByte(Teds1401H.LogIntervalUnit + 2)
+        If Teds1401H.LogIntervalUnit = eLogIntervalUnits.hours Then lu = 5
         cycles = cycles + lu
 
         Dim auxs As Byte
