@@ -16,7 +16,7 @@ Public Class BusTests
     End Function
 
     Friend Shared Function SourceDir() As String
-        Dim Dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim Dir As String = Path.GetDirectoryName(GetType(BusTests).Assembly.Location)
         Do Until File.Exists(Path.Combine(Dir, "stubs", "SensorBus.ini"))
             Dir = Path.GetDirectoryName(Dir.TrimEnd(Path.DirectorySeparatorChar))
         Loop
