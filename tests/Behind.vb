@@ -29,6 +29,11 @@ Public Module Behind
         Work.Add(Sub()
                      Try
                          Job()
+                         ' A form still owned by the main form when the run ends is finalized with
+                         ' its owner's fonts already gone, which Mono does not survive.
+                         For Each Owned As Form In TVconverted.My.MyProject.Forms.fTVmain.OwnedForms
+                             Owned.Owner = Nothing
+                         Next
                      Catch ex As Exception
                          Failure = ex
                      End Try

@@ -95,7 +95,10 @@ Public Class OptionsTests
                                                  For Each f As Form In Application.OpenForms
                                                      If f.Text = "Options" AndAlso Not TypeOf f Is fTVoptions Then Message = f
                                                  Next
-                                                 If Message IsNot Nothing Then Message.Close()
+                                                 If Message IsNot Nothing Then
+                                                     Message.Close()
+                                                     Message.Owner = Nothing
+                                                 End If
                                              End Sub,
                                              Sub(d)
                                                  StillOpen = d.Visible
