@@ -106,7 +106,6 @@ Partial Class fBeltSetup
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fBeltSetup"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Belt Sensor Setup"
         Me.ResumeLayout(False)
         Me.PerformLayout()

@@ -172,7 +172,6 @@ Partial Class fLog1404Setup
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fLog1404Setup"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Logger Setup"
         Me.ResumeLayout(False)
         Me.PerformLayout()

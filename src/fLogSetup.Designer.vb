@@ -150,7 +150,6 @@ Partial Class fLogSetup
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fLogSetup"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Logger Setup"
         Me.ResumeLayout(False)
         Me.PerformLayout()

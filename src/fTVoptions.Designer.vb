@@ -225,7 +225,6 @@ Partial Class fTVoptions
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fTVoptions"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Options"
         Me.ResumeLayout(False)
 

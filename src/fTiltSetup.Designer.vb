@@ -169,7 +169,6 @@ Partial Class fTiltSetup
         Me.MaximizeBox = False
         Me.MinimizeBox = False
         Me.Name = "fTiltSetup"
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
         Me.Text = "Tilt Sensor Setup"
         Me.ResumeLayout(False)
         Me.PerformLayout()
