@@ -2,9 +2,9 @@
 Imports System.Runtime.InteropServices
 
 ' Device listing and WM_DEVICECHANGE notifications for the HID device of UsbRemoteCmd
-' (setupapi, user32).
+' (setupapi, user32). The API declarations are in DeviceManagementApi.vb.
 
-Friend NotInheritable Class DeviceManagement
+Partial Friend NotInheritable Class DeviceManagement
 
     Private Const DBT_DEVTYP_DEVICEINTERFACE As Integer = 5
     Private Const DEVICE_NOTIFY_WINDOW_HANDLE As Integer = 0
@@ -35,38 +35,6 @@ Friend NotInheritable Class DeviceManagement
         Friend dbch_devicetype As Integer
         Friend dbch_reserved As Integer
     End Structure
-
-    Private Declare Auto Function RegisterDeviceNotification Lib "user32.dll" _
-        (ByVal hRecipient As IntPtr, _
-         ByVal NotificationFilter As IntPtr, _
-         ByVal Flags As Integer) As IntPtr
-
-    Private Declare Function UnregisterDeviceNotification Lib "user32.dll" _
-        (ByVal Handle As IntPtr) As Boolean
-
-    Private Declare Auto Function SetupDiGetClassDevs Lib "setupapi.dll" _
-        (ByRef ClassGuid As Guid, _
-         ByVal Enumerator As IntPtr, _
-         ByVal hwndParent As IntPtr, _
-         ByVal Flags As Integer) As IntPtr
-
-    Private Declare Function SetupDiEnumDeviceInterfaces Lib "setupapi.dll" _
-        (ByVal DeviceInfoSet As IntPtr, _
-         ByVal DeviceInfoData As IntPtr, _
-         ByRef InterfaceClassGuid As Guid, _
-         ByVal MemberIndex As Integer, _
-         ByRef DeviceInterfaceData As SP_DEVICE_INTERFACE_DATA) As Boolean
-
-    Private Declare Auto Function SetupDiGetDeviceInterfaceDetail Lib "setupapi.dll" _
-        (ByVal DeviceInfoSet As IntPtr, _
-         ByRef DeviceInterfaceData As SP_DEVICE_INTERFACE_DATA, _
-         ByVal DeviceInterfaceDetailData As IntPtr, _
-         ByVal DeviceInterfaceDetailDataSize As Integer, _
-         ByRef RequiredSize As Integer, _
-         ByVal DeviceInfoData As IntPtr) As Boolean
-
-    Private Declare Function SetupDiDestroyDeviceInfoList Lib "setupapi.dll" _
-        (ByVal DeviceInfoSet As IntPtr) As Boolean
 
     ''' <summary>
     ''' Fills devicePathName with the path of every present interface of the class myGuid; the

@@ -1,10 +1,7 @@
+' Constants of the HID reads and writes of UsbRemoteCmd (kernel32); the API declarations are in
+' FileIOApi.vb.
 
-Imports System.Runtime.InteropServices
-Imports Microsoft.Win32.SafeHandles
-
-' API declarations for the HID reads and writes of UsbRemoteCmd (kernel32).
-
-Friend NotInheritable Class FileIO
+Partial Friend NotInheritable Class FileIO
 
     Friend Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
     Friend Const FILE_SHARE_READ As Integer = &H1
@@ -13,50 +10,5 @@ Friend NotInheritable Class FileIO
     Friend Const GENERIC_WRITE As Integer = &H40000000
     Friend Const OPEN_EXISTING As Integer = 3
     Friend Const WAIT_TIMEOUT As Integer = &H102
-
-    Declare Function CancelIo Lib "kernel32.dll" _
-        (ByVal hFile As SafeFileHandle) As Boolean
-
-    Declare Auto Function CreateEvent Lib "kernel32.dll" _
-        (ByVal SecurityAttributes As IntPtr, _
-         ByVal bManualReset As Boolean, _
-         ByVal bInitialState As Boolean, _
-         ByVal lpName As String) As IntPtr
-
-    Declare Auto Function CreateFile Lib "kernel32.dll" _
-        (ByVal lpFileName As String, _
-         ByVal dwDesiredAccess As Integer, _
-         ByVal dwShareMode As Integer, _
-         ByVal lpSecurityAttributes As IntPtr, _
-         ByVal dwCreationDisposition As Integer, _
-         ByVal dwFlagsAndAttributes As Integer, _
-         ByVal hTemplateFile As Integer) As SafeFileHandle
-
-    ''' <summary>
-    ''' lpOverlapped points to an OVERLAPPED in unmanaged memory, as the one ReadFile was given.
-    ''' </summary>
-    Declare Function GetOverlappedResult Lib "kernel32.dll" _
-        (ByVal hFile As SafeFileHandle, _
-         ByVal lpOverlapped As IntPtr, _
-         ByRef lpNumberOfBytesTransferred As Integer, _
-         ByVal bWait As Boolean) As Boolean
-
-    Declare Function ReadFile Lib "kernel32.dll" _
-        (ByVal hFile As SafeFileHandle, _
-         ByVal lpBuffer As IntPtr, _
-         ByVal nNumberOfBytesToRead As Integer, _
-         ByRef lpNumberOfBytesRead As Integer, _
-         ByVal lpOverlapped As IntPtr) As Boolean
-
-    Declare Function WaitForSingleObject Lib "kernel32.dll" _
-        (ByVal hHandle As IntPtr, _
-         ByVal dwMilliseconds As Integer) As Integer
-
-    Declare Function WriteFile Lib "kernel32.dll" _
-        (ByVal hFile As SafeFileHandle, _
-         ByVal lpBuffer() As Byte, _
-         ByVal nNumberOfBytesToWrite As Integer, _
-         ByRef lpNumberOfBytesWritten As Integer, _
-         ByVal lpOverlapped As IntPtr) As Boolean
 
 End Class

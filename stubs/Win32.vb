@@ -5,8 +5,9 @@ Imports System.Runtime.InteropServices
 ' What it does:
 ' - CreateFile opens "COMn" and the one USB bulk device the SetupDi functions list (the device
 '   itself, "\PIPE00" for reading, "\PIPE01" for writing) on the simulated bus, while the bus
-'   file named by TV_SENSORBUS exists. Anything else fails as a missing port does. A COM port
-'   opens once at a time (share mode 0).
+'   file named by TV_SENSORBUS exists. So does the one HID device (HID_DEVICE_PATH), whose
+'   reports stubs/FileIOApi.vb and stubs/Hid.vb handle. Anything else fails as a missing port
+'   does. A COM port opens once at a time (share mode 0).
 ' - All handles open at the same time share one bus; the first open loads it from the file.
 ' - Sleep and the performance counter are real.
 
@@ -21,7 +22,7 @@ Partial Friend NotInheritable Class Win32
     Private Const ERROR_FILE_NOT_FOUND As Integer = 2
     Private Const ERROR_ACCESS_DENIED As Integer = 5
     Private Const ERROR_INVALID_HANDLE As Integer = 6
-    Private Const ERROR_INVALID_PARAMETER As Integer = 87
+    Friend Const ERROR_INVALID_PARAMETER As Integer = 87
     Private Const ERROR_INSUFFICIENT_BUFFER As Integer = 122
     Private Const ERROR_INVALID_USER_BUFFER As Integer = 1784
 
@@ -34,43 +35,56 @@ Partial Friend NotInheritable Class Win32
     ''' </summary>
     Friend Const USB_DEVICE_PATH As String = "\\?\usb#vid_1538&pid_0001#sensorbus#{37538c66-9584-42d3-9632-ebad0a230d13}"
     Private Shared ReadOnly BulkGuid As New Guid("{37538C66-9584-42d3-9632-EBAD0A230D13}")
+    ''' <summary>
+    ''' The device interface listed for the HID class GUID, the bus interface's HID receiver.
+    ''' </summary>
+    Friend Const HID_DEVICE_PATH As String = "\\?\hid#vid_1538&pid_0016#sensorbus#{4d1e55b2-f16f-11cf-88cb-001111000030}"
+    Friend Shared ReadOnly HidGuid As New Guid("{4D1E55B2-F16F-11CF-88CB-001111000030}")
 
-    Private Enum eHandleKind
+    Friend Enum eHandleKind
         Port
         UsbDevice
         UsbRead
         UsbWrite
+        Hid
         Events
         DevInfo
+        Notification
     End Enum
 
-    Private Class tHandle
+    Friend Class tHandle
         Friend Kind As eHandleKind
         Friend Name As String
+        Friend Access As Integer
         Friend IsOverlapped As Boolean
         Friend Dcb As tDCB
         Friend Timeouts As tCOMMTIMEOUTS
         ' An overlapped read left pending: the buffer it fills and the bytes asked for.
         Friend PendingBuffer() As Byte
         Friend PendingCount As Integer
+        ' An overlapped HID read left pending: its unmanaged buffer and the event of its OVERLAPPED.
+        Friend PendingPointer As IntPtr
+        Friend PendingEvent As IntPtr
+        ' The SafeFileHandle that FileIO handed out for this handle; once it is closed, so is this.
+        Friend Wrapper As SafeHandle
         ' SetupDi: the class GUID asked for.
         Friend ClassGuid As Guid
     End Class
 
-    Private Shared ReadOnly BusLock As New Object
-    Private Shared HandleTable As New Dictionary(Of Integer, tHandle)
+    Friend Shared ReadOnly BusLock As New Object
+    Friend Shared HandleTable As New Dictionary(Of Integer, tHandle)
     Private Shared NextHandle As Integer = &H100
-    Private Shared Bus As SensorBus
+    Friend Shared Bus As SensorBus
     Private Shared BusUsers As Integer = 0
     Private Shared LastError As Integer = 0
 
-    Private Shared Function NewHandle(ByVal h As tHandle) As Integer
+    Friend Shared Function NewHandle(ByVal h As tHandle) As Integer
         NextHandle += 4
         HandleTable(NextHandle) = h
         Return NextHandle
     End Function
 
-    Private Shared Function Fail(ByVal ErrorCode As Integer) As Integer
+    Friend Shared Function Fail(ByVal ErrorCode As Integer) As Integer
         LastError = ErrorCode
         Return 0
     End Function
@@ -78,13 +92,35 @@ Partial Friend NotInheritable Class Win32
     ''' <summary>
     ''' The handle's entry, or Nothing (last error ERROR_INVALID_HANDLE).
     ''' </summary>
-    Private Shared Function GetHandle(ByVal hFile As IntPtr) As tHandle
+    Friend Shared Function GetHandle(ByVal hFile As IntPtr) As tHandle
         Dim h As tHandle = Nothing
         If Not HandleTable.TryGetValue(hFile.ToInt32, h) Then
             LastError = ERROR_INVALID_HANDLE
             Return Nothing
         End If
         Return h
+    End Function
+
+    ''' <summary>
+    ''' The entry of the HID device handle hFile opened with at least the access Access, or
+    ''' Nothing (last error set).
+    ''' </summary>
+    Friend Shared Function GetHidHandle(ByVal hFile As SafeHandle, ByVal Access As Integer) As tHandle
+        Dim h As tHandle = GetHandle(hFile.DangerousGetHandle)
+        If h IsNot Nothing AndAlso (h.Kind <> eHandleKind.Hid Or (h.Access And Access) <> Access) Then
+            LastError = ERROR_ACCESS_DENIED
+            Return Nothing
+        End If
+        Return h
+    End Function
+
+    ''' <summary>
+    ''' The path of the one device interface listed for ClassGuid, or Nothing.
+    ''' </summary>
+    Friend Shared Function InterfacePath(ByVal ClassGuid As Guid) As String
+        If ClassGuid = BulkGuid Then Return USB_DEVICE_PATH
+        If ClassGuid = HidGuid Then Return HID_DEVICE_PATH
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -108,6 +144,10 @@ Partial Friend NotInheritable Class Win32
                                       ByVal dwFlagsAndAttributes As UInt32, _
                                       ByVal hTemplateFile As IntPtr) As IntPtr
         SyncLock BusLock
+            ' A handle that FileIO wrapped is closed through its SafeFileHandle alone; it goes here.
+            For Each k As Integer In New List(Of Integer)(HandleTable.Keys)
+                If HandleTable(k).Wrapper IsNot Nothing AndAlso HandleTable(k).Wrapper.IsClosed Then CloseHandle(New IntPtr(k))
+            Next
             Dim name As String = ("" & lpFileName).TrimEnd(vbNullChar(0))
             Dim h As New tHandle
             h.Name = name.ToUpperInvariant
@@ -127,6 +167,9 @@ Partial Friend NotInheritable Class Win32
                 h.Kind = eHandleKind.UsbRead
             ElseIf h.Name = USB_DEVICE_PATH.ToUpperInvariant & "\PIPE01" Then
                 h.Kind = eHandleKind.UsbWrite
+            ElseIf h.Name = HID_DEVICE_PATH.ToUpperInvariant Then
+                h.Kind = eHandleKind.Hid
+                h.Access = dwDesiredAccess
             Else
                 LastError = ERROR_FILE_NOT_FOUND
                 Return New IntPtr(-1)
@@ -153,7 +196,7 @@ Partial Friend NotInheritable Class Win32
             Dim h As tHandle = GetHandle(hObject)
             If h Is Nothing Then Return 0
             HandleTable.Remove(hObject.ToInt32)
-            If h.Kind <> eHandleKind.Events And h.Kind <> eHandleKind.DevInfo Then
+            If h.Kind <> eHandleKind.Events And h.Kind <> eHandleKind.DevInfo And h.Kind <> eHandleKind.Notification Then
                 BusUsers -= 1
                 If BusUsers = 0 Then Bus = Nothing
             End If
@@ -167,6 +210,7 @@ Partial Friend NotInheritable Class Win32
             If h Is Nothing Then Return 0
             h.PendingBuffer = Nothing
             h.PendingCount = 0
+            h.PendingPointer = IntPtr.Zero
             Return 1
         End SyncLock
     End Function
@@ -361,7 +405,7 @@ Partial Friend NotInheritable Class Win32
     End Function
 
     ''' <summary>
-    ''' Member 0 of the bulk GUID is the one device; everything else is ERROR_NO_MORE_ITEMS.
+    ''' Member 0 of the bulk or the HID GUID is its one device; everything else is ERROR_NO_MORE_ITEMS.
     ''' DeviceInterfaceData gets the 28-byte record: size, class GUID, flags (active), reserved.
     ''' </summary>
     Friend Shared Function SetupDiEnumDeviceInterfaces(ByVal DeviceInfoSet As Integer, _
@@ -376,8 +420,8 @@ Partial Friend NotInheritable Class Win32
                     OrElse BitConverter.ToInt32(DeviceInterfaceData, 0) <> 28 Then
                 Return Fail(ERROR_INVALID_USER_BUFFER)
             End If
-            If MemberIndex <> 0 Or h.ClassGuid <> BulkGuid Then Return Fail(ERROR_NO_MORE_ITEMS)
-            Array.Copy(BulkGuid.ToByteArray, 0, DeviceInterfaceData, 4, 16)
+            If MemberIndex <> 0 Or InterfacePath(h.ClassGuid) Is Nothing Then Return Fail(ERROR_NO_MORE_ITEMS)
+            Array.Copy(h.ClassGuid.ToByteArray, 0, DeviceInterfaceData, 4, 16)
             Array.Copy(BitConverter.GetBytes(1), 0, DeviceInterfaceData, 20, 4)
             Array.Copy(BitConverter.GetBytes(0), 0, DeviceInterfaceData, 24, 4)
             LastError = 0
@@ -396,8 +440,9 @@ Partial Friend NotInheritable Class Win32
                                                            ByRef RequiredSize As Integer, _
                                                            ByVal DeviceInfoData As IntPtr) As Integer
         SyncLock BusLock
-            If GetHandle(New IntPtr(DeviceInfoSet)) Is Nothing Then Return 0
-            Dim path() As Byte = System.Text.Encoding.Unicode.GetBytes(USB_DEVICE_PATH & vbNullChar)
+            Dim h As tHandle = GetHandle(New IntPtr(DeviceInfoSet))
+            If h Is Nothing Then Return 0
+            Dim path() As Byte = System.Text.Encoding.Unicode.GetBytes(InterfacePath(h.ClassGuid) & vbNullChar)
             RequiredSize = 4 + path.Length
             If DeviceInterfaceDetailData Is Nothing OrElse DeviceInterfaceDetailDataSize < RequiredSize _
                     OrElse DeviceInterfaceDetailData.Length < RequiredSize Then

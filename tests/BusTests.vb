@@ -48,12 +48,16 @@ Public Class BusTests
     End Sub
 
     <Fact>
-    Public Sub ScanThroughUsbRadioAndEmptyBus()
+    Public Sub ScanThroughUsbHidRadioAndEmptyBus()
         Behind.OnUi(Sub()
                         Dim Main As fTVmain = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=USB" & vbLf & "BUSSCANMAX=4" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal(4, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Equal(clIXRARIX1400Core.eSensorTypes.IXRARIX1404, clIXRARIX1400Core.ScannedSensors(3).Type)
+                        Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=HID" & vbLf)
+                        Main.TvScanSensors()
+                        Assert.Equal("1,2,3,4,5,7", String.Join(",", Array.ConvertAll(clIXRARIX1400Core.ScannedSensors, Function(x) x.Address.ToString)))
+                        Assert.Equal("A101", clIXRARIX1400Core.ScannedSensors(0).Serial)
                         Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=WLU4" & vbLf & "BUSSCANMAX=2" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal(2, clIXRARIX1400Core.NumSensors.Total)

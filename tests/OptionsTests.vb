@@ -84,6 +84,8 @@ Public Class OptionsTests
                         Dim Main As fTVmain = Behind.StartMainForm(Bus("1", "2"), "[BUSIF]" & vbLf & "PORT=COM1" & vbLf & "BUSSCANMAX=4" & vbLf)
                         Dim Message As Form = Nothing
                         Dim StillOpen As Boolean
+                        ' Without its bus file the HID device is missing.
+                        File.Delete(Environment.GetEnvironmentVariable("TV_SENSORBUS"))
                         ThroughOptions(Main, Sub(d)
                                                  d.ComboBoxPort.Text = "HID"
                                                  d.TextBoxBusScanMax.Text = "2"
