@@ -8,6 +8,9 @@ Partial Friend NotInheritable Class FileIO
     Declare Function CancelIo Lib "kernel32.dll" _
         (ByVal hFile As SafeFileHandle) As Boolean
 
+    Declare Function CloseHandle Lib "kernel32.dll" _
+        (ByVal hObject As IntPtr) As Boolean
+
     Declare Auto Function CreateEvent Lib "kernel32.dll" _
         (ByVal SecurityAttributes As IntPtr, _
          ByVal bManualReset As Boolean, _

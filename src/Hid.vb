@@ -192,7 +192,7 @@ Friend NotInheritable Class Hid
         ''' </summary>
         Friend UsagePage As Short
         Friend ReportID As Byte
-        Friend IsAlias As Integer            ' boolean 
+        Friend IsAlias As Byte               ' boolean 
         ''' <summary>
         ''' One Short stands in for all the native bitfield bits, so individual flags have to be
         ''' masked out of it by hand.
@@ -201,11 +201,11 @@ Friend NotInheritable Class Hid
         Friend LinkCollection As Short       ' unsigned
         Friend LinkUsage As Short            ' unsigned
         Friend LinkUsagePage As Short        ' unsigned
-        Friend IsRange As Integer            ' boolean 
-        Friend IsStringRange As Integer      ' boolean 
-        Friend IsDesignatorRange As Integer  ' boolean 
-        Friend IsAbsolute As Integer         ' boolean 
-        Friend HasNull As Integer            ' boolean 
+        Friend IsRange As Byte               ' boolean 
+        Friend IsStringRange As Byte         ' boolean 
+        Friend IsDesignatorRange As Byte     ' boolean 
+        Friend IsAbsolute As Byte            ' boolean 
+        Friend HasNull As Byte               ' boolean 
         Friend Reserved As Byte              ' unsigned char'
         Friend BitSize As Short              ' unsigned
         Friend ReportCount As Short          ' unsigned
@@ -214,6 +214,8 @@ Friend NotInheritable Class Hid
         Friend Reserved4 As Short            ' unsigned
         Friend Reserved5 As Short            ' unsigned
         Friend Reserved6 As Short            ' unsigned
+        Friend UnitsExp As Integer           ' ULONG 
+        Friend Units As Integer              ' ULONG 
         ''' <summary>
         ''' The native LONG is 32-bit on Windows, hence Integer rather than the 64-bit VB Long.
         ''' </summary>

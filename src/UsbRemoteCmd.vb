@@ -229,8 +229,7 @@ Public Class UsbRemoteCmd
             System.Diagnostics.Debug.WriteLine("RegisterForDeviceNotifications = " & Result.ToString)
 
 
-            ' If registration fails, no read or write handle is opened and errs stays unset, so
-            ' the first Send then reports WHDNV.
+            ' If registration fails, no read or write handle is opened and errs reports it.
             If (Result) Then
 
                 ' Get a handle to the device for the overlapped ReadFile() to the device.
@@ -274,6 +273,8 @@ Public Class UsbRemoteCmd
                     Exit Sub
                 End If
 
+            Else
+                errs = "DNREG Registering for device notifications failed"
             End If
 
             System.Diagnostics.Debug.WriteLine("Handles ok")
@@ -530,20 +531,24 @@ Public Class UsbRemoteCmd
                 Case 0
                     ' The event is signaled, so complete the overlapped 
                     ' read and acquire the BytesRead:
-                    Result = True
-                    FileIO.GetOverlappedResult(ReadHandle, _
+                    Result = FileIO.GetOverlappedResult(ReadHandle, _
                         UnmanagedOverlapped, _
                         BytesRead, _
                         False)
+                    If Not (Result) Then CmdStatus = RemoteCmdStatus.Failed
 
                 Case FileIO.WAIT_TIMEOUT
                     ' The delay elapsed without any data being input.
+                    ' The cancelled read is waited for, as the driver writes into the buffers
+                    ' until it ends.
                     FileIO.CancelIo(ReadHandle)
+                    FileIO.GetOverlappedResult(ReadHandle, UnmanagedOverlapped, BytesRead, True)
                     Result = False
                     CmdStatus = RemoteCmdStatus.Timeout
 
                 Case Else
                     FileIO.CancelIo(ReadHandle)
+                    FileIO.GetOverlappedResult(ReadHandle, UnmanagedOverlapped, BytesRead, True)
                     System.Diagnostics.Debug.WriteLine("Readfile undefined error")
                     Result = False
                     CmdStatus = RemoteCmdStatus.Failed
@@ -557,7 +562,8 @@ Public Class UsbRemoteCmd
             CmdStatus = RemoteCmdStatus.Completed
         End If
 
-        ' Free allocated memory.
+        ' Free allocated memory and close the event.
+        FileIO.CloseHandle(eventObject)
         If Not (UnmanagedOverlapped = IntPtr.Zero) Then
             Marshal.FreeHGlobal(UnmanagedOverlapped)
         End If

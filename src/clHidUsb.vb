@@ -14,6 +14,7 @@ Implements I1400ComPort
     ''' </summary>
     Public Function Open(ByVal Vid As String, ByVal Pid As String, ByRef errs As String) As Boolean Implements I1400ComPort.Open
         HidLink = New UsbRemoteCmd()
+        errs = ""
         HidLink.Open(Vid, Pid, errs)
         If errs = "" Then
             IsOpen = True
@@ -29,6 +30,7 @@ Implements I1400ComPort
 
         ' The link is dropped and IsOpen cleared even when closing reports an error. The failure
         ' then shows only in errs and the return value.
+        errs = ""
         HidLink.Close(errs)
         HidLink = Nothing
         IsOpen = False

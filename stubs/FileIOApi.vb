@@ -24,6 +24,10 @@ Partial Friend NotInheritable Class FileIO
         Return Win32.CancelIo(hFile.DangerousGetHandle) <> 0
     End Function
 
+    Friend Shared Function CloseHandle(ByVal hObject As IntPtr) As Boolean
+        Return Win32.CloseHandle(hObject) <> 0
+    End Function
+
     Friend Shared Function CreateEvent(ByVal SecurityAttributes As IntPtr, _
                                        ByVal bManualReset As Boolean, _
                                        ByVal bInitialState As Boolean, _
