@@ -149,9 +149,9 @@ Friend Class clPlugAndPlay
         ' Clean up the unmanaged code and close the handle to the device information set.
         ' ------------------------------------------------------------
         If NumberFound > 0 Then res = True Else err = "[PNP01] no USB devices present"
-        Win32.SetupDiDestroyDeviceInfoList(HardwareDeviceInfo)
 
 cleanup:
+        If HardwareDeviceInfo <> -1 Then Win32.SetupDiDestroyDeviceInfoList(HardwareDeviceInfo)
         FindPnpDevices = res 'done
     End Function
 

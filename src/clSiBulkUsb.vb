@@ -32,7 +32,10 @@ Public Class clSiBulkUsb
     ''' </summary>
     Private Buffer(BUFLEN) As Byte
     Private BytesSucceed As Integer
-    Private OVERLAPPED As Win32.tOVERLAPPED
+    ''' <summary>
+    ''' One element in an array, so the pinned handle holds the OVERLAPPED the reads use in place.
+    ''' </summary>
+    Private OVERLAPPED(0) As Win32.tOVERLAPPED
     Private GCoverlapped As System.Runtime.InteropServices.GCHandle
     Private GCBuffer As System.Runtime.InteropServices.GCHandle
     Private GCBytesSucceed As System.Runtime.InteropServices.GCHandle
@@ -118,11 +121,25 @@ Public Class clSiBulkUsb
                       CType(Win32.OPEN_EXISTING, UInt32), _
                       CType(Win32.FILE_FLAG_OVERLAPPED, UInt32), 0)
 
+        If hUSBRead.ToInt32 = -1 Then
+            errs = "[OPN05] read handle is invalid"
+            GoTo cleanup
+        End If
+
         ReadStatus = eReadStatus.initial
         BytesSucceed = 0
         IsOpen = True
         bOk = True
 cleanup:
+        ' A failed open frees what it took, but never the handles of a port already open.
+        If Not bOk And Not IsOpen And GCoverlapped.IsAllocated Then
+            GCoverlapped.Free()
+            GCBuffer.Free()
+            GCBytesSucceed.Free()
+            Win32.CloseHandle(hUSBWrite)
+            Win32.CloseHandle(hUSBDevice)
+            hUSBWrite = IntPtr.Zero : hUSBDevice = IntPtr.Zero
+        End If
         Open = bOk
     End Function
     Public Function Close(ByRef errs As String) As Boolean Implements I1400ComPort.Close
@@ -141,6 +158,8 @@ cleanup:
         hUSBRead = IntPtr.Zero
         hUSBWrite = IntPtr.Zero
         hUSBDevice = IntPtr.Zero
+        Win32.CloseHandle(OVERLAPPED(0).hEvent)
+        OVERLAPPED(0).hEvent = IntPtr.Zero
         ReadStatus = eReadStatus.closed
         ' These free the handles allocated in Open.
         GCoverlapped.Free()
@@ -227,7 +246,7 @@ cleanup:
 
         Do
             Select Case ReadStatus
-                Case eReadStatus.initial : NextState = BeginRead(Win32ErrCode)
+                Case eReadStatus.initial, eReadStatus.failed, eReadStatus.unknown : NextState = BeginRead(Win32ErrCode)
                     ' Gives a newly started read a moment before the first CheckRead.
                     Win32.Sleep(10)
                 Case eReadStatus.completed : str = str & New String(AscEncoder.GetChars(Buffer, 0, BytesSucceed))
@@ -251,18 +270,19 @@ cleanup:
 
     Private Function BeginRead(ByRef Win32ErrCode As Integer) As eReadStatus
         Dim LastError As Integer
-        OVERLAPPED.pInternal = 0
-        OVERLAPPED.pInternalHigh = 0
-        OVERLAPPED.Offset = 0
-        OVERLAPPED.OffsetHigh = 0
+        OVERLAPPED(0).pInternal = 0
+        OVERLAPPED(0).pInternalHigh = 0
+        OVERLAPPED(0).Offset = 0
+        OVERLAPPED(0).OffsetHigh = 0
         ' The event is manual-reset and starts unsignaled. Because it is named, each call
-        ' opens the same event object.
-        OVERLAPPED.hEvent = Win32.CreateEvent _
+        ' opens the same event object; the handle of the read before is closed first.
+        If OVERLAPPED(0).hEvent <> IntPtr.Zero Then Win32.CloseHandle(OVERLAPPED(0).hEvent)
+        OVERLAPPED(0).hEvent = Win32.CreateEvent _
             (CType(0, UInt32), CType(1, UInt32), CType(0, UInt32), "EVREAD")
         '
         ' reduce the number of bytes to include the trailing zero
         '
-        If (Win32.ReadFile(hUSBRead, Buffer, 62, BytesSucceed, OVERLAPPED)) Then
+        If (Win32.ReadFile(hUSBRead, Buffer, 62, BytesSucceed, OVERLAPPED(0))) Then
             Win32ErrCode = Win32.GetLastError()
             Return eReadStatus.completed
         Else
@@ -289,7 +309,7 @@ cleanup:
         Dim LastError As Integer
         ' bWait = 0 makes GetOverlappedResult return at once. ERROR_IO_INCOMPLETE means the
         ' read is still running.
-        If (Win32.GetOverlappedResult(hUSBRead, OVERLAPPED, BytesSucceed, 0)) Then
+        If (Win32.GetOverlappedResult(hUSBRead, OVERLAPPED(0), BytesSucceed, 0)) Then
             Win32ErrCode = Win32.GetLastError()
             Return eReadStatus.completed
         Else

@@ -55,7 +55,9 @@ Public Class BusTests
                         Assert.Equal(4, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Equal(clIXRARIX1400Core.eSensorTypes.IXRARIX1404, clIXRARIX1400Core.ScannedSensors(3).Type)
                         Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=HID" & vbLf)
+                        Dim Taken As Integer = Win32.HandleTable.Count
                         Main.TvScanSensors()
+                        Assert.Equal(Taken, Win32.HandleTable.Count)
                         Assert.Equal("1,2,3,4,5,7", String.Join(",", Array.ConvertAll(clIXRARIX1400Core.ScannedSensors, Function(x) x.Address.ToString)))
                         Assert.Equal("A101", clIXRARIX1400Core.ScannedSensors(0).Serial)
                         Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=WLU4" & vbLf & "BUSSCANMAX=2" & vbLf)
@@ -66,6 +68,20 @@ Public Class BusTests
                         Assert.Equal(0, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Null(clIXRARIX1400Core.ScannedSensors)
                         Assert.Equal("No 1401/2/3/4/5-sensors found.", Main.StatusBar1.Panels(0).Text)
+                        ' An error left in errs by an earlier call, and one failed USB read, fail no later call.
+                        Dim errs As String = "[OPN01] earlier", r As String = ""
+                        Dim Hid As New clHidUsb
+                        Assert.True(Hid.Open("1538", "0016", errs))
+                        Hid.Close(errs)
+                        Dim Usb As New clSiBulkUsb
+                        Assert.True(Usb.Open("1538", "0001", errs))
+                        Assert.Equal(0, Usb.Receive(r))
+                        Win32.CancelIo(GetType(clSiBulkUsb).GetField("hUSBRead", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Usb))
+                        Assert.NotEqual(0, Usb.Receive(r))
+                        Usb.Send("#Ai", errs)
+                        Assert.Equal(0, Usb.Receive(r))
+                        Assert.StartsWith("#Ai", r)
+                        Usb.Close(errs)
                     End Sub)
     End Sub
 
