@@ -93,7 +93,7 @@ Public Class clFtpClient
         Public nFileSizeLow As Integer = 0
         Public dwReserved0 As Integer = 0
         Public dwReserved1 As Integer = 0
-        <MarshalAs(UnmanagedType.ByValTStr, sizeconst:=256)> Public fileName As String = Nothing
+        <MarshalAs(UnmanagedType.ByValTStr, sizeconst:=MAX_PATH)> Public fileName As String = Nothing
         <MarshalAs(UnmanagedType.ByValTStr, sizeconst:=14)> Public alternateFileName As String = Nothing
     End Class
 
@@ -193,6 +193,7 @@ Public Class clFtpClient
                                   password & Chr(0), INTERNET_SERVICE_FTP, _
                                   INTERNET_FLAG_PASSIVE, dwmycontext)
         If hftp = 0 Then
+            Me.InternetCloseHandle(hinet)
             Throw New FtpException("[FTP02] connect failed")
         End If
 

@@ -93,11 +93,14 @@ Friend Class clRS232
         Dim ByteCount As Integer
         ' Reading exactly cbInQue bytes returns without waiting. The bytes read are discarded.
         BytesInBuffer = Comstat.cbInQue
+        If BytesInBuffer > SioInBuffer.Length Then ReDim SioInBuffer(BytesInBuffer - 1)
         Win32.ReadFile(hSio, SioInBuffer, BytesInBuffer, ByteCount, Nothing)
         Win32.GetLastError()
         res = True
 
 cleanup:
+        ' A port that opened but could not be set up is closed again, so it stays free.
+        If Not res And hSio.ToInt32 <> -1 Then Win32.CloseHandle(hSio)
         Open = res
     End Function
     '
@@ -190,6 +193,7 @@ cleanup:
 
         SioBytesInBuffer = SioComstat.cbInQue
         If SioBytesInBuffer > 0 Then
+            If SioBytesInBuffer > SioInBuffer.Length Then ReDim SioInBuffer(SioBytesInBuffer - 1)
             If Win32.ReadFile(hSio, SioInBuffer, SioBytesInBuffer, ByteCount, Nothing) = 0 Then
                 LastError = Win32.GetLastError()
                 '.....120 is unsupported instruction, go recover this byte w/o interrupt
