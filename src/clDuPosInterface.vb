@@ -84,23 +84,23 @@ Public Class clDuPosInterface
         Try
             ' A missing file, no matching line, a line without "/" or a non-numeric port all end
             ' in the Catch, so the default port is returned.
-            Dim fichier As New StreamReader("c:\Windows\system32\drivers\etc\services.")
-            Do
-                servstr = fichier.ReadLine()
-                ' A matching line looks like "tiltview   1499/tcp": the spaces after the name are
-                ' trimmed and the text up to "/" is the port.
-                If servstr.Length > 13 Then
-                    If servstr.Substring(0, 8) = "tiltview" Then
-                        servstr = servstr.Substring(8)
-                        servstr = servstr.TrimStart(" "c)
-                        p = servstr.IndexOf("/")
-                        servstr = servstr.Substring(0, p)
-                        Port = Integer.Parse(servstr)
-                        Exit Try
+            Using fichier As New StreamReader("c:\Windows\system32\drivers\etc\services.")
+                Do
+                    servstr = fichier.ReadLine()
+                    ' A matching line looks like "tiltview   1499/tcp": the spaces after the name are
+                    ' trimmed and the text up to "/" is the port.
+                    If servstr.Length > 13 Then
+                        If servstr.Substring(0, 8) = "tiltview" Then
+                            servstr = servstr.Substring(8)
+                            servstr = servstr.TrimStart(" "c)
+                            p = servstr.IndexOf("/")
+                            servstr = servstr.Substring(0, p)
+                            Port = Integer.Parse(servstr)
+                            Exit Try
+                        End If
                     End If
-                End If
-            Loop While servstr IsNot Nothing
-            fichier.Close()
+                Loop While servstr IsNot Nothing
+            End Using
         Catch ie As Exception
             Debug.WriteLine("Fehler: " + ie.Message)
         End Try
@@ -157,6 +157,13 @@ Public Class clDuPosInterface
         Dim i As Integer
         Dim idxEndOfPacket As Integer
 
+        ' Readable with nothing to read means the client has closed its end: it is dropped with
+        ' any partly received frame, so the Else below can accept the next client.
+        If IsClientConnected AndAlso DuPosClient.Client.Poll(0, SelectMode.SelectRead) AndAlso DuPosClient.Available = 0 Then
+            DuPosClient.Close()
+            IsClientConnected = False
+            RecIdx = 0
+        End If
         ' Reads only bytes that have already arrived and stops when the buffer is full, so this
         ' never waits on the network.
         If IsClientConnected Then
@@ -362,7 +369,11 @@ Public Class clDuPosInterface
         ' The length includes the header; the OpenSource reply is 6 bytes: FF 06 00 01 00 00.
         Response(1) = ResponseLen Mod 256
         Response(2) = ResponseLen \ 256
-        DuPosStream.Write(Response, 0, ResponseLen)
+        ' A client that has dropped the connection gets no reply; the next AcceptCmd drops it.
+        Try
+            DuPosStream.Write(Response, 0, ResponseLen)
+        Catch ex As IOException
+        End Try
     End Function
     '======================================================================================
 End Class

@@ -81,16 +81,16 @@ Public Class clIXRARIX1400Bif
                 Throw New CommPortException(errs)
             End If
             ' This query has a 500 ms limit and no retry, so a missing answer makes Open throw
-            ' TimeoutException.
-            QueryString("#Ai", start, 500, False)
+            ' TimeoutException. The port is marked open first, so Close still releases it then.
             CurrentComPort = tComPorts.USB
+            QueryString("#Ai", start, 500, False)
         ElseIf (ComPortName = "HID") Then
             ComPort = New clHidUsb()
             If Not ComPort.Open("1538", "0016", errs) Then ' VID/PID USBach HIDeasy
                 Throw New CommPortException(errs)
             End If
-            QueryString("#Ai", start, 500, False)
             CurrentComPort = tComPorts.HID
+            QueryString("#Ai", start, 500, False)
 
         ElseIf (ComPortName = "WLU4") Then
             ComPort = New clRS232()
@@ -115,7 +115,7 @@ Public Class clIXRARIX1400Bif
                 End If
             Loop While (DateAndTime.Now <= StartTime) And Not IsFinished
 
-            ' Unlike USB and HID, the port is marked open before the first query.
+            ' As for USB and HID, the port is marked open before the first query.
             CurrentComPort = tComPorts.WLU4
             QueryString("#1i", start, 500, False)
         Else
@@ -226,6 +226,7 @@ Public Class clIXRARIX1400Bif
 
             ' dummy read
             If ComPort.Receive(r) <> 0 Then
+                IsPending = False
                 Throw New CommPortException("[DRD01] Dummy read failed.")
             End If
 
@@ -233,6 +234,7 @@ Public Class clIXRARIX1400Bif
                 Log("S: " + CurrentQuery)
             End If
             If Not ComPort.Send(CurrentQuery, errs) Then
+                IsPending = False
                 Throw New CommPortException("[SND01] Send failed: " + errs)
             End If
             Dim tstart As DateTime = Now
@@ -252,6 +254,7 @@ Public Class clIXRARIX1400Bif
                         ' IsFinished.
                         elapsed = Now.Subtract(tstart)
                     Case eBifStatus.failed
+                        IsPending = False
                         Throw New CommPortException("[RCV01] Receive error: " + LastWin32ErrorCode.ToString)
                 End Select
             Loop While (elapsed.TotalMilliseconds <= TimeoutMs) And Not IsFinished
@@ -313,6 +316,7 @@ Public Class clIXRARIX1400Bif
 
         ' dummy read
         If ComPort.Receive(r) <> 0 Then
+            IsPending = False
             Throw New CommPortException("[DRD01] Dummy read failed.")
         End If
 
@@ -321,6 +325,7 @@ Public Class clIXRARIX1400Bif
         End If
 
         If Not ComPort.Send(CurrentQuery, errs) Then
+            IsPending = False
             Throw New CommPortException("[SND01] Send failed: " + errs)
         End If
 
@@ -389,14 +394,21 @@ Public Class clIXRARIX1400Bif
                 AutoRetryTimeout = AutoRetryTimeout + AutoRetryTimeout
                 ReceivedBusChars = ""
 
-                ' dummy read
-                If ComPort.Receive(Dummy) <> 0 Then
-                    Throw New CommPortException("[DRD02] Dummy read failed.")
-                End If
-                Debug.WriteLine("Retry Query")
-                If Not ComPort.Send(CurrentQuery, errs) Then
-                    Throw New CommPortException("[SND02] Send failed: " + errs)
-                End If
+                Try
+                    ' dummy read
+                    If ComPort.Receive(Dummy) <> 0 Then
+                        Throw New CommPortException("[DRD02] Dummy read failed.")
+                    End If
+                    Debug.WriteLine("Retry Query")
+                    If Not ComPort.Send(CurrentQuery, errs) Then
+                        Throw New CommPortException("[SND02] Send failed: " + errs)
+                    End If
+                Catch ex As CommPortException
+                    ' A resend that fails ends the query: the callback gets it as failed.
+                    UserCallback(eBifStatus.failed, ReceivedBusChars, TimeSinceQuerySended, flagDoAbort)
+                    AbortQuery()
+                    Exit Sub
+                End Try
             End If
             PollTimer.Enabled = True
         Else ' Ende USER CALLBACK ERROR , SUCCESS , ABORT

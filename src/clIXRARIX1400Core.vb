@@ -53,7 +53,7 @@ Public Class clIXRARIX1400Core
 
         Try
             ' Presence query: two spaces, '#', the address character, then 'i'.
-            BusIf.Query("  #" & AdrChar & "i", Answer, 300, False)
+            BusIf.Query("  #" & AdrChar & "i", Answer, Timeout, False)
             Debug.WriteLine("BusScanSuccess, " & Answer)
 
         Catch ex As Exception
@@ -278,7 +278,7 @@ Public Class clIXRARIX1400Core
 
     Public Sub BeginBeltMeasurementCycles()
 
-        TvStatus = eTvStatus.TiltMeasure
+        TvStatus = eTvStatus.BeltTensionMeas
 
         For Each ts As tScanSensor In ScannedSensors
 

@@ -50,10 +50,26 @@ Public Class BusTests
     <Fact>
     Public Sub ScanThroughUsbHidRadioAndEmptyBus()
         Behind.OnUi(Sub()
+                        ' A USB interface that does not answer fails to open, and opens once it answers.
+                        Assert.StartsWith("[TMO01]", Record.Exception(Sub() Behind.StartMainForm("", "[BUSIF]" & vbLf & "PORT=USB" & vbLf)).Message)
                         Dim Main As fTVmain = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=USB" & vbLf & "BUSSCANMAX=4" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal(4, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Equal(clIXRARIX1400Core.eSensorTypes.IXRARIX1404, clIXRARIX1400Core.ScannedSensors(3).Type)
+                        ' While the write pipe is gone, sends and a polled query's resend fail; later queries work.
+                        Dim Pipe = Win32.HandleTable.First(Function(h) h.Value.Name.EndsWith("\PIPE01"))
+                        Dim Answer As String = "", Last As clIXRARIX1400Bif.eBifStatus
+                        Win32.HandleTable.Remove(Pipe.Key)
+                        Assert.StartsWith("[SND01]", Record.Exception(Sub() Main.Bif.Query("#1i", Answer, 500)).Message)
+                        Assert.StartsWith("[SND01]", Record.Exception(Sub() Main.Bif.BeginQuery("#1i", Nothing)).Message)
+                        Win32.HandleTable.Add(Pipe.Key, Pipe.Value)
+                        Main.Bif.BeginQuery("#6i", 50, 100, 1, Sub(s As clIXRARIX1400Bif.eBifStatus, r As String, t As Integer, ByRef a As Boolean) Last = s)
+                        Win32.HandleTable.Remove(Pipe.Key)
+                        Behind.Pump(300)
+                        Win32.HandleTable.Add(Pipe.Key, Pipe.Value)
+                        Assert.Equal(clIXRARIX1400Bif.eBifStatus.failed, Last)
+                        Main.Bif.Query("#1i", Answer, 500)
+                        Assert.StartsWith("1401AT", Answer)
                         Main = Behind.StartMainForm(BusWith("64"), "[BUSIF]" & vbLf & "PORT=HID" & vbLf)
                         Main.TvScanSensors()
                         Assert.Equal("1,2,3,4,5,7", String.Join(",", Array.ConvertAll(clIXRARIX1400Core.ScannedSensors, Function(x) x.Address.ToString)))

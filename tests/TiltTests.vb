@@ -103,6 +103,14 @@ Public Class TiltTests
                 Assert.Equal(New Byte() {255, 22, 0, 4, 0, 0}, Values.Take(6))
                 Assert.Equal({-14.0F, -5.0F, 0.5F, 1.8F}, {5, 9, 13, 17}.Select(Function(i) BitConverter.ToSingle(Values, i + 1)))
             End Using
+            ' Once that client has gone, the next one is served (OpenSource).
+            Using Client As New TcpClient("localhost", 1499)
+                Dim s As NetworkStream = Client.GetStream()
+                s.ReadTimeout = 3000
+                s.Write({0, 5, 0, 1, 0}, 0, 5)
+                Behind.OnUi(Sub() Behind.Pump(1000))
+                Assert.Equal(New Byte() {255, 6, 0, 1, 0, 0}, Reply(s))
+            End Using
         Finally
             Behind.OnUi(Sub() Main.TvStopTiltMeasurement())
         End Try
