@@ -36,7 +36,8 @@ Public Class clLoadCellList
         Try
             sl = New System.IO.StreamReader(PathFileName)
         Catch e As Exception
-            Exit Sub
+            ' Nothing to read: the defaults below still apply.
+            sl = System.IO.StreamReader.Null
         End Try
 
         cnt = 0
@@ -49,15 +50,19 @@ Public Class clLoadCellList
                     tmp = tmp(0).Split(CChar("="))
                     If tmp(0).Length > 0 Then
                         If tmp(0).StartsWith("Center/Tol") Then
-                            ' An exception here is caught by the outer handler, so the rest of the
-                            ' file is not read.
-                            ParseCenterTolStr(tmp(1))
+                            ' A malformed line is skipped like a bad load cell line; the defaults
+                            ' below apply unless a later Center/Tol line parses.
+                            Try
+                                ParseCenterTolStr(tmp(1))
+                            Catch e As Exception
+                                Setpoints = Nothing
+                            End Try
                         Else
 
                             Try
                                 ' Accepting ',' as well as '.' makes "1,250" and "1.250" both read
-                                ' as 1.25 whatever the current culture is. The key keeps any space
-                                ' written before '='.
+                                ' as 1.25 whatever the current culture is. The spaces WriteToIni
+                                ' puts around '=' are dropped from the name.
                                 tmp(1) = tmp(1).Replace(",", ".")
                                 tmp2 = Double.Parse(tmp(1), nfi)
 
@@ -66,7 +71,7 @@ Public Class clLoadCellList
                                 ' or missing number are skipped. A repeated name adds a second
                                 ' entry, and IndexOf finds only the first.
                                 ReDim Preserve mItems(cnt - 1)
-                                mItems(cnt - 1).Name = tmp(0)
+                                mItems(cnt - 1).Name = tmp(0).Trim
                                 mItems(cnt - 1).Sensitivity = tmp2
                             Catch e As Exception
                             End Try
@@ -79,8 +84,8 @@ Public Class clLoadCellList
             sl.Close()
         End Try
 
-        ' Defaults apply only when no Center/Tol line was ever read. If the file cannot be opened,
-        ' the sub exits before this point and Setpoints stays as it was.
+        ' Defaults apply only when no Center/Tol line was ever read, also when the file cannot be
+        ' opened.
         If Setpoints Is Nothing Then
             ReDim Setpoints(1)
             Setpoints(0).Center = 50

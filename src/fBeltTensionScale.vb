@@ -109,6 +109,7 @@ Public Class fBeltTensionScale
             ZeroComp = 0
         Else
             CurveN = CenterCombo.SelectedIndex
+            If LoadCells Is Nothing Then Exit Sub
             With LoadCells
                 ' Scale labels for centre 50 and tolerance 5 read 40, 45, 50 and 55.
                 CenterTension = .Setpoints(CurveN).Center
@@ -164,10 +165,12 @@ Public Class fBeltTensionScale
         With CenterCombo.Items
             Dim i As Integer
             Me.LoadCells = LoadCells
-            For i = 0 To LoadCells.Setpoints.Length - 1
-                .Add(LoadCells.Setpoints(i).Center.ToString)
-            Next
-            CenterCombo.SelectedIndex = 0
+            If Not LoadCells Is Nothing Then
+                For i = 0 To LoadCells.Setpoints.Length - 1
+                    .Add(LoadCells.Setpoints(i).Center.ToString)
+                Next
+                CenterCombo.SelectedIndex = 0
+            End If
         End With
         DisplayMode = eDisplayMode.Setup
     End Sub
@@ -232,8 +235,10 @@ Public Class fBeltTensionScale
         ' reading is raw; the zero offset is taken off only once zeroed.
         Tension = CSng(TensionMicroVolts / LoadCellSens)
         With LoadCells
-            ' Needs LoadCells set and a range selected in CenterCombo.
-            Tolerance = .Setpoints(CenterCombo.SelectedIndex).Tolerance
+            ' Needs a range selected in CenterCombo. Without load cells (fixed sensitivity) the
+            ' default range applies, 50 N +/- 5 N, which CenterTension starts with.
+            Tolerance = 5
+            If Not LoadCells Is Nothing Then Tolerance = .Setpoints(CenterCombo.SelectedIndex).Tolerance
             Select Case ZeroStatus
                 Case eZeroStatus.Zeroed
                     Tension = Tension - ZeroComp
@@ -290,7 +295,8 @@ Public Class fBeltTensionScale
         Dim TextSize As SizeF, Tolerance As Single
 
         TextSize = New SizeF
-        Tolerance = LoadCells.Setpoints(CenterCombo.SelectedIndex).Tolerance
+        Tolerance = 5
+        If Not LoadCells Is Nothing Then Tolerance = LoadCells.Setpoints(CenterCombo.SelectedIndex).Tolerance
 
         If IsVisible = False Then Exit Sub
         ' ? bzw. o mit Tension Warn Status aus LoadCells

@@ -96,10 +96,20 @@ Public Class BeltTests
     <Fact>
     Public Sub ScaleLeavesSetupOnlyWithSensitivityAndTensionColourIsInclusive()
         Dim Ini As String = Path.GetTempFileName()
-        File.WriteAllText(Ini, "Center/Tol=100/10" & vbCrLf & "Broken=0" & vbCrLf & "Good=2.5" & vbCrLf)
+        ' A file that cannot be read gives the default ranges, and a cell added then is written.
         Dim Cells As New clLoadCellList
+        Cells.ReadFromIni(Ini & ".none")
+        Cells.Add("New", 1)
+        Cells.WriteToIni(Ini)
+        Assert.Equal({"Center/Tol = 50/5, 75/5", "New = 1.000"}, File.ReadAllLines(Ini))
+        File.WriteAllText(Ini, "Center/Tol=100/10" & vbCrLf & "Broken=0" & vbCrLf & "Good=2.5" & vbCrLf)
+        Cells.ReadFromIni(Ini)
+        ' Written and read back, the names stay as they were.
+        Cells.WriteToIni(Ini)
+        Cells = New clLoadCellList
         Cells.ReadFromIni(Ini)
         File.Delete(Ini)
+        Assert.Equal(1, Cells.IndexOf("Good"))
         Behind.OnUi(Sub()
                         Dim Scale As New fBeltTensionScale(Nothing, Cells)
                         Scale.Show()
@@ -129,6 +139,25 @@ Public Class BeltTests
                             Assert.Equal(Reading(2) = 1, Pixels(Scale, Color.LimeGreen) > 0)
                             Assert.Equal(Reading(2) = 0, Pixels(Scale, Color.OrangeRed) > 0)
                         Next
+                        Scale.Close()
+                        ' A fixed sensitivity of 2.5 mV/kN and no load cells: zero 10 N, 150 µV is 50 N,
+                        ' the centre of the default range.
+                        Scale = New fBeltTensionScale(Nothing, 2.5)
+                        Scale.Show()
+                        Scale.Button1.PerformClick()
+                        For i As Integer = 1 To 5
+                            Scale.UpdateDisplay(0, 25)
+                        Next
+                        Scale.UpdateDisplay(0, 150)
+                        Assert.Equal("50", Shown(Scale))
+                        Assert.True(Pixels(Scale, Color.LimeGreen) > 0)
+                        Scale.Close()
+                        ' No load cell list: only "none", the scale stays in setup.
+                        Scale = New fBeltTensionScale(Nothing, CType(Nothing, clLoadCellList))
+                        Scale.Show()
+                        Scale.Button1.PerformClick()
+                        Assert.Equal("Selection OK", Scale.Button1.Text)
+                        Assert.Equal(0, Pixels(Scale, Color.LimeGreen))
                         Scale.Close()
                     End Sub)
     End Sub
