@@ -488,6 +488,28 @@ Public MustInherit Class clIXRARIXLogger
             Else
             End If
         End If
+        If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux3) <> 0) Then
+            IsoIdx += 1
+            If ChannelList(IsoIdx).ChannelNumber = 0 Then
+                'new channel, add to channel list
+                ChannelList(IsoIdx).ChannelNumber = NumExistingIsoChannels + 1
+                IsoChannels(NumExistingIsoChannels).ChannelNumber = NumExistingIsoChannels + 1
+                IsoChannels(NumExistingIsoChannels).ChannelCode = ChannelList(IsoIdx).ChannelCode
+                NumExistingIsoChannels = NumExistingIsoChannels + 1
+            Else
+            End If
+        End If
+        If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux4) <> 0) Then
+            IsoIdx += 1
+            If ChannelList(IsoIdx).ChannelNumber = 0 Then
+                'new channel, add to channel list
+                ChannelList(IsoIdx).ChannelNumber = NumExistingIsoChannels + 1
+                IsoChannels(NumExistingIsoChannels).ChannelNumber = NumExistingIsoChannels + 1
+                IsoChannels(NumExistingIsoChannels).ChannelCode = ChannelList(IsoIdx).ChannelCode
+                NumExistingIsoChannels = NumExistingIsoChannels + 1
+            Else
+            End If
+        End If
 
         'write files
         IsoIdx = -1
@@ -568,6 +590,46 @@ Public MustInherit Class clIXRARIXLogger
             LastSampleIdx = AuxTempr2.ValidEndIdx
             For CurrentChannelNum = FirstSampleIdx To LastSampleIdx Step +1
                 sw.WriteLine(AuxTempr2.Value(CurrentChannelNum).ToString("F01", MyNumberFormatInfo))
+            Next
+            sw.Close()
+        End If
+
+        If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux3) <> 0) Then
+            IsoIdx += 1
+            sw = New System.IO.StreamWriter(FileFullPath & "\" & TestName & "." & ChannelList(IsoIdx).ChannelNumber.ToString("D03"))
+            Debug.WriteLine("writing " & FileFullPath & "\" & TestName & "." & ChannelList(IsoIdx).ChannelNumber.ToString("D03"))
+            sw.WriteLine("Channel code                :" & ChannelList(IsoIdx).ChannelCode)
+            sw.WriteLine("Name of the channel         :Temperature")
+            sw.WriteLine("Unit                        :C")
+            sw.WriteLine("Sampling interval           :" & LogIntervalSeconds.ToString)
+            sw.WriteLine("Time of first sample        :0.0")
+            sw.WriteLine(".Local time of first sample :" & FirstTimestamp.ToString("yyyy-MM-dd HH:mm:ss"))
+            sw.WriteLine("Number of samples           :" & ANumSamples.ToString)
+            sw.WriteLine("Data status                 :ok")
+            FirstSampleIdx = AuxTempr3.ValidStartIdx
+            LastSampleIdx = AuxTempr3.ValidEndIdx
+            For CurrentChannelNum = FirstSampleIdx To LastSampleIdx Step +1
+                sw.WriteLine(AuxTempr3.Value(CurrentChannelNum).ToString("F01", MyNumberFormatInfo))
+            Next
+            sw.Close()
+        End If
+
+        If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux4) <> 0) Then
+            IsoIdx += 1
+            sw = New System.IO.StreamWriter(FileFullPath & "\" & TestName & "." & ChannelList(IsoIdx).ChannelNumber.ToString("D03"))
+            Debug.WriteLine("writing " & FileFullPath & "\" & TestName & "." & ChannelList(IsoIdx).ChannelNumber.ToString("D03"))
+            sw.WriteLine("Channel code                :" & ChannelList(IsoIdx).ChannelCode)
+            sw.WriteLine("Name of the channel         :Temperature")
+            sw.WriteLine("Unit                        :C")
+            sw.WriteLine("Sampling interval           :" & LogIntervalSeconds.ToString)
+            sw.WriteLine("Time of first sample        :0.0")
+            sw.WriteLine(".Local time of first sample :" & FirstTimestamp.ToString("yyyy-MM-dd HH:mm:ss"))
+            sw.WriteLine("Number of samples           :" & ANumSamples.ToString)
+            sw.WriteLine("Data status                 :ok")
+            FirstSampleIdx = AuxTempr4.ValidStartIdx
+            LastSampleIdx = AuxTempr4.ValidEndIdx
+            For CurrentChannelNum = FirstSampleIdx To LastSampleIdx Step +1
+                sw.WriteLine(AuxTempr4.Value(CurrentChannelNum).ToString("F01", MyNumberFormatInfo))
             Next
             sw.Close()
         End If

@@ -80,8 +80,11 @@ Public Class fLogger04Display
         Catch ex As Exception
             ' Seelect default interval
             ReadoutInterval = 32
+            ReadoutDur = (ReadoutInterval - 1) * Logger.LogIntervalSeconds
         End Try
 
+        ' The time span stays locked until the readout ends, so no second readout starts over it.
+        ComboBox1.Enabled = False
         Button1.Enabled = False
         AbortReadout = False
 
@@ -321,10 +324,12 @@ Public Class fLogger04Display
 
 
         ' Clear Graph
-        Graphics.FromImage(PictureBox1.Image).Clear(Color.WhiteSmoke)
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            g.Clear(Color.WhiteSmoke)
 
-        Graph.Visible = True
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+            Graph.Visible = True
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
 
     End Sub
@@ -412,7 +417,9 @@ Public Class fLogger04Display
             Next PtIdx
         End If
 
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
     End Sub
 
@@ -468,9 +475,11 @@ Public Class fLogger04Display
         End Select
 
         ' Clear Graph
-        Graphics.FromImage(PictureBox1.Image).Clear(Color.WhiteSmoke)
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            g.Clear(Color.WhiteSmoke)
 
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
 
     End Sub

@@ -61,6 +61,8 @@ Public Class fLoggerDisplay
             ' Any exception, such as a span string that will not parse, falls back to 32 points.
             NumSteps = 32
         End Try
+        ' The read time stays locked until the readout ends, so no second readout starts over it.
+        ComboBox1.Enabled = False
         Button1.Enabled = False
         AbortReadout = False
         ProgressBar1.Value = 0
@@ -237,9 +239,11 @@ Public Class fLoggerDisplay
         MinLimitCursor = Graph.AddYCursor(TemprAx, 0.0)
         MaxLimitCursor = Graph.AddYCursor(TemprAx, 100.0)
 
-        Graphics.FromImage(PictureBox1.Image).Clear(Color.WhiteSmoke)
-        Graph.Visible = True
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            g.Clear(Color.WhiteSmoke)
+            Graph.Visible = True
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
     End Sub
 
@@ -285,7 +289,9 @@ Public Class fLoggerDisplay
             Next DataIdx
         End If
 
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
     End Sub
 
@@ -334,8 +340,10 @@ Public Class fLoggerDisplay
         End Select
 
         ' Clear first so the previous limit lines are not left on the image.
-        Graphics.FromImage(PictureBox1.Image).Clear(Color.WhiteSmoke)
-        Graph.Draw(Graphics.FromImage(PictureBox1.Image))
+        Using g As Graphics = Graphics.FromImage(PictureBox1.Image)
+            g.Clear(Color.WhiteSmoke)
+            Graph.Draw(g)
+        End Using
         Me.Refresh()
     End Sub
 

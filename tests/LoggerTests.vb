@@ -82,10 +82,17 @@ Public Class LoggerTests
             Dim Main As fTVmain = Start(Root, "39 min", 3, Logger1401H("1", "SEATA", "2090-01-01", "00", 40, "") &
                 Logger1401H("2", "SEATB", "2090-01-01", "80", 40, " 8000") & Logger1404(40))
             Dim Online As String = "", Graph As String = ""
+            Dim Repicked As New HashSet(Of String), Unlocked As Integer
             For Round As Integer = 1 To 2
                 Dim First As Boolean = (Round = 1)
                 PressButton1(Main, Sub(f)
                     If Not f.Controls("Button1").Enabled Then Exit Sub
+                    If First And Repicked.Add(f.Controls("Label1").Text) Then
+                        ' Another read time starts a second readout; the read time stays locked until it ends.
+                        CType(f.Controls("ComboBox1"), ComboBox).SelectedItem = "10 min"
+                        If f.Controls("ComboBox1").Enabled Then Unlocked += 1
+                        Exit Sub
+                    End If
                     If First And f.Controls("Label1").Text = "SEATB" Then
                         ' ECER95 limit lines (red) and the aux curve (sky blue) cross the middle column.
                         CType(f.Controls("ComboBox2"), ComboBox).SelectedItem = "ECER95"
@@ -104,6 +111,8 @@ Public Class LoggerTests
             Assert.Equal(3, Messages.Where(Function(m) m = "Overwrite existing ISO files?").Count)
             Assert.Equal("ffff0000 ff87ceeb", Graph)
             Assert.Equal("14.2 32.5", Online)
+            Assert.Equal(3, Repicked.Count)
+            Assert.Equal(0, Unlocked)
             Dim Dir As String = Path.Combine(Root, "T5")
             ' The second Save finds every channel in the list and keeps its number.
             Assert.Equal("Number of channels  9;001 11SEATA00000TE00;002 11SEATA00000HU00;003 11SEATB00000TE00;004 11SEATB00000HU00;005 11SEATB00001TE00;" &
@@ -127,6 +136,20 @@ Public Class LoggerTests
             Assert.Equal("Time;TMPR Degree C;HUMI %rH;AUX1 Degree C;AUX2 Degree C;", Csv(4))
             Assert.EndsWith(";39.7;33.1;14.2;32.5;", Csv(5))
             Assert.EndsWith(";24.3;53.6;14.2;32.5;", Csv(44))
+            ' A 1404 logging Aux3 and Aux4 as well gets a channel and a file for each.
+            Dim Logger As New clIXRARIX1404("4"c, Nothing)
+            Logger.BaseTeds.Location = "REAR"
+            For Each Vector As clYVector In {Logger.Tempr, Logger.AuxTempr3, Logger.AuxTempr4}
+                Vector.Value = New Single() {20, 21}
+                Vector.ValidEndIdx = 1
+            Next
+            Dim Info As FieldInfo = GetType(clIXRARIXLogger).GetField("ReadoutInfo", Hidden)
+            Dim Readout As ValueType = Info.GetValue(Logger)
+            Readout.GetType().GetField("SensorsCompleted").SetValue(Readout, clIXRARIXLogger.eLogSensor.Tempr Or clIXRARIXLogger.eLogSensor.Aux3 Or clIXRARIXLogger.eLogSensor.Aux4)
+            Info.SetValue(Logger, Readout)
+            Assert.True(Logger.WriteDataToIso(Root, "T6", "11"))
+            Assert.Equal(4, File.ReadAllLines(Path.Combine(Root, "T6", "T6.CHN")).Length)
+            Assert.Equal("20.0 21.0 2 2", Iso(Path.Combine(Root, "T6", "T6.003")))
         End Sub)
     End Sub
 
