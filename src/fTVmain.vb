@@ -570,6 +570,7 @@ Public Class fTVmain
         Dim m As Single()
 
         ' Needs at least one scanned sensor, because element 0 is read directly.
+        If clIXRARIX1400Core.NumSensors.Total = 0 Then Exit Sub
         If clIXRARIX1400Core.ScannedSensors(0).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1401H Then
             Ixrarix = clIXRARIX1400Core.ScannedSensors(0).Sensor
             m = CType(clIXRARIX1400Core.ScannedSensors(0).Sensor, clIXRARIXLogger).ReadMeasurement(5)

@@ -66,6 +66,8 @@ Public Class BusTests
                         Assert.Equal(0, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Null(clIXRARIX1400Core.ScannedSensors)
                         Assert.Equal("No 1401/2/3/4/5-sensors found.", Main.StatusBar1.Panels(0).Text)
+                        ' The status bar's debug click finds no sensor to read.
+                        GetType(fTVmain).GetMethod("StatusBar1_Click", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(Main, {Main.StatusBar1, EventArgs.Empty})
                     End Sub)
     End Sub
 
