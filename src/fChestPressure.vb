@@ -69,10 +69,13 @@ Public Class fChestPressure
 
         ' The four zones are stacked 55 px apart at fixed coordinates that match the background
         ' image.
-        g.FillRectangle(New SolidBrush(ColorFromPressVal(LinMeas1)), 206, 260, 65, 55)
-        g.FillRectangle(New SolidBrush(ColorFromPressVal(LinMeas2)), 206, 315, 65, 55)
-        g.FillRectangle(New SolidBrush(ColorFromPressVal(LinMeas3)), 206, 370, 65, 55)
-        g.FillRectangle(New SolidBrush(ColorFromPressVal(LinMeas4)), 206, 425, 65, 55)
+        Using b1 As New SolidBrush(ColorFromPressVal(LinMeas1)), b2 As New SolidBrush(ColorFromPressVal(LinMeas2)), _
+              b3 As New SolidBrush(ColorFromPressVal(LinMeas3)), b4 As New SolidBrush(ColorFromPressVal(LinMeas4))
+            g.FillRectangle(b1, 206, 260, 65, 55)
+            g.FillRectangle(b2, 206, 315, 65, 55)
+            g.FillRectangle(b3, 206, 370, 65, 55)
+            g.FillRectangle(b4, 206, 425, 65, 55)
+        End Using
     End Sub
 
     Private Function ParseChestAnswer(ByVal ans As String, ByRef Meas1 As Integer, ByRef Meas2 As Integer, ByRef Meas3 As Integer, ByRef Meas4 As Integer) As Boolean

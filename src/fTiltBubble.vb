@@ -272,7 +272,7 @@ Public Class fTiltBubble
         End If
         If BigDigitsVisible Then
             '----------  'LSize' is length of 'CX:'; align purpose  ----------
-            If RoundStyle = "0.05" Then
+            If RoundStyle = "0.01" Then
                 ' The width of a fixed template puts the X: and Y: prefixes in one column. Values
                 ' are right-aligned 3 px from the edge.
                 LSize = g.MeasureString("X:-55,55°", DigitsFont)
@@ -371,6 +371,13 @@ Public Class fTiltBubble
         End If
         ' f uses the outer Width, border included.
         f = CSng(Width / DisplayWidth)
+        ' The fonts of the previous size are released before the new ones replace them.
+        If Not LocFont Is Nothing Then
+            LocFont.Dispose()
+            DigitsFont.Dispose()
+            AxFont.Dispose()
+            UsrFont.Dispose()
+        End If
         LocFont = New Font("MS SansSerif", CSng(18) * f * FontDefaultScale, FontStyle.Underline Or FontStyle.Bold)
         DigitsFont = New Font("MsSansSerif", CSng(18) * f * FontDefaultScale, FontStyle.Regular)
         AxFont = New Font("mssansserif", CSng(12) * f * FontDefaultScale, FontStyle.Regular)
