@@ -63,7 +63,7 @@ Public Class BusTests
                         Assert.StartsWith("[SND01]", Record.Exception(Sub() Main.Bif.Query("#1i", Answer, 500)).Message)
                         Assert.StartsWith("[SND01]", Record.Exception(Sub() Main.Bif.BeginQuery("#1i", Nothing)).Message)
                         Win32.HandleTable.Add(Pipe.Key, Pipe.Value)
-                        Main.Bif.BeginQuery("#6i", 50, 100, 1, Sub(s As clIXRARIX1400Bif.eBifStatus, r As String, t As Integer, ByRef a As Boolean) Last = s)
+                        Main.Bif.BeginQuery("#6i", 50, 100, 1, Sub(s As clIXRARIX1400Bif.eBifStatus, Received As String, t As Integer, ByRef a As Boolean) Last = s)
                         Win32.HandleTable.Remove(Pipe.Key)
                         Behind.Pump(300)
                         Win32.HandleTable.Add(Pipe.Key, Pipe.Value)
@@ -84,6 +84,8 @@ Public Class BusTests
                         Assert.Equal(0, clIXRARIX1400Core.NumSensors.Total)
                         Assert.Null(clIXRARIX1400Core.ScannedSensors)
                         Assert.Equal("No 1401/2/3/4/5-sensors found.", Main.StatusBar1.Panels(0).Text)
+                        ' The status bar's debug click finds no sensor to read.
+                        GetType(fTVmain).GetMethod("StatusBar1_Click", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(Main, {Main.StatusBar1, EventArgs.Empty})
                         ' An error left in errs by an earlier call, and one failed USB read, fail no later call.
                         Dim errs As String = "[OPN01] earlier", r As String = ""
                         Dim Hid As New clHidUsb
