@@ -114,7 +114,7 @@ Public Class clIXRARIX1401AT
 
 
     ''' <summary>
-    ''' The reply is four hex digits, and values above 32768 are folded to negative.
+    ''' The reply is four hex digits, and values above 32767 are folded to negative.
     ''' </summary>
     Private Function ReadSensInt(ByVal tag As Short) As Short
 
@@ -123,7 +123,7 @@ Public Class clIXRARIX1401AT
 
         Bif.Query(cmd, tx, 500)
         Dim l As Integer = Val("&H" + tx)
-        If l > 32768 Then l -= 65536
+        If l > 32767 Then l -= 65536
         Return l
 
     End Function
@@ -407,7 +407,7 @@ Public Class clIXRARIX1401AT
 
         ' Raw values are parsed unsigned, 0 to 65535, unlike the signed values in
         ' TiltMeasurement.
-        If (tx.Substring(4, 1) <> " ") Or (tx.Substring(9, 1) <> " ") Or (tx.Length <> 14) Then Throw New IXRARIX1400Exception("[RRV02] Answer format error: " + tx)
+        If (tx.Length <> 14) OrElse (tx.Substring(4, 1) <> " ") OrElse (tx.Substring(9, 1) <> " ") Then Throw New IXRARIX1400Exception("[RRV02] Answer format error: " + tx)
 
         Try
             RawTiltA = Int32.Parse(tx.Substring(0, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
@@ -427,15 +427,15 @@ Public Class clIXRARIX1401AT
     Private Sub ParseTedsFromString(ByVal s As String)
 
         ' Check format
-        If (s.Substring(0, 1) <> "!") Or (s.Length <> 96) Then Throw New IXRARIX1400Exception("[TEDS01] Teds format error")
+        If (s.Length <> 96) OrElse (s.Substring(0, 1) <> "!") Then Throw New IXRARIX1400Exception("[TEDS01] Teds format error")
 
         ' ********** parse Teds data and check for format errors *********************
         Try
-            Teds1401AT.CalOfsA = Int32.Parse(s.Substring(1, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
-            Teds1401AT.CalSclA = Int32.Parse(s.Substring(5, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
+            Teds1401AT.CalOfsA = ParseHexSigned(s.Substring(1, 4))
+            Teds1401AT.CalSclA = ParseHexSigned(s.Substring(5, 4))
             Teds1401AT.CalAlgA = CType(ParseHexSigned(s.Substring(9, 4)), Short)
-            Teds1401AT.CalOfsB = Int32.Parse(s.Substring(13, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
-            Teds1401AT.CalSclB = Int32.Parse(s.Substring(17, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
+            Teds1401AT.CalOfsB = ParseHexSigned(s.Substring(13, 4))
+            Teds1401AT.CalSclB = ParseHexSigned(s.Substring(17, 4))
             Teds1401AT.CalAlgB = CType(ParseHexSigned(s.Substring(21, 4)), Short)
             Teds1401AT.TmprOfs = CType(ParseHexSigned(s.Substring(25, 4)), Short)
             Teds1401AT.TmprCompA = CType(ParseHexSigned(s.Substring(29, 4)), Short)
@@ -485,11 +485,11 @@ Public Class clIXRARIX1401AT
         Dim s As String
 
         s = "!"
-        s += Teds1401AT.CalOfsA.ToString("X04")
-        s += Teds1401AT.CalSclA.ToString("X04")
+        s += CType(Teds1401AT.CalOfsA, Short).ToString("X04")
+        s += CType(Teds1401AT.CalSclA, Short).ToString("X04")
         s += Teds1401AT.CalAlgA.ToString("X04")
-        s += Teds1401AT.CalOfsB.ToString("X04")
-        s += Teds1401AT.CalSclB.ToString("X04")
+        s += CType(Teds1401AT.CalOfsB, Short).ToString("X04")
+        s += CType(Teds1401AT.CalSclB, Short).ToString("X04")
         s += Teds1401AT.CalAlgB.ToString("X04")
         s += Teds1401AT.TmprOfs.ToString("X04")
         s += Teds1401AT.TmprCompA.ToString("X04")
@@ -551,12 +551,12 @@ Public Class clIXRARIX1401AT
         ' Turns the given tilt back into raw tenths on axes A and B, adding back the mount
         ' offsets.
         If Teds1401AT.MountStr(3) = "L" Then
-            If Teds1401AT.MountStr(1) = "-" Then
+            If Teds1401AT.MountStr(2) = "-" Then
                 tbb = -10 * TiltByX + Teds1401AT.MountOfsB
             Else
                 tbb = 10 * TiltByX + Teds1401AT.MountOfsB
             End If
-            If Teds1401AT.MountStr(0) = "-" Then
+            If Teds1401AT.MountStr(1) = "-" Then
                 tba = 10 * TiltByY + Teds1401AT.MountOfsA
             Else
                 tba = -10 * TiltByY + Teds1401AT.MountOfsA
@@ -564,15 +564,15 @@ Public Class clIXRARIX1401AT
 
         Else
 
-            If Teds1401AT.MountStr(1) = "-" Then
-                tba = -10 * TiltByX + Teds1401AT.MountOfsA
-            Else
+            If Teds1401AT.MountStr(2) = "-" Then
                 tba = 10 * TiltByX + Teds1401AT.MountOfsA
-            End If
-            If Teds1401AT.MountStr(0) = "-" Then
-                tbb = 10 * TiltByY + Teds1401AT.MountOfsB
             Else
+                tba = -10 * TiltByX + Teds1401AT.MountOfsA
+            End If
+            If Teds1401AT.MountStr(1) = "-" Then
                 tbb = -10 * TiltByY + Teds1401AT.MountOfsB
+            Else
+                tbb = 10 * TiltByY + Teds1401AT.MountOfsB
             End If
         End If
 

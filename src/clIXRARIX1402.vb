@@ -10,7 +10,7 @@ Public Class clIXRARIX1402
 
     ''' <summary>
     ''' The Integer members are written as 4 hex digits, so they must stay within 0 to FFFF. The
-    ''' Short members are written in two's complement, so -1 becomes "FFFF".
+    ''' Short members and TmprOfs are written in two's complement, so -1 becomes "FFFF".
     ''' </summary>
     Public Structure tTeds1402
         Public CalOfsA As Integer
@@ -184,7 +184,7 @@ Public Class clIXRARIX1402
     ''' 99. That makes 107 characters.
     ''' </summary>
     Private Sub ParseTedsFromString(ByVal s As String)
-        If s.Substring(0, 1) <> "!" Or s.Length <> 107 Then
+        If s.Length <> 107 OrElse s.Substring(0, 1) <> "!" Then
             fTVmain.Log("[TEDS01] Teds format error")
             Throw New IXRARIX1400Exception("[TEDS01] Teds format error")
         End If
@@ -198,7 +198,7 @@ Public Class clIXRARIX1402
             Teds1402.CalAlgB = ParseHexSigned(s.Substring(21, 4))
             Teds1402.CorrectA = ParseHexSigned(s.Substring(25, 4))
             Teds1402.CorrectB = ParseHexSigned(s.Substring(29, 4))
-            Teds1402.TmprOfs = Integer.Parse(s.Substring(33, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
+            Teds1402.TmprOfs = ParseHexSigned(s.Substring(33, 4))
             Teds1402.TmprScl = Integer.Parse(s.Substring(37, 4), System.Globalization.NumberStyles.AllowHexSpecifier)
             Teds1402.MountOfsA = ParseHexSigned(s.Substring(41, 4))
             Teds1402.MountOfsB = ParseHexSigned(s.Substring(45, 4))
@@ -246,7 +246,7 @@ Public Class clIXRARIX1402
         Result &= Teds1402.CalAlgB.ToString("X04")
         Result &= Teds1402.CorrectA.ToString("X04")
         Result &= Teds1402.CorrectB.ToString("X04")
-        Result &= CType(Teds1402.TmprOfs, Integer).ToString("X04")
+        Result &= CType(Teds1402.TmprOfs, Short).ToString("X04")
         Result &= CType(Teds1402.TmprScl, Integer).ToString("X04")
         Result &= Teds1402.MountOfsA.ToString("X04")
         Result &= Teds1402.MountOfsB.ToString("X04")

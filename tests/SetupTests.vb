@@ -110,6 +110,15 @@ Public Class SetupTests
             Assert.Equal("Roof|30|seconds|13", L1404.BaseTeds.Location & "|" & L1404.LoggerTeds.LogIntervalValue & "|" & L1404.LoggerTeds.LogIntervalUnit.ToString & "|" & CInt(L1404.LoggerTeds.LogSensors))
             Assert.Equal("Seat6|5|hours", L1401H.BaseTeds.Location & "|" & L1401H.Teds1401H.LogIntervalValue & "|" & L1401H.Teds1401H.LogIntervalUnit.ToString)
             Assert.Equal(0, Messages)
+
+            ' Backups keep negative calibration words, and the 1401AT writes them back to the sensor.
+            Dim Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+            At.Teds1401AT.CalOfsA = -5 : At.Teds1401AT.CalSclB = -2 : T1402.Teds1402.TmprOfs = -3
+            At.WriteTedsToFile(Dir) : T1402.WriteTedsToFile(Dir)
+            At.Teds1401AT.CalOfsA = 0 : At.Teds1401AT.CalSclB = 0 : T1402.Teds1402.TmprOfs = 0
+            At.ReadTedsFromFile(Dir, "A101") : T1402.ReadTedsFromFile(Dir, "B202")
+            Assert.Equal("-5 -2 -3", At.Teds1401AT.CalOfsA & " " & At.Teds1401AT.CalSclB & " " & T1402.Teds1402.TmprOfs)
+            At.WriteTedsToSensor()
         End Sub)
     End Sub
 

@@ -62,6 +62,16 @@ Public Class TiltTests
                         Behind.Pump(300)
                         Assert.Empty(Bubbles())
                         Assert.Equal(clIXRARIX1400Core.eTvStatus.idle, Main.Core.TvStatus)
+                        ' Zero calibration turns the reading back into raw A 55, B 130 under every mount.
+                        Dim At As clIXRARIX1401AT = clIXRARIX1400Core.ScannedSensors(0).Sensor
+                        For Each Mount As String In {":++L", ":+-L", ":-+L", ":--L", ":++S", ":+-S", ":-+S", ":--S"}
+                            Dim x, y, t As Single
+                            At.Teds1401AT.MountStr = Mount
+                            At.Teds1401AT.CalOfsA = 0 : At.Teds1401AT.CalOfsB = 0
+                            At.TiltMeasurement(x, y, t)
+                            At.CalibrateTiltZeroOffset(x, y)
+                            Assert.Equal(Mount & " 61 143", Mount & " " & At.Teds1401AT.CalOfsA & " " & At.Teds1401AT.CalOfsB)
+                        Next
                     End Sub)
         Dim Csv() As String = Directory.GetFiles(Root, "*.csv")
         Array.Sort(Csv)
