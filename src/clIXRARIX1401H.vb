@@ -544,12 +544,12 @@ Public Class clIXRARIX1401H
 
             'decode aux
             tmp = CInt(Val("&H" + Mid(recstr, i + 9, 4)))
+            ' Val reads four hex digits as a 16-bit value, so codes above 0x7FFF come back
+            ' negative and are shifted back into 0 to 65535.
+            If tmp < 0 Then
+                tmp = tmp + 65536
+            End If
             If Teds1401H.AuxSensorType = eAuxTypes.KTY16 Then
-                ' Val reads four hex digits as a 16-bit value, so codes above 0x7FFF come back
-                ' negative and are shifted back into 0 to 65535.
-                If tmp < 0 Then
-                    tmp = tmp + 65536
-                End If
                 ' The top 15 codes, 65521 to 65535, are stored as NaN instead of a
                 ' temperature.
                 If tmp > 65520 Then

@@ -127,6 +127,11 @@ Public Class LoggerTests
             Assert.Equal("Time;TMPR Degree C;HUMI %rH;AUX1 Degree C;AUX2 Degree C;", Csv(4))
             Assert.EndsWith(";39.7;33.1;14.2;32.5;", Csv(5))
             Assert.EndsWith(";24.3;53.6;14.2;32.5;", Csv(44))
+            ' A raw aux reads aux code 8000 as 32768, as the live reading does.
+            Dim SeatB As clIXRARIX1401H = clIXRARIX1400Core.ScannedSensors(1).Sensor
+            SeatB.Teds1401H.AuxSensorType = clIXRARIX1401H.eAuxTypes.ADURAW
+            Assert.Equal(0, SeatB.ReadDecode32Records(0))
+            Assert.Equal(32768.0F, SeatB.AuxTemp(0))
         End Sub)
     End Sub
 
