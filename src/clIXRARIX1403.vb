@@ -29,10 +29,11 @@ Public Class clIXRARIX1403
         Bif.Query("#" + BaseTeds.MyAdr + "e", TedsStr, 1000)
         ParseTedsFromString("!" + TedsStr)
         ' A valid record sums to 0 modulo 256, including its stored checksum. If the check fails,
-        ' the parsed values stay loaded but IsTedsValid is not set.
+        ' the parsed values stay loaded but IsTedsValid is cleared.
         If CalcTedsChecksum() = 0 Then
             IsTedsValid = True
         Else
+            IsTedsValid = False
             MsgBox("The TEDS is corrupted," & vbCrLf & _
                         "please store new values.", MsgBoxStyle.Exclamation, "TEDS-Error")
         End If
@@ -152,7 +153,7 @@ Public Class clIXRARIX1403
     ''' text (8) at 48. That makes 56 characters.
     ''' </summary>
     Private Sub ParseTedsFromString(ByVal s As String)
-        If s.Substring(0, 1) <> "!" Or s.Length <> 56 Then
+        If s.Length <> 56 OrElse s.Substring(0, 1) <> "!" Then
             Debug.WriteLine("Teds format Error: " + s)
             Throw New IXRARIX1400Exception("[TEDS01] Teds format error")
         End If

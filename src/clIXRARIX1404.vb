@@ -54,7 +54,7 @@ Public Class clIXRARIX1404
         bif.Query(" #" & Me.BaseTeds.MyAdr & "i", Ans, 2000, True)
         ' The identify answer must be exactly 9 characters starting with "1404". Character 8 is
         ' the revision letter that selects the record layout used by ParseTedsFromString.
-        If (Ans.Length <> 9) Or (Ans.Substring(0, 4) <> "1404") Then
+        If (Ans.Length <> 9) OrElse (Ans.Substring(0, 4) <> "1404") Then
             Throw New IXRARIX1400Exception("[RDT09] IDFY read error: " & Ans)
         End If
         Teds1404.FirmwareRev = CChar(Ans.Substring(8, 1))
@@ -75,11 +75,12 @@ Public Class clIXRARIX1404
         ' The logger answer has no leading "!", which ParseTedsFromString requires.
         ParseTedsFromString("!" & Ans)
         ' An intact record sums to 0 mod 256 because ChkSum balances the other fields. A corrupted
-        ' record only shows a message: the parsed values stay loaded and IsConfigDirty is still
-        ' cleared.
+        ' record clears IsTedsValid and shows a message: the parsed values stay loaded and
+        ' IsConfigDirty is still cleared.
         If Me.CalcTedsChecksum = 0 Then
             Me.IsTedsValid = True
         Else
+            Me.IsTedsValid = False
             MsgBox("The TEDS is corrupted," & ControlChars.CrLf & "please store new values.", MsgBoxStyle.Exclamation, "TEDS-Error")
         End If
         Me.LoggerTeds.IsConfigDirty = False
@@ -620,12 +621,12 @@ Public Class clIXRARIX1404
             If ReadoutInfo.DataPointsAvailable + INdx = ReadoutInfo.DataPointsRequested Then Exit Do
         Loop While True
         ' Set flags to indicate valid data
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Tempr) = 0 Then Tempr.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Humi) = 0 Then Humi.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Aux1) = 0 Then Me.AuxTempr1.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Aux2) = 0 Then Me.AuxTempr2.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Aux3) = 0 Then Me.AuxTempr3.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.LoggerTeds.LogSensors And clIXRARIXLogger.eLogSensor.Aux4) = 0 Then Me.AuxTempr4.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Tempr) = 0 Then Tempr.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Humi) = 0 Then Humi.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux1) = 0 Then Me.AuxTempr1.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux2) = 0 Then Me.AuxTempr2.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux3) = 0 Then Me.AuxTempr3.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux4) = 0 Then Me.AuxTempr4.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
         Return INdx
     End Function
 
@@ -869,7 +870,7 @@ Public Class clIXRARIX1404
             Case clIXRARIX1400Bif.eBifStatus.failed
                 RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
             Case clIXRARIX1400Bif.eBifStatus.success
-                c = DecodeRecordFormat0(RetStr)
+                c = DecodeRecordFormat1(RetStr, Me.ReadoutInfo.DataPointsAvailable)
                 Me.ReadoutInfo.DataPointsAvailable += c
                 If c < 1 Then
                     RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
