@@ -150,6 +150,11 @@ Public Class LoggerTests
             Assert.True(Logger.WriteDataToIso(Root, "T6", "11"))
             Assert.Equal(4, File.ReadAllLines(Path.Combine(Root, "T6", "T6.CHN")).Length)
             Assert.Equal("20.0 21.0 2 2", Iso(Path.Combine(Root, "T6", "T6.003")))
+            ' A raw aux reads aux code 8000 as 32768, as the live reading does.
+            Dim SeatB As clIXRARIX1401H = clIXRARIX1400Core.ScannedSensors(1).Sensor
+            SeatB.Teds1401H.AuxSensorType = clIXRARIX1401H.eAuxTypes.ADURAW
+            Assert.Equal(0, SeatB.ReadDecode32Records(0))
+            Assert.Equal(32768.0F, SeatB.AuxTemp(0))
         End Sub)
     End Sub
 
