@@ -8,6 +8,10 @@ Partial Class fBeltTensionScale
             If Not (components Is Nothing) Then
                 components.Dispose()
             End If
+            ' The pens and brushes of the scale are released with the form.
+            For Each d As IDisposable In New IDisposable() {BlackPen, GrayPen, GrayBrush, LightGrayBrush, BlackBrush, RedBrush, GreenBrush}
+                d.Dispose()
+            Next
         End If
         MyBase.Dispose(disposing)
     End Sub
