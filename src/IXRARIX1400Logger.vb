@@ -85,7 +85,7 @@ Public MustInherit Class clIXRARIXLogger
     ''' </summary>
     Protected Structure tReadoutInfo
         Public SensorsRequested As eLogSensor
-        Public SensorsInProgess As eLogSensor
+        Public SensorsInProgress As eLogSensor
         Public SensorsCompleted As eLogSensor
         Public ReadoutMethod As eReadoutMethod
         Public DataPointsAvailable As Integer
@@ -321,7 +321,7 @@ Public MustInherit Class clIXRARIXLogger
         Dim MyNumberFormatInfo As System.Globalization.NumberFormatInfo
 
         Dim sw As System.IO.StreamWriter
-        Dim NumSamples As Integer
+        Dim NumChannels As Integer
         Dim FirstSampleIdx As Integer
         Dim LastSampleIdx As Integer
 
@@ -347,28 +347,28 @@ Public MustInherit Class clIXRARIXLogger
         'disregard entries before ValidStartIdx
         FirstTimestamp = ReadoutInfo.DateTimeLatestSample.Subtract(dToStart)
 
-        ' Despite its name, this counts channels, not samples; it sizes ChannelList.
-        NumSamples = 0
+        ' Counts the completed channels; it sizes ChannelList.
+        NumChannels = 0
 
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Tempr) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Humi) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux1) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux2) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux3) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Aux4) <> 0) Then
-            NumSamples += 1
+            NumChannels += 1
         End If
-        ReDim ChannelList(NumSamples - 1)
+        ReDim ChannelList(NumChannels - 1)
 
         CurrentChannelNum = 0
         If ((ReadoutInfo.SensorsCompleted And eLogSensor.Tempr) <> 0) Then
@@ -671,7 +671,7 @@ Public MustInherit Class clIXRARIXLogger
             s = sr.ReadLine
             ChannelList(i).ChannelCode = s.Substring(29)
             ' Channel lines are "Name of channel " (16 chars), a 3-digit number, then padding to
-            ' column 29. This must stay in step with the writer below.
+            ' column 29. This must stay in step with WriteDataToIso.
             ChannelList(i).ChannelNumber = Integer.Parse(s.Substring(16, 3))
         Next
 

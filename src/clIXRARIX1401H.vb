@@ -62,24 +62,20 @@ Public Class clIXRARIX1401H
 
 #Region "Const converter"
     Private Function SHT15TempLin(ByVal raw As Integer) As Single
-        Dim mlx As Single
-
         ' Example: raw 1600 gives -38.4 + 62.72 = 24.32 °C before the offset.
-        mlx = CSng(-38.4 + 0.0392 * raw + 0.1 * Teds1401H.CalTofs)
-        Return mlx
+        Return CSng(-38.4 + 0.0392 * raw + 0.1 * Teds1401H.CalTofs)
     End Function
 
     Private Function SHT15HumiLin(ByVal rawhumi As Integer, ByVal Temp As Single) As Single
-        Dim lin, tempcomp As Single
+        Dim lin As Single
 
         ' Example: rawhumi 100 gives 53.6 %. At 35 °C the correction adds 10 * 0.018 = 0.18.
         lin = CSng(-4.0 + 0.648 * rawhumi - 0.00072 * rawhumi * rawhumi)
-        tempcomp = CSng(((Temp - 25.0) * (0.01 + 0.00008 * rawhumi) + lin))
-        Return tempcomp
+        Return CSng(((Temp - 25.0) * (0.01 + 0.00008 * rawhumi) + lin))
     End Function
 
     Private Function KTY16Lin(ByVal raw As Integer) As Single
-        Dim mlx As Double
+        Dim tempr As Double
         Dim R As Double
 
         ' Clamping raw to 45000 keeps 65535 - raw above 0 and R at most about 4383. The floor
@@ -93,10 +89,10 @@ Public Class clIXRARIX1401H
         End If
         ' R = 2000 makes the root 0.00788, giving exactly 25 °C plus CalAuxOfs in tenths. That
         ' R needs a raw value near 32768.
-        mlx = Math.Sqrt(-1.5385600000000004E-05 + 0.00007748 * R / 2000.0) - 0.00788
-        mlx = mlx / 2.0 / 0.00001937
-        mlx = mlx + 25 + Teds1401H.CalAuxOfs / 10.0
-        Return CSng(mlx)
+        tempr = Math.Sqrt(0.00788 * 0.00788 - 4 * 0.00001937 + 4 * 0.00001937 * R / 2000.0) - 0.00788
+        tempr = tempr / 2.0 / 0.00001937
+        tempr = tempr + 25 + Teds1401H.CalAuxOfs / 10.0
+        Return CSng(tempr)
     End Function
 #End Region
 
@@ -182,12 +178,11 @@ Public Class clIXRARIX1401H
     End Sub
 
     Private Sub ParseTedsFromString(ByVal s As String)
-        Dim cyle, cyl As Byte
-        Dim sample_period, period As Byte
-        Dim address As Byte
-        Dim sixth As Byte
-        Dim sensread As Byte
-        Dim unitNr As Byte
+        Dim monthTens, monthOnes As Byte
+        Dim dayTens, hexByte As Byte
+        Dim dayOnes As Byte
+        Dim dayBcd As Byte
+        Dim auxOfsRaw As Byte
 
         ' The sensor path builds "!" plus a 36-character "e" answer plus at least 12
         ' characters of the "s" answer, so 49 is the shortest valid string. Files written by
@@ -204,56 +199,55 @@ Public Class clIXRARIX1401H
 
         ' TedsToString writes zeros here, and WriteTedsToSensor never sends this field.
         Teds1401H.LogEvents = Integer.Parse(s.Substring(0, 6), System.Globalization.NumberStyles.AllowHexSpecifier)
-        sixth = CByte(Val("&H" + Mid(s, 7, 2)))
-        unitNr = sixth \ 64
-        sample_period = CByte((sixth And 63) \ 16)
-        address = CByte(sixth And 15)
-        period = CByte(Val("&H" + Mid(s, 9, 2)))
-        cyle = CByte((period And 31) \ 16)
-        cyl = CByte(period And 15)
-        ' Example: cyle 1, cyl 3, sample_period 2 and address 5 give 300 + 60 + 20 + 4 = 384.
+        dayBcd = CByte(Val("&H" + Mid(s, 7, 2)))
+        dayTens = CByte((dayBcd And 63) \ 16)
+        dayOnes = CByte(dayBcd And 15)
+        hexByte = CByte(Val("&H" + Mid(s, 9, 2)))
+        monthTens = CByte((hexByte And 31) \ 16)
+        monthOnes = CByte(hexByte And 15)
+        ' Example: monthTens 1, monthOnes 3, dayTens 2 and dayOnes 5 give 300 + 60 + 20 + 4 = 384.
         ' The battery estimate below scales Uptime as days.
-        Teds1401H.Uptime = 5 * 60 * cyle + 30 * (cyl - 1) + 10 * sample_period + (address - 1)
+        Teds1401H.Uptime = 5 * 60 * monthTens + 30 * (monthOnes - 1) + 10 * dayTens + (dayOnes - 1)
         ' Indexes 18-19 hold the bus address written by TedsToString and are not read back.
         BaseTeds.Serial = Chr(CInt(Val("&H" + Mid(s, 11, 2)))) + Chr(CInt(Val("&H" + Mid(s, 13, 2)))) + Chr(CInt(Val("&H" + Mid(s, 15, 2)))) + Chr(CInt(Val("&H" + Mid(s, 17, 2))))
-        period = CByte(Val("&H" + Mid(s, 21, 2)))
+        hexByte = CByte(Val("&H" + Mid(s, 21, 2)))
         ' Signed byte, so 0xFE gives -2. SHT15TempLin uses CalTofs in tenths of a degree.
-        If period > 127 Then
-            Teds1401H.CalTofs = CShort(period - 256)
+        If hexByte > 127 Then
+            Teds1401H.CalTofs = CShort(hexByte - 256)
         Else
-            Teds1401H.CalTofs = period
+            Teds1401H.CalTofs = hexByte
         End If
         Teds1401H.BatCap = CByte(Val("&H" + Mid(s, 23, 2)))
         Teds1401H.Consumption = CByte(Val("&H" + Mid(s, 25, 2)))
-        period = CByte(Val("&H" + Mid(s, 29, 1)))
+        hexByte = CByte(Val("&H" + Mid(s, 29, 1)))
         ' The two hex digits are read as decimal digits. "70" gives 70 and an interval value
         ' of 100 - 70 = 30. TedsToString encodes the same way.
-        period = CByte(10 * period + Val("&H" + Mid(s, 30, 1)))
-        Teds1401H.LogIntervalValue = 100 - period
+        hexByte = CByte(10 * hexByte + Val("&H" + Mid(s, 30, 1)))
+        Teds1401H.LogIntervalValue = 100 - hexByte
         ' A code below 2 makes CByte throw OverflowException. Codes other than 2, 3 and 5
         ' leave LogIntervalUnit at its previous value.
-        period = CByte(Val("&H" + Mid(s, 31, 2)) - 2)
-        If period = 0 Then
+        hexByte = CByte(Val("&H" + Mid(s, 31, 2)) - 2)
+        If hexByte = 0 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.seconds
-        ElseIf period = 1 Then
+        ElseIf hexByte = 1 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.minutes
-        ElseIf period = 3 Then
+        ElseIf hexByte = 3 Then
             Teds1401H.LogIntervalUnit = eLogIntervalUnits.hours
         End If
-        period = CByte(Val("&H" + Mid(s, 33, 2)))
+        hexByte = CByte(Val("&H" + Mid(s, 33, 2)))
         ' The low six bits are a signed offset, where values above 31 are negative, so 0x3E
         ' gives -2. The top two bits select the aux sensor.
-        sensread = CByte(period And 63)
-        If sensread > 31 Then
-            Teds1401H.CalAuxOfs = CShort(sensread - 64)
+        auxOfsRaw = CByte(hexByte And 63)
+        If auxOfsRaw > 31 Then
+            Teds1401H.CalAuxOfs = CShort(auxOfsRaw - 64)
         Else
-            Teds1401H.CalAuxOfs = CShort(sensread)
+            Teds1401H.CalAuxOfs = auxOfsRaw
         End If
-        period = CByte(period And &HC0)
+        hexByte = CByte(hexByte And &HC0)
         Teds1401H.AuxSensorType = eAuxTypes.NONE
-        If period = &H80 Then
+        If hexByte = &H80 Then
             Teds1401H.AuxSensorType = eAuxTypes.KTY16
-        ElseIf period = 192 Then
+        ElseIf hexByte = 192 Then
             Teds1401H.AuxSensorType = eAuxTypes.ADURAW
         End If
 
@@ -394,46 +388,46 @@ Public Class clIXRARIX1401H
         TedsStr = TedsStr + Asc(BaseTeds.Serial(2)).ToString("X2")
         TedsStr = TedsStr + Asc(BaseTeds.Serial(3)).ToString("X2")
         TedsStr = TedsStr + Asc(BaseTeds.MyAdr).ToString("X2")
-        Dim calhum As Integer
+        Dim calTofsByte As Integer
         If Teds1401H.CalTofs >= 0 Then
-            calhum = Teds1401H.CalTofs
+            calTofsByte = Teds1401H.CalTofs
         Else
             ' Reverse of the parser's signed-byte decoding, so -2 is written as FE.
-            calhum = Teds1401H.CalTofs + 256
+            calTofsByte = Teds1401H.CalTofs + 256
         End If
-        TedsStr = TedsStr + calhum.ToString("X2") 'CalTofs
+        TedsStr = TedsStr + calTofsByte.ToString("X2") 'CalTofs
         TedsStr = TedsStr + Teds1401H.BatCap.ToString("X2")
         TedsStr = TedsStr + Teds1401H.Consumption.ToString("X2")
 
         'Berechnung PAHB
         TedsStr = TedsStr + "00" 'berechneter Wert
 
-        Dim cycles As Integer
+        Dim chksum As Integer
         Dim high As Byte
         Dim low As Byte
         Dim loginterv As Byte
         Dim lu As Byte
 
-        cycles = 0
+        chksum = 0
         ' Values 1 to 100 map to the decimal digit pairs 99 to 00. A larger value makes CByte
         ' throw OverflowException.
         high = CByte((100 - Teds1401H.LogIntervalValue) \ 10)
         low = CByte((100 - Teds1401H.LogIntervalValue) Mod 10)
         loginterv = CByte(16 * high + low)
-        cycles = cycles + loginterv
+        chksum = chksum + loginterv
         lu = CByte(Teds1401H.LogIntervalUnit + 2)
         If Teds1401H.LogIntervalUnit = eLogIntervalUnits.hours Then lu = 5
-        cycles = cycles + lu
+        chksum = chksum + lu
 
         Dim auxs As Byte
-        Dim sensread As Byte
+        Dim auxOfsRaw As Byte
 
         If Teds1401H.CalAuxOfs < 0 Then
             ' Mirrors the parser, so -2 becomes 62. Only offsets from -32 to 31 survive the
             ' round trip without touching the aux type bits OR'ed in below.
-            sensread = CByte(64 + Teds1401H.CalAuxOfs)
+            auxOfsRaw = CByte(64 + Teds1401H.CalAuxOfs)
         Else
-            sensread = CByte(Teds1401H.CalAuxOfs)
+            auxOfsRaw = CByte(Teds1401H.CalAuxOfs)
         End If
 
         If Teds1401H.AuxSensorType = eAuxTypes.KTY16 Then
@@ -443,21 +437,21 @@ Public Class clIXRARIX1401H
         Else
             auxs = 0
         End If
-        auxs = auxs Or sensread
-        cycles = cycles + auxs
+        auxs = auxs Or auxOfsRaw
+        chksum = chksum + auxs
 
         ' Two's complement checksum over the log interval, unit and aux bytes, so those three
         ' plus the checksum sum to 0 mod 256. Example: 0x70 + 0x03 + 0x80 = 243, so the
         ' checksum is 13.
-        cycles = cycles Mod 256
-        If cycles <> 0 Then
-            cycles = 256 - cycles
+        chksum = chksum Mod 256
+        If chksum <> 0 Then
+            chksum = 256 - chksum
         End If
 
         TedsStr = TedsStr + loginterv.ToString("X2")
         TedsStr = TedsStr + lu.ToString("X2")
         TedsStr = TedsStr + auxs.ToString("X2")
-        TedsStr = TedsStr + cycles.ToString("X2")
+        TedsStr = TedsStr + chksum.ToString("X2")
         BaseTeds.Location.PadRight(8)
         TedsStr = TedsStr + BaseTeds.Location
         TedsStr = TedsStr + ":"
@@ -684,7 +678,7 @@ Public Class clIXRARIX1401H
         Dim sw As System.IO.StreamWriter
         Dim i As Integer
         Dim ts As TimeSpan
-        Dim tperiod As DateTime
+        Dim sampleTime As DateTime
 
         s = RootPath
         If Not s.EndsWith("\") Then
@@ -711,8 +705,8 @@ Public Class clIXRARIX1401H
         ' TimeFirstSample. Numbers use the current culture's decimal separator.
         For i = Me.DataPointsRequested - 1 To 0 Step -1
             ts = TimeSpan.FromSeconds((i * Me.LogIntervalSeconds))
-            tperiod = Me.TimeFirstSample.Subtract(ts)
-            sw.Write(tperiod.ToString("yyyy-MM-dd HH:mm:ss") + ";")
+            sampleTime = Me.TimeFirstSample.Subtract(ts)
+            sw.Write(sampleTime.ToString("yyyy-MM-dd HH:mm:ss") + ";")
             sw.Write(Temp(i).ToString("F01") + ";" + Humi(i).ToString("F01") + ";")
             If Teds1401H.AuxSensorType = eAuxTypes.KTY16 Then
                 If Not Single.IsNaN(AuxTemp(i)) Then

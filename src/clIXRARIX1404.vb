@@ -1,7 +1,6 @@
 Option Strict On
 Option Explicit On 
 
-Imports TVconverted.CollectionsTools
 Imports System.Windows.Forms
 
 Public Class clIXRARIX1404
@@ -136,9 +135,8 @@ Public Class clIXRARIX1404
     '\=================================================================
     Private Sub ParseTedsFromString(ByVal s As String)
         '-----------------------------------------
-        Dim xCur, xUp, xSav As Single
+        Dim Charge, StaticConsumption, DynamicConsumption As Single
         Dim x As Byte
-        Dim loc As String
         'check string length
         If Teds1404.FirmwareRev = "A"c Then
             ' Minimum length including the leading "!": revision A is 1 + 57 + 16 + 8 = 82, and
@@ -225,29 +223,28 @@ Public Class clIXRARIX1404
                 Me.BaseTeds.UserStr = s.Substring(97, 8).TrimEnd(" "c)
             End If
         Catch
-            loc = ""
-            Throw New IXRARIX1400Exception("[TEDS04] Teds number format error " & loc)
+            Throw New IXRARIX1400Exception("[TEDS04] Teds number format error ")
         End Try
         '-------------------
         'calculate endurance
         '=== Battery capacity ===
         Select Case Me.LoggerTeds.BatCap And &HFI
-            Case 0 : xCur = (Me.LoggerTeds.BatCap \ 16) * 50 '(µAh)
-            Case 1 : xCur = (Me.LoggerTeds.BatCap \ 16) * 150 '(µAh)
-            Case 2 : xCur = (Me.LoggerTeds.BatCap \ 16) * 300 '(µAh)
-            Case Else : xCur = (Me.LoggerTeds.BatCap \ 16) * 50 '(µAh)
+            Case 0 : Charge = (Me.LoggerTeds.BatCap \ 16) * 50 '(µAh)
+            Case 1 : Charge = (Me.LoggerTeds.BatCap \ 16) * 150 '(µAh)
+            Case 2 : Charge = (Me.LoggerTeds.BatCap \ 16) * 300 '(µAh)
+            Case Else : Charge = (Me.LoggerTeds.BatCap \ 16) * 50 '(µAh)
         End Select
         '=== Static consumption ===
-        xUp = CSng((18 - (Me.LoggerTeds.Consumption \ 16)) * 86400 / 1.0E+06) '(mAh/day)
+        StaticConsumption = CSng((18 - (Me.LoggerTeds.Consumption \ 16)) * 86400 / 1.0E+06) '(mAh/day)
         '=== Dynamic consumption ===
-        xSav = CSng(((86400 \ Me.LogIntervalSeconds) * (Me.LoggerTeds.Consumption And &HFI)) * 100 / 1.0E+06) '(mAh/day)
+        DynamicConsumption = CSng(((86400 \ Me.LogIntervalSeconds) * (Me.LoggerTeds.Consumption And &HFI)) * 100 / 1.0E+06) '(mAh/day)
         '=== Remaining life ===
-        xCur -= Me.LoggerTeds.Uptime * xUp '(mAh)
+        Charge -= Me.LoggerTeds.Uptime * StaticConsumption '(mAh)
         ' Each logged event is charged the same as one sample.
-        xCur = CSng(xCur - (Me.LoggerTeds.LogEvents * (Me.LoggerTeds.Consumption And &HFI)) * 100.0 / 1.0E+06) '(mAh)
+        Charge = CSng(Charge - (Me.LoggerTeds.LogEvents * (Me.LoggerTeds.Consumption And &HFI)) * 100.0 / 1.0E+06) '(mAh)
         ' Example: 750 - 100 days × 1.3824 - 144000 events × 3 × 100 / 1e6 = 568.56, and 568.56 /
         ' 1.8144 rounds to 313 days. A negative result is clamped to 0 below.
-        Me.LoggerTeds.RemainingLife = CInt(xCur / (xUp + xSav))  '(days)
+        Me.LoggerTeds.RemainingLife = CInt(Charge / (StaticConsumption + DynamicConsumption))  '(days)
         If LoggerTeds.RemainingLife < 0 Then LoggerTeds.RemainingLife = 0
 
     End Sub 'ParseTedsFromString
@@ -403,7 +400,7 @@ Public Class clIXRARIX1404
     ''' Maps 0..255 back to -128..127. Example: 200 gives -56.
     ''' </summary>
     Private Function ConvByteSignedInt(ByVal b As Byte) As Int32
-        If b > 127 Then Return CInt(b - 256) Else Return CInt(b)
+        If b > 127 Then Return b - 256 Else Return b
     End Function
 
     ''' <summary>
@@ -422,16 +419,16 @@ Public Class clIXRARIX1404
         '| Single query on-line data read-out
         '-------------------------------------------------------
         Dim msr(5) As Single 'reading result
-        Dim i() As Int32 'raw data
+        Dim raw() As Int32 'raw data
         ' CByte throws if SensorMask is outside 0..255.
-        i = ReadRawValues(CByte(SensorMask))
-        msr(0) = SHT15TempLin(i(0), Teds1404.CalOffsetTempr)
+        raw = ReadRawValues(CByte(SensorMask))
+        msr(0) = SHT15TempLin(raw(0), Teds1404.CalOffsetTempr)
         ' Humidity needs the temperature already computed in msr(0).
-        msr(1) = SHT15HumiLin(i(1), msr(0), Teds1404.CalOffsetHumi)
-        msr(2) = Pt1000Celsius(i(2), Teds1404.AuxOfs(0), Teds1404.AuxScl(0))
-        msr(3) = Pt1000Celsius(i(3), Teds1404.AuxOfs(1), Teds1404.AuxScl(1))
-        msr(4) = Pt1000Celsius(i(4), Teds1404.AuxOfs(2), Teds1404.AuxScl(2))
-        msr(5) = Pt1000Celsius(i(5), Teds1404.AuxOfs(3), Teds1404.AuxScl(3))
+        msr(1) = SHT15HumiLin(raw(1), msr(0), Teds1404.CalOffsetHumi)
+        msr(2) = Pt1000Celsius(raw(2), Teds1404.AuxOfs(0), Teds1404.AuxScl(0))
+        msr(3) = Pt1000Celsius(raw(3), Teds1404.AuxOfs(1), Teds1404.AuxScl(1))
+        msr(4) = Pt1000Celsius(raw(4), Teds1404.AuxOfs(2), Teds1404.AuxScl(2))
+        msr(5) = Pt1000Celsius(raw(5), Teds1404.AuxOfs(3), Teds1404.AuxScl(3))
         Return msr
     End Function
 
@@ -447,7 +444,7 @@ Public Class clIXRARIX1404
         x(2) = &HFFFFI : x(3) = &HFFFFI
         x(4) = &HFFFFI : x(5) = &HFFFFI
         'single shot temperature/humidity
-        SensorMask = CByte(SensorMask Or &H1 Or &H2)
+        SensorMask = CByte(SensorMask Or clIXRARIXLogger.eLogSensor.Tempr Or clIXRARIXLogger.eLogSensor.Humi)
         bif.Query("  #" & Me.BaseTeds.MyAdr & "M" & SensorMask.ToString("X02"), Ans, 2500)
         ' Answer layout: 4 hex temperature, one separator, 2 hex humidity, one separator, then 4
         ' hex plus a separator for each requested Pt1000 channel, in order. The last value needs
@@ -490,7 +487,7 @@ Public Class clIXRARIX1404
     Sub StartQuickRead1()
         Dim Ans As String = ""
         ReadoutInfo.SensorsRequested = clIXRARIXLogger.eLogSensor.Tempr
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000) ' Rezeit
+        bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000) ' Get logger time, re-set logger buffer to index=0
         bif.Query(" #" & Me.BaseTeds.MyAdr & "L0101", Ans, 2000) ' Format & Fühler setzen
     End Sub
 
@@ -507,7 +504,7 @@ Public Class clIXRARIX1404
 
     Private Function DecodeRecordFormat0(ByVal recstr As String) As Int32
         '------------------------------------------------------------
-        Dim INdx As Int32 = 0
+        Dim RecCnt As Int32 = 0
         Dim RecSiz, ValBeg As Int32
         Dim Ptr As Int32
         Dim i1, i2 As Int32
@@ -543,23 +540,23 @@ Public Class clIXRARIX1404
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Tempr) <> 0 Then
                 i1 = Int32.Parse(recstr.Substring(Ptr, 4), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Tempr.Value(ValBeg - INdx) = CType(i1, Single)
+                    Tempr.Value(ValBeg - RecCnt) = i1
                 Else
-                    Tempr.Value(ValBeg - INdx) = SHT15TempLin(i1, Teds1404.CalOffsetTempr)
+                    Tempr.Value(ValBeg - RecCnt) = SHT15TempLin(i1, Teds1404.CalOffsetTempr)
                 End If
                 ' Record checksum: the high and low byte of every 4-digit value, plus the humidity
                 ' byte, plus the trailing checksum byte, must total 0 mod 256.
-                Sum += CInt(i1 \ 256 + i1 Mod 256)
+                Sum += i1 \ 256 + i1 Mod 256
                 Ptr += 4
             End If
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Humi) <> 0 Then
                 i2 = Byte.Parse(recstr.Substring(Ptr, 2), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Humi.Value(ValBeg - INdx) = CType(i2, Single)
+                    Humi.Value(ValBeg - RecCnt) = i2
                 Else
                     ' Humidity compensation uses the temperature in the same slot, so the
                     ' temperature block must be decoded before humidity.
-                    Humi.Value(ValBeg - INdx) = SHT15HumiLin(i2, Tempr.Value(ValBeg - INdx), Teds1404.CalOffsetHumi)
+                    Humi.Value(ValBeg - RecCnt) = SHT15HumiLin(i2, Tempr.Value(ValBeg - RecCnt), Teds1404.CalOffsetHumi)
                 End If
                 Sum += i2
                 Ptr += 2
@@ -568,41 +565,41 @@ Public Class clIXRARIX1404
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux1) <> 0 Then
                 i1 = Int32.Parse(recstr.Substring(Ptr, 4), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Me.AuxTempr1.Value(ValBeg - INdx) = CType(i1, Single)
+                    Me.AuxTempr1.Value(ValBeg - RecCnt) = i1
                 Else
-                    Me.AuxTempr1.Value(ValBeg - INdx) = Pt1000Celsius(i1, Teds1404.AuxOfs(0), Teds1404.AuxScl(0))
+                    Me.AuxTempr1.Value(ValBeg - RecCnt) = Pt1000Celsius(i1, Teds1404.AuxOfs(0), Teds1404.AuxScl(0))
                 End If
-                Sum += CInt(i1 \ 256 + i1 Mod 256)
+                Sum += i1 \ 256 + i1 Mod 256
                 Ptr += 4
             End If
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux2) <> 0 Then
                 i1 = Int32.Parse(recstr.Substring(Ptr, 4), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Me.AuxTempr2.Value(ValBeg - INdx) = CType(i1, Single)
+                    Me.AuxTempr2.Value(ValBeg - RecCnt) = i1
                 Else
-                    Me.AuxTempr2.Value(ValBeg - INdx) = Pt1000Celsius(i1, Teds1404.AuxOfs(1), Teds1404.AuxScl(1))
+                    Me.AuxTempr2.Value(ValBeg - RecCnt) = Pt1000Celsius(i1, Teds1404.AuxOfs(1), Teds1404.AuxScl(1))
                 End If
-                Sum += CInt(i1 \ 256 + i1 Mod 256)
+                Sum += i1 \ 256 + i1 Mod 256
                 Ptr += 4
             End If
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux3) <> 0 Then
                 i1 = Int32.Parse(recstr.Substring(Ptr, 4), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Me.AuxTempr3.Value(ValBeg - INdx) = CType(i1, Single)
+                    Me.AuxTempr3.Value(ValBeg - RecCnt) = i1
                 Else
-                    Me.AuxTempr3.Value(ValBeg - INdx) = Pt1000Celsius(i1, Teds1404.AuxOfs(2), Teds1404.AuxScl(2))
+                    Me.AuxTempr3.Value(ValBeg - RecCnt) = Pt1000Celsius(i1, Teds1404.AuxOfs(2), Teds1404.AuxScl(2))
                 End If
-                Sum += CInt(i1 \ 256 + i1 Mod 256)
+                Sum += i1 \ 256 + i1 Mod 256
                 Ptr += 4
             End If
             If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux4) <> 0 Then
                 i1 = Int32.Parse(recstr.Substring(Ptr, 4), Globalization.NumberStyles.AllowHexSpecifier)
                 If Me.ReadoutInfo.IsRawData Then
-                    Me.AuxTempr4.Value(ValBeg - INdx) = CType(i1, Single)
+                    Me.AuxTempr4.Value(ValBeg - RecCnt) = i1
                 Else
-                    Me.AuxTempr4.Value(ValBeg - INdx) = Pt1000Celsius(i1, Teds1404.AuxOfs(3), Teds1404.AuxScl(3))
+                    Me.AuxTempr4.Value(ValBeg - RecCnt) = Pt1000Celsius(i1, Teds1404.AuxOfs(3), Teds1404.AuxScl(3))
                 End If
-                Sum += CInt(i1 \ 256 + i1 Mod 256)
+                Sum += i1 \ 256 + i1 Mod 256
                 Ptr += 4
             End If
             Sum += Byte.Parse(recstr.Substring(Ptr, 2), Globalization.NumberStyles.AllowHexSpecifier)
@@ -613,21 +610,21 @@ Public Class clIXRARIX1404
             ' Decoding stops at the first record that fails its checksum. Only the records before
             ' it are counted, and the next request restarts from the new DataPointsAvailable.
             If Sum = 0 Then
-                INdx += 1
+                RecCnt += 1
             Else
                 Exit Do
             End If
             ' Records beyond the requested count are ignored, even if the answer holds more.
-            If ReadoutInfo.DataPointsAvailable + INdx = ReadoutInfo.DataPointsRequested Then Exit Do
+            If ReadoutInfo.DataPointsAvailable + RecCnt = ReadoutInfo.DataPointsRequested Then Exit Do
         Loop While True
         ' Set flags to indicate valid data
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Tempr) = 0 Then Tempr.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Humi) = 0 Then Humi.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux1) = 0 Then Me.AuxTempr1.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux2) = 0 Then Me.AuxTempr2.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux3) = 0 Then Me.AuxTempr3.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux4) = 0 Then Me.AuxTempr4.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - INdx
-        Return INdx
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Tempr) = 0 Then Tempr.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Humi) = 0 Then Humi.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux1) = 0 Then Me.AuxTempr1.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux2) = 0 Then Me.AuxTempr2.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux3) = 0 Then Me.AuxTempr3.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        If Not (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux4) = 0 Then Me.AuxTempr4.ValidStartIdx = ReadoutInfo.DataPointsRequested - ReadoutInfo.DataPointsAvailable - RecCnt
+        Return RecCnt
     End Function
 
     ''' <summary>
@@ -641,7 +638,7 @@ Public Class clIXRARIX1404
         Dim BaseI As Int32 'masked integer
         Dim RecCnt As Int32 = 0 'decoded records
         Dim BaseSum As Int32 = 0 'sum calculated from base values
-        Dim DiffSum As Int32 'difference value
+        Dim Diff As Int32 'difference value
         Dim Ptr, DiffI As Int32
         ' The shortest answer is 6 characters: a 4-digit base plus a 2-digit checksum.
         If recstr.Length < 6 Then
@@ -654,22 +651,22 @@ Public Class clIXRARIX1404
             Ptr = 4
             For DiffI = Ptr To recstr.Length - 3
                 ' Characters below "0" give negative differences.
-                DiffSum = AscW(recstr.Chars(DiffI)) - 48
-                BaseSum += DiffSum
+                Diff = AscW(recstr.Chars(DiffI)) - 48
+                BaseSum += Diff
                 If (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Tempr) <> 0 Then
-                    Me.Tempr.Value(startidx) = SHT15TempLin(BaseI + DiffSum, Teds1404.CalOffsetTempr)
+                    Me.Tempr.Value(startidx) = SHT15TempLin(BaseI + Diff, Teds1404.CalOffsetTempr)
                 ElseIf (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Humi) <> 0 Then
-                    Humi.Value(startidx) = SHT15HumiLin(BaseI + DiffSum, Tempr.Value(startidx), Teds1404.CalOffsetHumi)
+                    Humi.Value(startidx) = SHT15HumiLin(BaseI + Diff, Tempr.Value(startidx), Teds1404.CalOffsetHumi)
                 ElseIf (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux1) <> 0 Then
                     ' Pt1000 values are stored raw in this format; they are not converted to
                     ' degrees.
-                    Me.AuxTempr1.Value(startidx) = CType(BaseI + DiffSum, Single)
+                    Me.AuxTempr1.Value(startidx) = BaseI + Diff
                 ElseIf (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux2) <> 0 Then
-                    Me.AuxTempr2.Value(startidx) = CType(BaseI + DiffSum, Single)
+                    Me.AuxTempr2.Value(startidx) = BaseI + Diff
                 ElseIf (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux3) <> 0 Then
-                    Me.AuxTempr3.Value(startidx) = CType(BaseI + DiffSum, Single)
+                    Me.AuxTempr3.Value(startidx) = BaseI + Diff
                 ElseIf (Me.ReadoutInfo.SensorsRequested And clIXRARIXLogger.eLogSensor.Aux4) <> 0 Then
-                    Me.AuxTempr4.Value(startidx) = CType(BaseI + DiffSum, Single)
+                    Me.AuxTempr4.Value(startidx) = BaseI + Diff
                 End If
                 startidx += 1
                 RecCnt += 1
@@ -716,7 +713,7 @@ Public Class clIXRARIX1404
         Me.ReadoutInfo.DataPointsAvailable = 0 ' set counters to zero
         Me.ReadoutInfo.SensorsRequested = CType(SensorMask, clIXRARIXLogger.eLogSensor)
         Me.ReadoutInfo.SensorsCompleted = CType(0, clIXRARIXLogger.eLogSensor)
-        Me.ReadoutInfo.SensorsInProgess = CType(0, clIXRARIXLogger.eLogSensor)
+        Me.ReadoutInfo.SensorsInProgress = CType(0, clIXRARIXLogger.eLogSensor)
         Me.ReadoutInfo.ReadoutMethod = Method
         Me.ReadoutInfo.IsRawData = IsRawData
         ' All end indexes are cleared so that channels not requested cannot raise ValBeg in
@@ -785,7 +782,7 @@ Public Class clIXRARIX1404
             GetFmt = LogFmt.ToString("X02") & "00"
             bif.Query(" #" & Me.BaseTeds.MyAdr & "L" & GetFmt, Ans, 2000)
             If Ans <> (GetFmt & "OK") Then Throw New System.Exception("The logger does not support the requested readout format " & GetFmt & ".")
-            Me.ReadoutInfo.SensorsInProgess = Me.ReadoutInfo.SensorsRequested
+            Me.ReadoutInfo.SensorsInProgress = Me.ReadoutInfo.SensorsRequested
             bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l0000", 100, 2500, 2, _
                             AddressOf ReadoutMethod0Callback)
         ElseIf Method = clIXRARIXLogger.eReadoutMethod.compressed Then
@@ -830,27 +827,27 @@ Public Class clIXRARIX1404
             Case clIXRARIX1400Bif.eBifStatus.pending
                 ' A request pending longer than 7500 ms is reported as failed and aborted.
                 If TimeSinceSended > 7500 Then
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgress)
                     DoAbort = True
                 End If
             Case clIXRARIX1400Bif.eBifStatus.failed
-                RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgess)
+                RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgress)
             Case clIXRARIX1400Bif.eBifStatus.success
                 c = DecodeRecordFormat0(RetStr)
                 Me.ReadoutInfo.DataPointsAvailable += c
                 ' A block with no valid record is reported as failed, and no further request is
                 ' sent.
                 If c < 1 Then
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgress)
                 ElseIf Me.ReadoutInfo.DataPointsAvailable >= Me.ReadoutInfo.DataPointsRequested Then
                     ' SensorsCompleted is set only in this method-0 path.
                     Me.ReadoutInfo.SensorsCompleted = Me.ReadoutInfo.SensorsRequested
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.success, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.success, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgress)
                 Else
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.pending, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.pending, PercentCompletedMethod0, Me.ReadoutInfo.SensorsInProgress)
                     ' No next request after an abort, although pending is still reported.
                     If Not AbortReadout Then
-                        Me.ReadoutInfo.SensorsInProgess = Me.ReadoutInfo.SensorsRequested
+                        Me.ReadoutInfo.SensorsInProgress = Me.ReadoutInfo.SensorsRequested
                         ProgressReadoutData()
                     End If
                 End If
@@ -864,22 +861,22 @@ Public Class clIXRARIX1404
         Select Case Status
             Case clIXRARIX1400Bif.eBifStatus.pending
                 If TimeSinceSended > 7500 Then
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgress)
                     DoAbort = True
                 End If
             Case clIXRARIX1400Bif.eBifStatus.failed
-                RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
+                RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgress)
             Case clIXRARIX1400Bif.eBifStatus.success
                 c = DecodeRecordFormat1(RetStr, Me.ReadoutInfo.DataPointsAvailable)
                 Me.ReadoutInfo.DataPointsAvailable += c
                 If c < 1 Then
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.failed, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgress)
                 ElseIf Me.ReadoutInfo.DataPointsAvailable >= Me.ReadoutInfo.DataPointsRequested Then
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.success, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.success, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgress)
                 Else
-                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.pending, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgess)
+                    RaiseEventReadoutProgress(clIXRARIX1400Bif.eBifStatus.pending, PercentCompletedMethod1, Me.ReadoutInfo.SensorsInProgress)
                     If Not AbortReadout Then
-                        Me.ReadoutInfo.SensorsInProgess = Me.ReadoutInfo.SensorsRequested
+                        Me.ReadoutInfo.SensorsInProgress = Me.ReadoutInfo.SensorsRequested
                         ProgressReadoutData()
                     End If
                 End If
@@ -901,10 +898,7 @@ Public Class clIXRARIX1404
     ''' Always returns 0.
     ''' </summary>
     Private Function PercentCompletedMethod1() As Int32
-        Dim i As Int32
-        i = 0
-        If i > 100 Then i = 100
-        Return i
+        Return 0
     End Function
 
     '----------------------------------------------------------------------
