@@ -51,7 +51,7 @@ Public Class clIXRARIX1400Bif
     End Sub
 
     Public Sub Open(ByVal ComPortName As String)
-        Dim start As String
+        Dim InitAnswer As String
         Dim errs As String = ""
 
         ' CurrentComPort is the open marker. Open must be preceded by Close, and any name other
@@ -83,14 +83,14 @@ Public Class clIXRARIX1400Bif
             ' This query has a 500 ms limit and no retry, so a missing answer makes Open throw
             ' TimeoutException. The port is marked open first, so Close still releases it then.
             CurrentComPort = tComPorts.USB
-            QueryString("#Ai", start, 500, False)
+            QueryString("#Ai", InitAnswer, 500, False)
         ElseIf (ComPortName = "HID") Then
             ComPort = New clHidUsb()
             If Not ComPort.Open("1538", "0016", errs) Then ' VID/PID USBach HIDeasy
                 Throw New CommPortException(errs)
             End If
             CurrentComPort = tComPorts.HID
-            QueryString("#Ai", start, 500, False)
+            QueryString("#Ai", InitAnswer, 500, False)
 
         ElseIf (ComPortName = "WLU4") Then
             ComPort = New clRS232()
@@ -117,7 +117,7 @@ Public Class clIXRARIX1400Bif
 
             ' As for USB and HID, the port is marked open before the first query.
             CurrentComPort = tComPorts.WLU4
-            QueryString("#1i", start, 500, False)
+            QueryString("#1i", InitAnswer, 500, False)
         Else
             CurrentComPort = tComPorts.NONE
             Throw New CommPortException("[OPN02] IO port not supported")
@@ -383,7 +383,7 @@ Public Class clIXRARIX1400Bif
         ' Success and failure always end the query. The callback can only end a query that is
         ' still pending, by setting DoAbort.
         If lastReturn <> eBifStatus.pending Then
-            flagDoAbort = True ' ist shit aber Ausnahme!
+            flagDoAbort = True
         End If
 
         If Not flagDoAbort Then

@@ -220,18 +220,18 @@ Public Class clIXRARIX1400Core
             End If
         Next
 
-        Dim i As Integer
+        Dim IntervalMs As Integer
         ' Rounding style "0.05" polls every 1000 ms. Any other value, including the default "0.1",
         ' polls every 200 ms.
         If fTVmain.Settings.GetItem("BUBBLE", "ROUNDSTYLE", "0.1") = "0.05" Then
-            i = 1000
+            IntervalMs = 1000
         Else
-            i = 200
+            IntervalMs = 200
         End If
 
 
 
-        Me.TiltTimer.Interval = i
+        Me.TiltTimer.Interval = IntervalMs
         Me.TiltTimer.Start()
 
     End Sub
@@ -313,7 +313,7 @@ Public Class clIXRARIX1400Core
                 Try
                     CType(ts.Sensor, clIXRARIX1403).BeginMeasurement()
                 Catch ex As Exception
-                    Debug.WriteLine("Exception while TiltMeasuring: " & ex.Message)
+                    Debug.WriteLine("Exception while BeltMeasuring: " & ex.Message)
                 End Try
                 Win32.Sleep(30)
 
@@ -338,9 +338,9 @@ Public Class clIXRARIX1400Core
         If pw <> "ZeroTilt" Then Exit Sub
         If MsgBox("Attention! By clicking OK, the sensor´s output signal" & vbCrLf & "in it´s current position will be set to zero." & vbCrLf & "Please ensure that the sensor is in steady state" & vbCrLf & "temperature condition and not subjected to any" & vbCrLf & "acceleration except earth´s gravity." & vbCrLf & "The sensor must be powered down after zeroing.", MsgBoxStyle.OkCancel + MsgBoxStyle.Exclamation, "Zero Sensor Signal") <> MsgBoxResult.Ok Then Exit Sub
 
-        Dim BitShift As Int16
+        Dim OffsetFactor As Int16
         ' Serials starting with "E" or "F" use a factor of 3 and all others use 1.
-        If Sensor.BaseTeds.Serial(0) = "E" Or Sensor.BaseTeds.Serial(0) = "F" Then BitShift = 3 Else BitShift = 1
+        If Sensor.BaseTeds.Serial(0) = "E" Or Sensor.BaseTeds.Serial(0) = "F" Then OffsetFactor = 3 Else OffsetFactor = 1
         Dim MessungX As Int32 = 0, MessungY As Int32 = 0
 
         Dim RxBuf As String
@@ -361,8 +361,8 @@ Public Class clIXRARIX1400Core
         Debug.WriteLine("Alter OFSa: " & OffsetA)
         Debug.WriteLine("Alter OFSb: " & OffsetB)
 
-        OffsetA += (MessungX * BitShift)
-        OffsetB += (MessungY * BitShift)
+        OffsetA += (MessungX * OffsetFactor)
+        OffsetB += (MessungY * OffsetFactor)
 
         Debug.WriteLine("Neuer OFSa: " & OffsetA)
         Debug.WriteLine("Neuer OFSb: " & OffsetB)

@@ -5,7 +5,7 @@ Public Class clIXRARIX1401AT
     Private Const cUSEROFSBtag As Short = 17
     Private Const cLOCATIONtag As Short = 6
     Private Const cLOCATIONlen As Short = 8
-    Private Const cMOUNTSTRadr As Short = 18
+    Private Const cMOUNTSTRtag As Short = 18
     Private Const cMOUNTSTRlen As Short = 4
     Private Const cCALDATtag As Short = 5
     Private Const cCALDATlen As Short = 10
@@ -86,7 +86,7 @@ Public Class clIXRARIX1401AT
         TiltTeds.LevelTol = (i \ 256) / 10
 
         BaseTeds.ChkSum = ReadSensInt(cCHKSUMtag)
-        Teds1401AT.MountStr = ReadSensStr(cMOUNTSTRadr, cMOUNTSTRlen)
+        Teds1401AT.MountStr = ReadSensStr(cMOUNTSTRtag, cMOUNTSTRlen)
         BaseTeds.CalDate = DateTime.Parse(ReadSensStr(cCALDATtag, cCALDATlen))
         BaseTeds.Location = ReadSensStr(cLOCATIONtag, cLOCATIONlen)
         BaseTeds.Location = BaseTeds.Location.TrimEnd(" ")
@@ -188,12 +188,12 @@ Public Class clIXRARIX1401AT
         WriteSensInt(SensAdr, cCENTERXtag, CType(ToInteger(10 * TiltTeds.CenterX), Short))
         WriteSensInt(SensAdr, cCENTERYtag, CType(ToInteger(10 * TiltTeds.CenterY), Short))
 
-        WriteSensStr(SensAdr, cMOUNTSTRadr, cMOUNTSTRlen, Teds1401AT.MountStr)
+        WriteSensStr(SensAdr, cMOUNTSTRtag, cMOUNTSTRlen, Teds1401AT.MountStr)
         WriteSensStr(SensAdr, cCALDATtag, cCALDATlen, BaseTeds.CalDate.ToString("yyyy-MM-dd"))
         WriteSensStr(SensAdr, cLOCATIONtag, cLOCATIONlen, BaseTeds.Location)
         WriteSensStr(SensAdr, cDUMIDtag, cDUMIDlen, BaseTeds.UserStr)
 
-        ' calulate new checksum
+        ' calculate new checksum
         WriteSensInt(SensAdr, cCHKSUMtag, CalcTedsChecksum)
 
         ' Letzter Schritt: Adresse einschreiben, damit Gatefunktion aktiv wird
@@ -348,12 +348,12 @@ Public Class clIXRARIX1401AT
         If tx.Length <> 14 Then Throw New IXRARIX1400Exception("[RMT03] Answer format error: " + tx)
         If (tx.Substring(4, 1) <> " ") Or (tx.Substring(9, 1) <> " ") Then Throw New IXRARIX1400Exception("[RMT02] Answer format error: " + tx)
 
-        Dim tt As Integer
-        Dim ty As Integer
+        Dim tiltB As Integer
+        Dim tiltA As Integer
         Dim temp As Integer
         Try
-            ty = ParseHexSigned(tx.Substring(0, 4))
-            tt = ParseHexSigned(tx.Substring(5, 4))
+            tiltA = ParseHexSigned(tx.Substring(0, 4))
+            tiltB = ParseHexSigned(tx.Substring(5, 4))
             temp = ParseHexSigned(tx.Substring(10, 4))
         Catch ex As Exception
             Throw New IXRARIX1400Exception("[RMT03] Answer format error: " + tx)
@@ -361,37 +361,37 @@ Public Class clIXRARIX1401AT
 
         Debug.WriteLine("MOUNT " + Teds1401AT.MountStr)
         ' Tilt is in tenths of a degree, with the mount offset subtracted. "L" maps axis B to
-        ' X, and otherwise axis A maps to X. The sign characters flip each axis. Example: tt =
+        ' X, and otherwise axis A maps to X. The sign characters flip each axis. Example: tiltB =
         ' 125, MountOfsB = 5 gives 12.0.
         If Not IgnoreMountInfo Then
             ' consider Sensor-Offset
             If Teds1401AT.MountStr(3) = "L" Then
                 If Teds1401AT.MountStr(2) = "-" Then
-                    TiltByX = -1 * (tt - Teds1401AT.MountOfsB) / 10
+                    TiltByX = -1 * (tiltB - Teds1401AT.MountOfsB) / 10
                 Else
-                    TiltByX = 1 * (tt - Teds1401AT.MountOfsB) / 10
+                    TiltByX = 1 * (tiltB - Teds1401AT.MountOfsB) / 10
                 End If
                 If Teds1401AT.MountStr(1) = "-" Then
-                    TiltByY = 1 * (ty - Teds1401AT.MountOfsA) / 10
+                    TiltByY = 1 * (tiltA - Teds1401AT.MountOfsA) / 10
                 Else
-                    TiltByY = -1 * (ty - Teds1401AT.MountOfsA) / 10
+                    TiltByY = -1 * (tiltA - Teds1401AT.MountOfsA) / 10
                 End If
             Else
                 If Teds1401AT.MountStr(2) = "-" Then
-                    TiltByX = 1 * (ty - Teds1401AT.MountOfsA) / 10
+                    TiltByX = 1 * (tiltA - Teds1401AT.MountOfsA) / 10
                 Else
-                    TiltByX = -1 * (ty - Teds1401AT.MountOfsA) / 10
+                    TiltByX = -1 * (tiltA - Teds1401AT.MountOfsA) / 10
                 End If
                 If Teds1401AT.MountStr(1) = "-" Then
-                    TiltByY = -1 * (tt - Teds1401AT.MountOfsB) / 10
+                    TiltByY = -1 * (tiltB - Teds1401AT.MountOfsB) / 10
                 Else
-                    TiltByY = 1 * (tt - Teds1401AT.MountOfsB) / 10
+                    TiltByY = 1 * (tiltB - Teds1401AT.MountOfsB) / 10
                 End If
             End If
         Else
             ' With mount info ignored, the mapping matches "L" with both signs "+".
-            TiltByX = 1 * (tt - Teds1401AT.MountOfsB) / 10
-            TiltByY = -1 * (ty - Teds1401AT.MountOfsA) / 10
+            TiltByX = 1 * (tiltB - Teds1401AT.MountOfsB) / 10
+            TiltByY = -1 * (tiltA - Teds1401AT.MountOfsA) / 10
         End If
 
         ' Temperature is in 1/16 degree. Example: 400 gives 25.0.
@@ -523,8 +523,8 @@ Public Class clIXRARIX1401AT
         ' Plausibilitätskontrolle
         If (ref < 15) Or (ref > 30) Then Return False
 
-        Dim myraw As Double = ref - raw / 16
-        Dim offs As Integer = Math.Floor(myraw * 16 + 0.5)
+        Dim tempDiff As Double = ref - raw / 16
+        Dim offs As Integer = Math.Floor(tempDiff * 16 + 0.5)
         Teds1401AT.TmprOfs += offs
         success = True
 
@@ -536,7 +536,6 @@ Public Class clIXRARIX1401AT
 
         Dim success As Boolean = False
 
-        Dim i, j As Integer
         Dim k As Double
         Dim tba, tbb, rota, rotb As Double
 
@@ -581,10 +580,8 @@ Public Class clIXRARIX1401AT
         rota = Math.Floor(k * Math.Sin(tba / 10 * (Math.PI / 180.0)) + 0.5)
         rotb = Math.Floor(k * Math.Sin(tbb / 10 * (Math.PI / 180.0)) + 0.5)
 
-        i = CType(rota, Integer)
-        j = CType(rotb, Integer)
-        Teds1401AT.CalOfsA += i
-        Teds1401AT.CalOfsB += j
+        Teds1401AT.CalOfsA += CType(rota, Integer)
+        Teds1401AT.CalOfsB += CType(rotb, Integer)
         success = True
 
         Return success
@@ -596,26 +593,25 @@ Public Class clIXRARIX1401AT
     Public Function CalibrateTilt3Point(ByVal Axis As Char, ByVal RefAngle As Double, ByVal RawZero As Double, ByVal RawPlus As Double, ByVal RawMinus As Double, ByVal Temperature As Double) As Boolean
 
         Dim success As Boolean = False
-        Dim i As Double
+        Dim k As Double
         Dim a As Double
         Dim newslp As Double
         Dim newofs As Double
         Dim newalg As Double
-        Dim scale As Double
         Dim temprs As Short
 
         If BaseTeds.Serial.StartsWith("E") Or BaseTeds.Serial.StartsWith("F") Then
-            i = 2078  'Serie 2000
+            k = 2078  'Serie 2000
             temprs = 2
         Else
-            i = 636 'Serie 3000
+            k = 636 'Serie 3000
             temprs = 1
         End If
 
         a = Math.Sin(RefAngle * Math.PI / 180)
-        newslp = (i * 10000 / 0.5) * a / (RawPlus - RawMinus)                               ' Steigung
+        newslp = (k * 10000 / 0.5) * a / (RawPlus - RawMinus)                               ' Steigung
         ' Offset is zero when RawPlus = -RawMinus.
-        newofs = i * a * (RawPlus + RawMinus) / (RawPlus - RawMinus)                        ' Offset
+        newofs = k * a * (RawPlus + RawMinus) / (RawPlus - RawMinus)                        ' Offset
         ' The angle error is in tenths of a degree and is zero when RawZero lies midway
         ' between RawPlus and RawMinus. The Asin argument must stay within -1 to 1.
         newalg = -1800 / Math.PI * (Math.Asin(((2 * RawZero - RawPlus - RawMinus) * a) / (RawPlus - RawMinus)))     ' Winkelfehler

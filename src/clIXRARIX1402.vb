@@ -247,14 +247,14 @@ Public Class clIXRARIX1402
         Result &= Teds1402.CorrectA.ToString("X04")
         Result &= Teds1402.CorrectB.ToString("X04")
         Result &= CType(Teds1402.TmprOfs, Short).ToString("X04")
-        Result &= CType(Teds1402.TmprScl, Integer).ToString("X04")
+        Result &= Teds1402.TmprScl.ToString("X04")
         Result &= Teds1402.MountOfsA.ToString("X04")
         Result &= Teds1402.MountOfsB.ToString("X04")
         ' Rounds to tenths half away from zero. CenterX 1.26 gives 12.6, then 13, then "000D".
         Result &= CType(ToInteger(10 * TiltTeds.CenterX), Short).ToString("X04")
         Result &= CType(ToInteger(10 * TiltTeds.CenterY), Short).ToString("X04")
         Result &= CType(ToInteger(10 * TiltTeds.LevelTol), Short).ToString("X04")
-        Result &= CType(BaseTeds.ChkSum, Integer).ToString("X04")
+        Result &= BaseTeds.ChkSum.ToString("X04")
         Result &= (BaseTeds.Serial + "    ").Substring(0, 4)
         Result &= (BaseTeds.MyAdr + " ").Substring(0, 1)
         Result &= BaseTeds.CalDate.ToString("yyyy-MM-dd")
@@ -325,7 +325,7 @@ Public Class clIXRARIX1402
         If i < 0 Then
             i += 65536
         End If
-        Dim Result As Long = CType(i \ 256 + i Mod 256, Long)
+        Dim Result As Long = i \ 256 + i Mod 256
         Return CType(Result Mod 256, Integer)
     End Function
 
@@ -375,8 +375,7 @@ Public Class clIXRARIX1402
         CalibrateTemperature = False
         Dim Scale, Offset As Double
         Scale = (ref(0) - ref(1)) / (raw(0) - raw(1))
-        Offset = ((Scale * 65536) * 10)
-        Teds1402.TmprScl = CType(Offset, Int32)
+        Teds1402.TmprScl = CType(Scale * 65536 * 10, Int32)
         Offset = ((Scale * raw(0) - ref(0)))
         Offset = (Offset * 10)
         Teds1402.TmprOfs = CType(Offset, Int32)

@@ -93,7 +93,7 @@ Public Class clIXRARIX1403
 
     End Sub
 
-    'Measures and invokes the MeasurmentResult() event
+    'Measures and invokes the MeasurementResult() event
     Public Sub BeginMeasurement()
         RaiseEvent MeasurementResult(SensorIndex, ReadMeasurement())
     End Sub
@@ -189,7 +189,7 @@ Public Class clIXRARIX1403
         Result &= Teds1403.NumAvg.ToString("X02")
         Result &= Teds1403.ScaleVolt.ToString("X04")
         Result &= Teds1403.ScaleNewton.ToString("X04")
-        Result &= CType(BaseTeds.ChkSum, Integer).ToString("X04")
+        Result &= BaseTeds.ChkSum.ToString("X04")
         Result &= (BaseTeds.Serial + "    ").Substring(0, 4)
         Result &= (BaseTeds.MyAdr + " ").Substring(0, 1)
         Result &= BaseTeds.CalDate.ToString("yyyy-MM-dd")
@@ -235,7 +235,7 @@ Public Class clIXRARIX1403
         If i < 0 Then
             i = 65536 + i
         End If
-        Dim Result As Long = CType(i \ 256 + i Mod 256, Long)
+        Dim Result As Long = i \ 256 + i Mod 256
         Return Result Mod 256
     End Function
 #End Region
