@@ -93,8 +93,8 @@ Partial Friend NotInheritable Class DeviceManagement
         Dim nameChars As Integer = (header.dbch_size - nameOffset) \ 2
         If nameChars <= 0 Then Return False
         Dim name As String = Marshal.PtrToStringUni(New IntPtr(m.LParam.ToInt64 + nameOffset), nameChars)
-        Dim zero As Integer = name.IndexOf(vbNullChar)
-        If zero >= 0 Then name = name.Substring(0, zero)
+        Dim nullIndex As Integer = name.IndexOf(vbNullChar)
+        If nullIndex >= 0 Then name = name.Substring(0, nullIndex)
         Return String.Compare(name, mydevicePathName, True) = 0
     End Function
 

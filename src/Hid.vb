@@ -114,7 +114,7 @@ Friend NotInheritable Class Hid
       ByRef Capabilities As HIDP_CAPS) As Integer
 
     ' Use HidP_GetValueCaps to find out information about the device's value
-    ' controls. HidP_GetCaps is passed the type of report ( 0 = input,
+    ' controls. HidP_GetValueCaps is passed the type of report ( 0 = input,
     ' 1 = output, 2 = feature ) and an empty array of HidP_ValueCaps structures.
 
     Declare Function HidP_GetValueCaps Lib "hid.dll" _

@@ -187,7 +187,7 @@ Public Class UsbRemoteCmd
 
                             myDeviceDetected = True
 
-                            ' Save the DevicePathName for OnDeviceChange().
+                            ' Save the DevicePathName for WndProc.
 
                             DevicePathName = devicePathNames(MemberIndex)
 
@@ -318,10 +318,9 @@ Public Class UsbRemoteCmd
                 Cmd = Cmd.Substring(58)
             End If
             OutputReportBuffer(0) = &H2  ' First byte is report ID.
-            Dim u As Encoding = Encoding.ASCII
             ' Encoding.ASCII turns any non-ASCII character into '?', one byte per character, so
             ' b.Length equals s.Length.
-            Dim b() As Byte = u.GetBytes(s)
+            Dim b() As Byte = Encoding.ASCII.GetBytes(s)
             ' The buffer is reused, so the bytes after a short chunk still hold the previous
             ' chunk; only the length in byte 1 marks the valid text.
             Array.Copy(b, 0, OutputReportBuffer, 2, s.Length)
@@ -362,8 +361,8 @@ Public Class UsbRemoteCmd
     Public Sub Receive(ByRef RecChars As String, ByRef Status As RemoteCmdStatus) Implements IxrarixRemoteInterface.Receive
         Dim InputReportBuffer(60) As Byte
 
-        ' Hid Class driver receives has the input control endpoint request
-        ' NAKS a specific quantity of times until it receives any data (reports)
+        ' The HID class driver requests input reports from the device, which NAKs
+        ' the requests until it has data (reports)
         ' On the device side it usually buffers a report to be returned in response
 
         Status = UsbHidReadReport(InputReportBuffer, 50)
@@ -389,7 +388,7 @@ Public Class UsbRemoteCmd
         Dim Stat As RemoteCmdStatus
         Answer = ""
         Do
-            ' Retrieve the input reports until status is not ' Completed
+            ' Retrieve the input reports until status is not Completed
 
             Stat = UsbHidReadReport(InputReportBuffer, TimeoutIntervalMs)
 
@@ -521,11 +520,11 @@ Public Class UsbRemoteCmd
 
         If Not (Result) Then
             ' ReadFile usually returns false because it's working asynchronously.  
-            Dim TimedOut As Integer = FileIO.WaitForSingleObject( _
+            Dim WaitResult As Integer = FileIO.WaitForSingleObject( _
                     eventObject, _
                     TimeoutIntervalMs)
 
-            Select Case TimedOut
+            Select Case WaitResult
                 ' 0 is WAIT_OBJECT_0, meaning the read finished, and GetOverlappedResult supplies
                 ' BytesRead without waiting again.
                 Case 0

@@ -32,11 +32,10 @@ Friend Class clPlugAndPlay
         Dim LastError As Integer
         Dim res As Boolean
         Dim byteAryGUID() As Byte
-        Dim byteAry3(27) As Byte
-        Dim byteAry3A(27) As Byte
-        Dim byteAry(511) As Byte
+        Dim InterfaceData(27) As Byte
+        Dim DetailData(511) As Byte
         Dim interfaceGuid As Guid
-        ' Set pointers to zero.
+        ' No device information set yet.
         HardwareDeviceInfo = -1
         res = False
         NumberFound = 0 ' no devices found yet
@@ -53,7 +52,6 @@ Friend Class clPlugAndPlay
         HardwareDeviceInfo = Win32.SetupDiGetClassDevs _
             (byteAryGUID, 0, 0, _
             Win32.DIGCF_PRESENT Or Win32.DIGCF_DEVICEINTERFACE)
-        LastError = Win32.GetLastError()
         ' -----------------------------------------------------------
         ' Beginning of do while loop that calls
         ' SetupDiEnumDeviceInterfaces.
@@ -61,25 +59,18 @@ Friend Class clPlugAndPlay
             err = "[PNP04] no handle from SetupDiGetClassDevs"
             GoTo cleanup
         End If
-        '
-        ' Loop to call SetupDiEnumDeviceInterfaces with
-        ' increasing values for MemberIndex.
-        ' Exit the Do While loop when 127 reached. (arbitrary but reasonable)
-        ' The loop ends when the call to
-        ' SetupDiEnumDeviceInterfaces returns False or when
-        ' j > 127.
         j = 0
         ' At most 128 interfaces (member indexes 0 to 127) are listed. ERROR_NO_MORE_ITEMS
         ' ends the loop earlier and is not treated as an error.
         Do While j <= 127
             ' The first four bytes are the record's size field, which the API checks on each
             ' call, so it is set again on every pass.
-            byteAry3(0) = 28
-            byteAry3(1) = 0
-            byteAry3(2) = 0
-            byteAry3(3) = 0
+            InterfaceData(0) = 28
+            InterfaceData(1) = 0
+            InterfaceData(2) = 0
+            InterfaceData(3) = 0
             If Win32.SetupDiEnumDeviceInterfaces _
-                    (HardwareDeviceInfo, 0, byteAryGUID, j, byteAry3) <> 0 Then
+                    (HardwareDeviceInfo, 0, byteAryGUID, j, InterfaceData) <> 0 Then
                 ' -----------------------------------------------------------
                 ' Call SetupDiGetDeviceInterfaceDetail twice.
                 ' First call populates the RequiredSize value
@@ -88,20 +79,16 @@ Friend Class clPlugAndPlay
                 ' with the correct information.
                 ' -----------------------------------------------------------
                 Win32.SetupDiGetDeviceInterfaceDetail _
-                    (HardwareDeviceInfo, byteAry3, Nothing, 0, RequiredSize, Nothing)
-                byteAry3A(0) = 28
-                byteAry3A(1) = 0
-                byteAry3A(2) = 0
-                byteAry3A(3) = 0
+                    (HardwareDeviceInfo, InterfaceData, Nothing, 0, RequiredSize, Nothing)
                 ' The size field is picked by the same RequiredSize > 100 test that later
                 ' decides whether the path is read as two-byte characters.
-                byteAry(0) = CByte(IIf(RequiredSize > 100, 6, 5))
-                byteAry(1) = 0
-                byteAry(2) = 0
-                byteAry(3) = 0
+                DetailData(0) = CByte(IIf(RequiredSize > 100, 6, 5))
+                DetailData(1) = 0
+                DetailData(2) = 0
+                DetailData(3) = 0
                 i = RequiredSize
                 If Win32.SetupDiGetDeviceInterfaceDetail _
-                        (HardwareDeviceInfo, byteAry3, byteAry, _
+                        (HardwareDeviceInfo, InterfaceData, DetailData, _
                         i, RequiredSize, Nothing) <> 0 Then
                     ' -----------------------------------------------------------
                     ' Skip the first four bytes because they are for the size parameter,
@@ -115,13 +102,13 @@ Friend Class clPlugAndPlay
                         ' two-byte terminator is dropped. Example: RequiredSize 110 reads s =
                         ' 4, 6, ..., 106, giving 52 characters.
                         For s = 4 To RequiredSize - 3 Step 2
-                            strFileName = strFileName & Chr(byteAry(s))
+                            strFileName = strFileName & Chr(DetailData(s))
                         Next s
                     Else
                         ' One-byte characters: only the single trailing null is dropped.
                         ' Example: RequiredSize 60 reads bytes 4 to 58, giving 55 characters.
                         For s = 4 To RequiredSize - 2
-                            strFileName = strFileName & Chr(byteAry(s))
+                            strFileName = strFileName & Chr(DetailData(s))
                         Next s
                     End If
                     NumberFound = NumberFound + 1

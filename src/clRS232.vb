@@ -8,7 +8,7 @@ Friend Class clRS232
     Private hSio As IntPtr = IntPtr.Zero
     Private DCB As Win32.tDCB
     '
-    ' SioOpen
+    ' Open
     '
     ' Opens a SIO port and initializes it.
     '
@@ -95,7 +95,6 @@ Friend Class clRS232
         BytesInBuffer = Comstat.cbInQue
         If BytesInBuffer > SioInBuffer.Length Then ReDim SioInBuffer(BytesInBuffer - 1)
         Win32.ReadFile(hSio, SioInBuffer, BytesInBuffer, ByteCount, Nothing)
-        Win32.GetLastError()
         res = True
 
 cleanup:
@@ -235,7 +234,7 @@ cleanup:
     End Function
 
     '
-    ' SioClose
+    ' SioDisconnect
     '
     ' Returns True for success, False for any failure.
     '
@@ -254,7 +253,6 @@ cleanup:
 
         If err = "" Then res = True
 
-cleanup:
         SioDisconnect = res
 
     End Function

@@ -15,7 +15,7 @@ Public Class clSiBulkUsb
     Private AscEncoder As New System.Text.ASCIIEncoding
 
     Private ReadStatus As eReadStatus = eReadStatus.initial
-    Private Enum eReadStatus            'states of finite state machine for Read() function
+    Private Enum eReadStatus            'states of finite state machine for Receive() function
         unknown = 0
         initial = 1                     'start here
         beginpending
@@ -89,9 +89,9 @@ Public Class clSiBulkUsb
         hUSBDevice = Win32.CreateFile _
                     (UsbName & vbNullChar, _
                       Win32.GENERIC_READ Or Win32.GENERIC_WRITE, _
-                      CType(Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, UInt32), _
+                      Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, _
                       0, _
-                      CType(Win32.OPEN_EXISTING, UInt32), 0, 0)
+                      Win32.OPEN_EXISTING, 0, 0)
 
         If hUSBDevice.ToInt32 = -1 Then
             errs = "[OPN02] device handle is invalid"
@@ -101,9 +101,9 @@ Public Class clSiBulkUsb
         hUSBWrite = Win32.CreateFile _
                     (UsbName & "\" & WRITEPIPE & vbNullChar, _
                       Win32.GENERIC_READ Or Win32.GENERIC_WRITE, _
-                      CType(Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, UInt32), _
+                      Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, _
                       0, _
-                      CType(Win32.OPEN_EXISTING, UInt32), 0, 0)
+                      Win32.OPEN_EXISTING, 0, 0)
 
         If hUSBWrite.ToInt32 = -1 Then
             errs = "[OPN04] write handle is invalid"
@@ -116,10 +116,10 @@ Public Class clSiBulkUsb
         hUSBRead = Win32.CreateFile _
                     (UsbName & "\" & READPIPE & vbNullChar, _
                       Win32.GENERIC_READ Or Win32.GENERIC_WRITE, _
-                      CType(Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, UInt32), _
+                      Win32.FILE_SHARE_READ Or Win32.FILE_SHARE_WRITE, _
                       0, _
-                      CType(Win32.OPEN_EXISTING, UInt32), _
-                      CType(Win32.FILE_FLAG_OVERLAPPED, UInt32), 0)
+                      Win32.OPEN_EXISTING, _
+                      Win32.FILE_FLAG_OVERLAPPED, 0)
 
         If hUSBRead.ToInt32 = -1 Then
             errs = "[OPN05] read handle is invalid"
@@ -177,7 +177,7 @@ cleanup:
     Public Function Send(ByVal str As String, ByRef errs As String) As Boolean Implements I1400ComPort.Send
         Dim bOk As Boolean = False
         Dim BuffToSend(Len(str)) As Byte
-        Dim Successful As Integer
+        Dim BytesWritten As Integer
         Dim chunkstr As String
         Dim iBytes As Integer
         Dim bBreak As Boolean
@@ -201,7 +201,7 @@ cleanup:
             Dim iBytesToSend As Integer = Len(chunkstr)
 
             ' A short write counts as a failure, just as a failed call does.
-            bError = Not (Win32.WriteFile(hUSBWrite, BuffToSend, iBytesToSend, Successful, Nothing)) Or (Successful < iBytesToSend)
+            bError = Not (Win32.WriteFile(hUSBWrite, BuffToSend, iBytesToSend, BytesWritten, Nothing)) Or (BytesWritten < iBytesToSend)
             If bError = True Then
                 errs = "[SND01] writefile fails"
                 GoTo cleanup
@@ -242,7 +242,7 @@ cleanup:
         Dim Win32ErrCode As Integer
         Dim str As String = ""
         Dim bOk As Boolean = False
-        Dim BytesCollected As Integer
+        Dim Result As Integer
 
         Do
             Select Case ReadStatus
@@ -256,16 +256,16 @@ cleanup:
                 Case eReadStatus.pending : NextState = CheckRead(Win32ErrCode)
             End Select
             Select Case NextState
-                Case eReadStatus.pending : bOk = True : BytesCollected = 0
-                Case eReadStatus.failed : bOk = True : BytesCollected = Win32ErrCode
-                Case eReadStatus.unknown : bOk = True : BytesCollected = -1
+                Case eReadStatus.pending : bOk = True : Result = 0
+                Case eReadStatus.failed : bOk = True : Result = Win32ErrCode
+                Case eReadStatus.unknown : bOk = True : Result = -1
                 Case eReadStatus.completed
                 Case eReadStatus.beginpending
             End Select
             ReadStatus = NextState
         Loop Until bOk = True
         RecChars = str
-        Receive = BytesCollected
+        Receive = Result
     End Function
 
     Private Function BeginRead(ByRef Win32ErrCode As Integer) As eReadStatus
@@ -278,7 +278,7 @@ cleanup:
         ' opens the same event object; the handle of the read before is closed first.
         If OVERLAPPED(0).hEvent <> IntPtr.Zero Then Win32.CloseHandle(OVERLAPPED(0).hEvent)
         OVERLAPPED(0).hEvent = Win32.CreateEvent _
-            (CType(0, UInt32), CType(1, UInt32), CType(0, UInt32), "EVREAD")
+            (IntPtr.Zero, 1, 0, "EVREAD")
         '
         ' reduce the number of bytes to include the trailing zero
         '
@@ -287,8 +287,8 @@ cleanup:
             Return eReadStatus.completed
         Else
             '
-            ' The read operation failed, so we try to cancel the read operation
-            ' in order to be sure that the Len value is correct (successful)
+            ' ReadFile returned False: the read is pending, or it failed and is cancelled
+            ' so that no bytes are counted
             '
             Win32ErrCode = Win32.GetLastError()
             LastError = Win32ErrCode

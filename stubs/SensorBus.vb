@@ -136,8 +136,7 @@ Friend Class SensorBus
         End Select
 
         If Cmd = "><" Or Cmd = "<<>>" Then Return "OK"
-        Dim Value As String = Settings.GetItem(Section, Cmd, Nothing)
-        Return Value
+        Return Settings.GetItem(Section, Cmd, Nothing)
     End Function
 
     ''' <summary>
