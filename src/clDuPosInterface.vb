@@ -204,7 +204,7 @@ Public Class clDuPosInterface
                         RecIdx = 0
                     End If
                 End If  ' Packet complete
-            End If  ' Packet < 4 Byte
+            End If  ' RecIdx > 4
         Else
             ' Wenn keine Verbindung aufgebaut ist, dann schauen wir, ob wir jetzt eine vorliegen haben...
             ' So any connection at the moment ?

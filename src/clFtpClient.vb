@@ -142,7 +142,7 @@ Public Class clFtpClient
     Private Declare Auto Function InternetFindNextFile Lib _
         "wininet.dll" (ByVal hFind As Integer, <[In](), Out()> ByVal pFindData As Win32FindData _
             ) As Boolean
-    Private Declare Auto Function FtpDeleteFile Lib "wininet.dll" (ByVal hConnect As Integer, ByVal lpDirectory As String) As Boolean
+    Private Declare Auto Function FtpDeleteFile Lib "wininet.dll" (ByVal hConnect As Integer, ByVal lpFileName As String) As Boolean
     Private Declare Auto Function FtpRenameFile Lib "wininet.dll" (ByVal hConnect As Integer, ByVal NameExisting As String, ByVal NewName As String) As Boolean
     Private Declare Auto Function FtpSetCurrentDirectory Lib "wininet.dll" (ByVal hConnect As Integer, ByVal lpDirectory As String) As Boolean
     Private Declare Auto Function FtpCreateDirectory Lib "wininet.dll" (ByVal hConnect As Integer, ByVal lpDirectory As String) As Boolean
@@ -201,13 +201,11 @@ Public Class clFtpClient
     End Function
 
     Public Function Close() As Boolean
-        Dim b As Boolean
-
         ' The flag is cleared first, so later calls fail with [FTP03] whatever the handle closes
         ' return; their results are not used.
         mIsConnected = False
-        b = Me.InternetCloseHandle(hftp)
-        b = Me.InternetCloseHandle(hinet)
+        Me.InternetCloseHandle(hftp)
+        Me.InternetCloseHandle(hinet)
         Return True
     End Function
 
@@ -297,13 +295,12 @@ Public Class clFtpClient
     Public Function DownloadFile(ByVal remotefilename As String, ByVal localfilename As String)
         If Not mIsConnected Then Throw New FtpException("[FTP03] not connected")
         If TransferType = eTransferType.Ascii Then
-            ' False for fFailIfExists means an existing local file is overwritten. 1 and 2 equal
-            ' FTP_TRANSFER_TYPE_ASCII and FTP_TRANSFER_TYPE_BINARY.
-            If Not FtpGetFile(Me.hftp, remotefilename & Chr(0), localfilename & Chr(0), False, FILE_ATTRIBUTE_NORMAL, 1, dwmycontext) Then
+            ' False for fFailIfExists means an existing local file is overwritten.
+            If Not FtpGetFile(Me.hftp, remotefilename & Chr(0), localfilename & Chr(0), False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_ASCII, dwmycontext) Then
                 Throw New FtpException("[FTP05] GET file failed")
             End If
         Else
-            If Not FtpGetFile(Me.hftp, remotefilename & Chr(0), localfilename & Chr(0), False, FILE_ATTRIBUTE_NORMAL, 2, dwmycontext) Then
+            If Not FtpGetFile(Me.hftp, remotefilename & Chr(0), localfilename & Chr(0), False, FILE_ATTRIBUTE_NORMAL, FTP_TRANSFER_TYPE_BINARY, dwmycontext) Then
                 Throw New FtpException("[FTP05] GET file failed")
             End If
         End If
@@ -312,12 +309,11 @@ Public Class clFtpClient
     Public Function UploadFile(ByVal localfilename As String, ByVal remotefilename As String)
         If Not mIsConnected Then Throw New FtpException("[FTP03] not connected")
         If TransferType = eTransferType.Ascii Then
-            ' Flags 1 and 2 select ASCII and binary transfer as in DownloadFile.
-            If Not FtpPutFile(hftp, localfilename & Chr(0), remotefilename & Chr(0), 1, dwmycontext) Then
+            If Not FtpPutFile(hftp, localfilename & Chr(0), remotefilename & Chr(0), FTP_TRANSFER_TYPE_ASCII, dwmycontext) Then
                 Throw New FtpException("[FTP04] PUT file failed")
             End If
         Else
-            If Not FtpPutFile(hftp, localfilename & Chr(0), remotefilename & Chr(0), 2, dwmycontext) Then
+            If Not FtpPutFile(hftp, localfilename & Chr(0), remotefilename & Chr(0), FTP_TRANSFER_TYPE_BINARY, dwmycontext) Then
                 Throw New FtpException("[FTP04] PUT file failed")
             End If
         End If
@@ -327,7 +323,7 @@ Public Class clFtpClient
         Dim dwError As Integer
         ' Holds 1024 characters. WinINet keeps the last server reply per thread, so this has to
         ' run on the thread of the failed call.
-        Dim psb As New StringBuilder(INTERNET_FLAG_HYPERLINK)
+        Dim psb As New StringBuilder(1024)
         InternetGetLastResponseInfo(dwError, psb, psb.Capacity)
         Return "[" & dwError.ToString & "] " & psb.ToString()
     End Function

@@ -24,7 +24,7 @@ Public Class clLoadCellList
 
     Public Sub ReadFromIni(ByVal PathFileName As String)
         Dim tmp() As String
-        Dim tmp2 As Double
+        Dim Sensitivity As Double
         Dim sl As System.IO.StreamReader
         Dim str As String
         Dim nfi As New System.Globalization.NumberFormatInfo
@@ -64,7 +64,7 @@ Public Class clLoadCellList
                                 ' as 1.25 whatever the current culture is. The spaces WriteToIni
                                 ' puts around '=' are dropped from the name.
                                 tmp(1) = tmp(1).Replace(",", ".")
-                                tmp2 = Double.Parse(tmp(1), nfi)
+                                Sensitivity = Double.Parse(tmp(1), nfi)
 
                                 cnt = cnt + 1
                                 ' The array grows only after the value parses, so lines with a bad
@@ -72,7 +72,7 @@ Public Class clLoadCellList
                                 ' entry, and IndexOf finds only the first.
                                 ReDim Preserve mItems(cnt - 1)
                                 mItems(cnt - 1).Name = tmp(0).Trim
-                                mItems(cnt - 1).Sensitivity = tmp2
+                                mItems(cnt - 1).Sensitivity = Sensitivity
                             Catch e As Exception
                             End Try
                         End If
@@ -104,7 +104,7 @@ Public Class clLoadCellList
     End Sub
 
     Public Sub WriteToIni(ByVal PathFileName As String)
-        Dim cnt As Integer, za As String
+        Dim cnt As Integer, CenterTolStr As String
         Dim nfi As New System.Globalization.NumberFormatInfo
         'If No ',' number format is used
         nfi.NumberDecimalSeparator = "."
@@ -123,13 +123,13 @@ Public Class clLoadCellList
             Exit Sub
         End Try
 
-        za = ""
-        za = za & Setpoints(0).Center.ToString & "/" & Setpoints(0).Tolerance.ToString
+        CenterTolStr = ""
+        CenterTolStr = CenterTolStr & Setpoints(0).Center.ToString & "/" & Setpoints(0).Tolerance.ToString
         For cnt = 1 To Setpoints.Length - 1
-            za = za & ", "
-            za = za & Setpoints(cnt).Center.ToString & "/" & Setpoints(cnt).Tolerance.ToString
+            CenterTolStr = CenterTolStr & ", "
+            CenterTolStr = CenterTolStr & Setpoints(cnt).Center.ToString & "/" & Setpoints(cnt).Tolerance.ToString
         Next cnt
-        sl.WriteLine("Center/Tol = " & za)
+        sl.WriteLine("Center/Tol = " & CenterTolStr)
 
         For cnt = 0 To mItems.Length - 1
             ' "F03" keeps three decimals, so 1.23456 is saved as "1.235". Reading it back loses
@@ -216,7 +216,7 @@ Public Class clLoadCellList
     Public Function CalcSensitivity(ByVal RawZero As Integer, ByVal RawFixed As Integer, ByVal RefFixed As Double) As Double
         ' Example: zero 1000, loaded 6000, reference 50 gives 100 counts per unit. A RefFixed of 0
         ' yields Infinity or NaN, not an exception.
-        CalcSensitivity = CDbl(RawFixed - RawZero) / CDbl(RefFixed - 0)
+        CalcSensitivity = CDbl(RawFixed - RawZero) / RefFixed
     End Function
 
     Public Structure tLoadCell

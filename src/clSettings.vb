@@ -1,8 +1,8 @@
+''' <summary>
+''' Sections keep the order in which they were first added, and items keep their order
+''' within a section. SaveToIni writes them in that order.
+''' </summary>
 Partial Public Class clSettings
-    ''' <summary>
-    ''' Sections keep the order in which they were first added, and items keep their order
-    ''' within a section. SaveToIni writes them in that order.
-    ''' </summary>
     Private IsDirty As Boolean
     Private FileName As String
     Private mStorageMethod As eStorageMethod

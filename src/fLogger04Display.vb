@@ -8,7 +8,7 @@ Public Class fLogger04Display
     ''' Must be set through the ShowDialog overload before the form activates; Activated and all
     ''' handlers use it without a check.
     ''' </summary>
-    Private WithEvents Logger As clIXRARIX1404         ' LogReadOut object (LogFile=0)
+    Private WithEvents Logger As clIXRARIX1404
 
     Private IsDialogInitialized As Boolean = False     ' Flag indicates if dialog has already been initialized
     ''' <summary>
@@ -62,7 +62,7 @@ Public Class fLogger04Display
     End Sub
 
     Private Sub ComboBox1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBox1.SelectedIndexChanged
-        Dim ReadoutInterval As Integer
+        Dim NumSteps As Integer
         Dim ReadoutDur As Integer
 
         If ComboBox1.SelectedItem Is Nothing Then Exit Sub
@@ -76,11 +76,11 @@ Public Class fLogger04Display
             ReadoutDur = Logger.ParseSecondsFromString(CStr(ComboBox1.SelectedItem))
             ' Sample count covering the span with both ends included: 300 s at a 10 s log interval
             ' gives 31.
-            ReadoutInterval = CInt(ReadoutDur / Logger.LogIntervalSeconds) + 1
+            NumSteps = CInt(ReadoutDur / Logger.LogIntervalSeconds) + 1
         Catch ex As Exception
-            ' Seelect default interval
-            ReadoutInterval = 32
-            ReadoutDur = (ReadoutInterval - 1) * Logger.LogIntervalSeconds
+            ' Select default sample count
+            NumSteps = 32
+            ReadoutDur = (NumSteps - 1) * Logger.LogIntervalSeconds
         End Try
 
         ' The time span stays locked until the readout ends, so no second readout starts over it.
@@ -120,13 +120,13 @@ Public Class fLogger04Display
             End If
         Catch ex As Exception
 
-            ' Display Open File Dialogue Cancel Error
+            ' Export failed
             MsgBox("Files could not be written.", MsgBoxStyle.Critical, "File export")
         End Try
 
     End Sub
 
-    Private Sub fLoggerDisplay_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
+    Private Sub fLogger04Display_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
         Dim WarningDateMsg As String
         Dim YearIncr As Integer
         Dim WarnIntervalStr As String
@@ -275,12 +275,12 @@ Public Class fLogger04Display
     End Sub
 
     Private Sub GraphDisplayInit(ByVal SensorMask As Integer, ByVal TimeSpan As Single, ByVal TimeUnit As String)
-        Dim axInfo As Rectangle
+        Dim PlotRectangle As Rectangle
 
         ' 30 px left margin for axis labels, 10 px right. Example: width 872 leaves 832 px for the
         ' plot.
-        axInfo = New Rectangle(30, 0, PictureBox1.Width - 40, PictureBox1.Height)
-        Graph = New clXYGraph(PictureBox1, axInfo)
+        PlotRectangle = New Rectangle(30, 0, PictureBox1.Width - 40, PictureBox1.Height)
+        Graph = New clXYGraph(PictureBox1, PlotRectangle)
 
         ' The x axis runs from minus the span to 0, so 0 is the newest sample.
         Graph.InitXAxis(-TimeSpan, 0, -1, TimeUnit, "Time")
@@ -317,10 +317,10 @@ Public Class fLogger04Display
         End If
 
         ' Add limit cursors
-        MinLimitCursor = CInt(Graph.AddYCursor(TemprAx, 0))
+        MinLimitCursor = Graph.AddYCursor(TemprAx, 0)
         ' Limit cursors always sit on the temperature axis; 0 and 100 match the "none" entry and
         ' lie outside the 15 to 35 °C range.
-        MaxLimitCursor = CInt(Graph.AddYCursor(TemprAx, 100))
+        MaxLimitCursor = Graph.AddYCursor(TemprAx, 100)
 
 
         ' Clear Graph
@@ -342,27 +342,27 @@ Public Class fLogger04Display
         Dim Aux3Pts As Integer
         Dim Aux4Pts As Integer
         Dim PtIdx As Integer
-        Dim XPointF As Double
+        Dim XstepInUnit As Double
 
         ' Number of points in each graph
         ' ------------------------------
 
         ' Convert interval from seconds into Graph time Scale
         If Graph.XAxis.UnitStr = "min" Then      ' Convert interval minutes to graph scale
-            ' Only the units min, h, d and s are mapped; any other unit leaves XPointF at 0.
+            ' Only the units min, h, d and s are mapped; any other unit leaves XstepInUnit at 0.
             ' Example: a 10 s log interval on an "h" axis gives 10 / 3600 ≈ 0.00278 h per point.
-            XPointF = (Logger.LogIntervalSeconds / 60)
+            XstepInUnit = (Logger.LogIntervalSeconds / 60)
         ElseIf Graph.XAxis.UnitStr = "h" Then
-            XPointF = (Logger.LogIntervalSeconds / 3600)
+            XstepInUnit = (Logger.LogIntervalSeconds / 3600)
         ElseIf Graph.XAxis.UnitStr = "d" Then
-            XPointF = (Logger.LogIntervalSeconds / (3600 * 24))
+            XstepInUnit = (Logger.LogIntervalSeconds / (3600 * 24))
         ElseIf Graph.XAxis.UnitStr = "s" Then
-            XPointF = Logger.LogIntervalSeconds
+            XstepInUnit = Logger.LogIntervalSeconds
         End If
 
         ' The masked value is used as a Boolean, so any nonzero bit counts as True.
         If SensorsInProgress And clIXRARIXLogger.eLogSensor.Tempr Then
-            ' Newest sample goes last in the array at X = 0, older ones step left by XPointF.
+            ' Newest sample goes last in the array at X = 0, older ones step left by XstepInUnit.
             ' Example: ValidStartIdx 0 and ValidEndIdx 5 give 5 points from indexes 5 down to 1,
             ' so the sample at ValidStartIdx is not drawn. Zero points give an empty array and the
             ' loop does not run.
@@ -370,7 +370,7 @@ Public Class fLogger04Display
             ' ReDim without Preserve; every progress event rebuilds the whole curve.
             ReDim Graph.Curves(TemprCurve).DataPoints(TemprPts - 1)        ' Redim to new size
             For PtIdx = 0 To TemprPts - 1
-                Graph.Curves(TemprCurve).DataPoints(TemprPts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(TemprCurve).DataPoints(TemprPts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(TemprCurve).DataPoints(TemprPts - 1 - PtIdx).Y = Logger.Tempr.Value(Logger.Tempr.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -379,7 +379,7 @@ Public Class fLogger04Display
             HumiPts = Logger.Humi.ValidEndIdx - Logger.Humi.ValidStartIdx
             ReDim Graph.Curves(HumiCurve).DataPoints(HumiPts - 1)
             For PtIdx = 0 To HumiPts - 1
-                Graph.Curves(HumiCurve).DataPoints(HumiPts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(HumiCurve).DataPoints(HumiPts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(HumiCurve).DataPoints(HumiPts - 1 - PtIdx).Y = Logger.Humi.Value(Logger.Humi.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -388,7 +388,7 @@ Public Class fLogger04Display
             Aux1Pts = Logger.AuxTempr1.ValidEndIdx - Logger.AuxTempr1.ValidStartIdx
             ReDim Graph.Curves(Aux1Curve).DataPoints(Aux1Pts - 1)
             For PtIdx = 0 To Aux1Pts - 1
-                Graph.Curves(Aux1Curve).DataPoints(Aux1Pts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(Aux1Curve).DataPoints(Aux1Pts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(Aux1Curve).DataPoints(Aux1Pts - 1 - PtIdx).Y = Logger.AuxTempr1.Value(Logger.AuxTempr1.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -396,7 +396,7 @@ Public Class fLogger04Display
             Aux2Pts = Logger.AuxTempr2.ValidEndIdx - Logger.AuxTempr2.ValidStartIdx
             ReDim Graph.Curves(Aux2Curve).DataPoints(Aux2Pts - 1)
             For PtIdx = 0 To Aux2Pts - 1
-                Graph.Curves(Aux2Curve).DataPoints(Aux2Pts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(Aux2Curve).DataPoints(Aux2Pts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(Aux2Curve).DataPoints(Aux2Pts - 1 - PtIdx).Y = Logger.AuxTempr2.Value(Logger.AuxTempr2.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -404,7 +404,7 @@ Public Class fLogger04Display
             Aux3Pts = Logger.AuxTempr3.ValidEndIdx - Logger.AuxTempr3.ValidStartIdx
             ReDim Graph.Curves(Aux3Curve).DataPoints(Aux3Pts - 1)
             For PtIdx = 0 To Aux3Pts - 1
-                Graph.Curves(Aux3Curve).DataPoints(Aux3Pts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(Aux3Curve).DataPoints(Aux3Pts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(Aux3Curve).DataPoints(Aux3Pts - 1 - PtIdx).Y = Logger.AuxTempr3.Value(Logger.AuxTempr3.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -412,7 +412,7 @@ Public Class fLogger04Display
             Aux4Pts = Logger.AuxTempr4.ValidEndIdx - Logger.AuxTempr4.ValidStartIdx
             ReDim Graph.Curves(Aux4Curve).DataPoints(Aux4Pts - 1)
             For PtIdx = 0 To Aux4Pts - 1
-                Graph.Curves(Aux4Curve).DataPoints(Aux4Pts - 1 - PtIdx).X = CSng(-PtIdx * XPointF)
+                Graph.Curves(Aux4Curve).DataPoints(Aux4Pts - 1 - PtIdx).X = CSng(-PtIdx * XstepInUnit)
                 Graph.Curves(Aux4Curve).DataPoints(Aux4Pts - 1 - PtIdx).Y = Logger.AuxTempr4.Value(Logger.AuxTempr4.ValidEndIdx - PtIdx)
             Next PtIdx
         End If
@@ -423,7 +423,7 @@ Public Class fLogger04Display
         Me.Refresh()
     End Sub
 
-    Private Sub fLoggerDisplay_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub fLogger04Display_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' Stops a running readout and the timer so no tick reads the logger after closing.
         Logger.AbortReadout = True
         OnlineDisplayTimer.Stop()
@@ -485,7 +485,7 @@ Public Class fLogger04Display
     End Sub
 
     Private Sub OnlineDisplayTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles OnlineDisplayTimer.Tick
-        Dim aux As Byte
+        Dim SensorMask As Byte
         If IsOnlineDisplayEnabled Then
             ' Firmware revision A fills only the internal temperature box; the external box keeps
             ' its text.
@@ -494,14 +494,14 @@ Public Class fLogger04Display
             Else
 
                 ' Read Temperature
-                aux = CType(Logger.LoggerTeds.ChannelsAvail, Byte)
+                SensorMask = CType(Logger.LoggerTeds.ChannelsAvail, Byte)
                 ' ChannelsAvail is narrowed to a Byte, which throws above 255, and is passed as
                 ' the channel. Elements 2 and 3 of the result go to the internal and external
                 ' boxes.
-                TextBox4.Text = Logger.ReadMeasurement(CType(aux, Integer))(2).ToString("F1")
+                TextBox4.Text = Logger.ReadMeasurement(SensorMask)(2).ToString("F1")
 
                 ' Read External temperature
-                TextBox5.Text = Logger.ReadMeasurement(CType(aux, Integer))(3).ToString("F1")
+                TextBox5.Text = Logger.ReadMeasurement(SensorMask)(3).ToString("F1")
             End If
         End If
     End Sub

@@ -102,7 +102,7 @@ Public Class fLoggerDisplay
         Dim CalNeededString As String = ""
         Dim SensorString As String = ""
         Dim YearsCalValid As Integer = 1
-        Dim XadeChCalPeriod As String = ""
+        Dim WarnIntervalStr As String = ""
 
         ' Activated fires whenever the form regains focus. The flag makes this setup run once per
         ' ShowDialog.
@@ -144,13 +144,13 @@ Public Class fLoggerDisplay
             End If
 
             'Calibration warning
-            XadeChCalPeriod = fTVmain.Settings.GetItem("TEMP/HUMI", "CALWARNINTERVAL", "1")
+            WarnIntervalStr = fTVmain.Settings.GetItem("TEMP/HUMI", "CALWARNINTERVAL", "1")
             ' "0" and any unknown value leave a one-year interval.
-            If XadeChCalPeriod = "0" Then
+            If WarnIntervalStr = "0" Then
                 YearsCalValid = 1           'Do not use '0' to avoid permanent warning message
-            ElseIf XadeChCalPeriod = "1" Then
+            ElseIf WarnIntervalStr = "1" Then
                 YearsCalValid = 1
-            ElseIf XadeChCalPeriod = "2" Then
+            ElseIf WarnIntervalStr = "2" Then
                 YearsCalValid = 2
             End If
             ' A sensor calibrated on a given day warns from that day plus YearsCalValid years on.

@@ -2,7 +2,7 @@ Imports System.Linq
 Imports System.Reflection
 
 ''' <summary>
-''' Belt tension (J8): toolbar button 3 opens one scale per 1403; load cell and range chosen, zero
+''' Belt tension: toolbar button 3 opens one scale per 1403; load cell and range chosen, zero
 ''' taken from five readings, tension shown in N, green or red by tolerance; off stores positions.
 ''' </summary>
 Public Class BeltTests

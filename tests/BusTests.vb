@@ -1,5 +1,5 @@
 ''' <summary>
-''' The bus job (J3, J11, J13) through the program's own classes on a bus file the test writes.
+''' Scanning the bus, battery low and the bus transports through the program's own classes on a bus file the test writes.
 ''' </summary>
 Public Class BusTests
     ' One sensor of each kind at addresses 1 to 5 (taken from stubs/SensorBus.ini), address 6 empty,

@@ -2,7 +2,7 @@ Imports System.Linq
 Imports System.Reflection
 
 ''' <summary>
-''' Reading the loggers (J6, J7): toolbar button 1 opens fLoggerDisplay for each 1401H and
+''' Reading the loggers: toolbar button 1 opens fLoggerDisplay for each 1401H and
 ''' fLogger04Display for each 1404, on a bus file the test writes.
 ''' </summary>
 Public Class LoggerTests

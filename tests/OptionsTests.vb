@@ -1,5 +1,5 @@
 ''' <summary>
-''' The options job (J9) through toolbar button 4 and the settings kept from start to close (J1, J2).
+''' The options dialog through toolbar button 4 and the settings kept from start to close.
 ''' </summary>
 Public Class OptionsTests
     ' Sensors at addresses 1 to 5 (stubs/SensorBus.ini); Moved has sensors at 2 and 4 only.

@@ -1,7 +1,7 @@
 Imports System.Linq
 
 ''' <summary>
-''' The sensor setup job (J10): EditTedsRequest opens a kind's dialog with the TEDS read from the
+''' The sensor setup dialogs: EditTedsRequest opens a kind's dialog with the TEDS read from the
 ''' sensor; OK writes the edited values, which a fresh scan reads back. Stand-in: stubs/SensorBus.ini,
 ''' 1401AT at 1, 1402 at 2, 1403 at 3, 1404 at 4, 1401H at 5.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports System.Net.Sockets
 
 ''' <summary>
-''' The tilt job (J4) and the TVserver (J5) through fTVmain on a bus file the test writes.
+''' Measuring tilt and the TVserver through fTVmain on a bus file the test writes.
 ''' </summary>
 Public Class TiltTests
     ' A 1401AT at address 1 (mount ":+-L", offsets A 5, B -10) reading A 55, B 130, 400/16 degrees C,
