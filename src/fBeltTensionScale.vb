@@ -55,7 +55,7 @@ Public Class fBeltTensionScale
         End Set
     End Property
     Private IsVisible As Boolean = False
-    Private TriDevi As Single = 0
+    Private PointerDeviation As Single = 0
     Private CenterTension As Integer = 50
     Private TensionStr As String = "--"
     Private ScaleStr0 As String = "00" 'tension sc. CE-2tol
@@ -100,7 +100,7 @@ Public Class fBeltTensionScale
     End Sub
 
     Private Sub ZeroButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ZeroButton.Click
-        Dim CurveN As Integer
+        Dim RangeIndex As Integer
 
         ' Starts a new zero. The next five UpdateDisplay calls collect the offset.
         If DisplayMode = eDisplayMode.Measure Then
@@ -108,15 +108,15 @@ Public Class fBeltTensionScale
             ZeroMeasuresCount = 0
             ZeroComp = 0
         Else
-            CurveN = CenterCombo.SelectedIndex
+            RangeIndex = CenterCombo.SelectedIndex
             If LoadCells Is Nothing Then Exit Sub
             With LoadCells
                 ' Scale labels for centre 50 and tolerance 5 read 40, 45, 50 and 55.
-                CenterTension = .Setpoints(CurveN).Center
-                ScaleStr0 = (.Setpoints(CurveN).Center - (2 * .Setpoints(CurveN).Tolerance)).ToString
-                ScaleStr1 = (.Setpoints(CurveN).Center - .Setpoints(CurveN).Tolerance).ToString
-                ScaleStr2 = .Setpoints(CurveN).Center.ToString
-                ScaleStr3 = (.Setpoints(CurveN).Center + .Setpoints(CurveN).Tolerance).ToString
+                CenterTension = .Setpoints(RangeIndex).Center
+                ScaleStr0 = (.Setpoints(RangeIndex).Center - (2 * .Setpoints(RangeIndex).Tolerance)).ToString
+                ScaleStr1 = (.Setpoints(RangeIndex).Center - .Setpoints(RangeIndex).Tolerance).ToString
+                ScaleStr2 = .Setpoints(RangeIndex).Center.ToString
+                ScaleStr3 = (.Setpoints(RangeIndex).Center + .Setpoints(RangeIndex).Tolerance).ToString
             End With
 
             ' Index 0 is the "none" entry, so combo index minus one is the LoadCells item index.
@@ -244,19 +244,19 @@ Public Class fBeltTensionScale
                     Tension = Tension - ZeroComp
                     ' Shown in whole newtons.
                     TensionStr = Tension.ToString("F0")
-                    TriDevi = Tension - CenterTension
+                    PointerDeviation = Tension - CenterTension
                     ' Clamped to ±2 tolerances so the pointer stays within the drawn scale.
-                    If TriDevi > 2 * Tolerance Then TriDevi = 2 * Tolerance
-                    If TriDevi < -2 * Tolerance Then TriDevi = -2 * Tolerance
+                    If PointerDeviation > 2 * Tolerance Then PointerDeviation = 2 * Tolerance
+                    If PointerDeviation < -2 * Tolerance Then PointerDeviation = -2 * Tolerance
                     ' The limit is inclusive: exactly ±Tolerance still counts as in tolerance.
-                    If System.Math.Abs(TriDevi) <= Tolerance Then
+                    If System.Math.Abs(PointerDeviation) <= Tolerance Then
                         TriBrush = GreenBrush
                     Else
                         TriBrush = RedBrush
                     End If
                 Case eZeroStatus.NotZeroed
                     ' Parks the pointer at the left end of the scale until zeroed.
-                    TriDevi = -2 * Tolerance
+                    PointerDeviation = -2 * Tolerance
                     TensionStr = "--"
                     TriBrush = GrayBrush
                 Case eZeroStatus.Zeroing
@@ -273,7 +273,7 @@ Public Class fBeltTensionScale
                     End If
                     TriBrush = GrayBrush
                     ' Centres the pointer in grey while zero samples are being collected.
-                    TriDevi = 0
+                    PointerDeviation = 0
                     TensionStr = "=="
             End Select
         End With 'LoadCells
@@ -299,26 +299,25 @@ Public Class fBeltTensionScale
         If Not LoadCells Is Nothing Then Tolerance = LoadCells.Setpoints(CenterCombo.SelectedIndex).Tolerance
 
         If IsVisible = False Then Exit Sub
-        ' ? bzw. o mit Tension Warn Status aus LoadCells
 
         If DisplayMode = eDisplayMode.Measure Then
             TextSize = g.MeasureString(LocationString, LocFont)
             ' Places the text so that its bottom lines up with the bottom of the zero button.
-            Dim VertCent As Integer = CInt(ZeroButton.Top + ZeroButton.Height - TextSize.Height)
+            Dim TextTop As Integer = CInt(ZeroButton.Top + ZeroButton.Height - TextSize.Height)
             Select Case ZeroStatus
                 Case eZeroStatus.NotZeroed 'nicht zeroed, SmartMonitor hat gestartet, ist aber noch nicht zum ersten Mal gezeroed worden
                     If LocDispToggleFlag Then
-                        g.DrawString(LocationString, LocFont, BlackBrush, 5, VertCent)
+                        g.DrawString(LocationString, LocFont, BlackBrush, 5, TextTop)
                     Else
-                        g.DrawString("not zeroed", LocFont, RedBrush, 5, VertCent)
+                        g.DrawString("not zeroed", LocFont, RedBrush, 5, TextTop)
                     End If
                     ' Flips on every paint, so the location and "not zeroed" alternate with each
                     ' repaint.
                     LocDispToggleFlag = Not (LocDispToggleFlag) ' ZeroStatus = 0
                 Case eZeroStatus.Zeroed
-                    g.DrawString(LocationString, LocFont, BlackBrush, 5, VertCent) ' ZeroStatus = 2
+                    g.DrawString(LocationString, LocFont, BlackBrush, 5, TextTop) ' ZeroStatus = 2
                 Case eZeroStatus.Zeroing 'zeroing...
-                    g.DrawString("zeroing...", LocFont, GreenBrush, 5, VertCent) ' ZeroStatus = 1
+                    g.DrawString("zeroing...", LocFont, GreenBrush, 5, TextTop) ' ZeroStatus = 1
             End Select
 
             ' Skala in Newton-Waage links-mitte-rechts
@@ -352,10 +351,10 @@ Public Class fBeltTensionScale
             g.DrawString(" N", AxFont, GrayBrush, ScaleRectR.Right - TextSize.Width / 2, ScaleRectR.Bottom + 3)
 
             ' Dreieck
-            TriCorners(0).X = ScaleRectM.Left + CInt((Tolerance + TriDevi) * 5 / Tolerance * f)
+            TriCorners(0).X = ScaleRectM.Left + CInt((Tolerance + PointerDeviation) * 5 / Tolerance * f)
             ' The base corners sit 10 px either side of the tip.
-            TriCorners(1).X = ScaleRectM.Left + CInt((Tolerance + TriDevi) * 5 / Tolerance * f) + 10
-            TriCorners(2).X = ScaleRectM.Left + CInt((Tolerance + TriDevi) * 5 / Tolerance * f) - 10
+            TriCorners(1).X = ScaleRectM.Left + CInt((Tolerance + PointerDeviation) * 5 / Tolerance * f) + 10
+            TriCorners(2).X = ScaleRectM.Left + CInt((Tolerance + PointerDeviation) * 5 / Tolerance * f) - 10
             g.FillPolygon(TriBrush, TriCorners)
             If BigDigitsVisible = True Then
                 ' Zahlenwert

@@ -102,10 +102,10 @@ Public Class fChestPressure
         ' Thresholds descend, and the index of the first one the raw value reaches is the level,
         ' so large raw values give low levels: 500 gives 1, 40 gives 11. The final 0 means any
         ' non-negative value from the 4-digit parse gets a level from 0 to 15.
-        Dim DefPress As Integer() = {550, 450, 280, 200, 150, 120, 100, 80, 60, 48, 41, 39, 35, 32, 30, 0}
+        Dim LevelThresholds As Integer() = {550, 450, 280, 200, 150, 120, 100, 80, 60, 48, 41, 39, 35, 32, 30, 0}
         Dim i As Integer
         For i = 0 To 15
-            If raw >= DefPress(i) Then Return i
+            If raw >= LevelThresholds(i) Then Return i
         Next
     End Function
 

@@ -43,7 +43,7 @@ Public Class fTVmain
     Private TiltViewStatus As eTiltViewStatus
 
 #End Region
-    ' # On receiving AkkuLow -event we enter another status ...
+    ' # On receiving AkkuLow -event the status bar warns ...
     Private Sub AkkuLow() Handles Bif.AkkuLowDetected
         ' Only the status text changes, and TiltViewStatus is left as it is.
         StatusBar1.Panels(0).Text = "Accu is almost empty!"
@@ -63,11 +63,11 @@ Public Class fTVmain
     End Function
 
     Private Sub TV_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-        Dim Port, s As String
+        Dim Port As String
         Dim WaitTime As Integer = 1500
 
-        Splash.lblRevision.Text = "2014 OC27"
-        Me.Text = "TV OC27"
+        Splash.lblRevision.Text = "2014 " & Revision
+        Me.Text = "TV " & Revision
         ' The licence is checked before the splash or any settings. If both checks fail, End
         ' terminates the process at once, and no Closed handler or Settings.Save runs.
         If Not License.CheckLicense("TiltView2006") Then
@@ -223,15 +223,14 @@ Public Class fTVmain
                         ' # Shall we read one sensor or many ?
                         If Not clIXRARIX1400Core.ScannedSensors Is Nothing Then
                             Dim i As Integer
-                            Dim dlgres As DialogResult
                             ' Opens one modal dialog per IXRARIX1401H or IXRARIX1404 logger, in scan
                             ' order. Other sensor types are skipped.
                             For i = 0 To clIXRARIX1400Core.ScannedSensors.Length - 1
                                 If clIXRARIX1400Core.ScannedSensors(i).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1401H Then
-                                    dlgres = LoggerDisplay.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(i).Sensor, clIXRARIX1401H), hasQlook)
+                                    LoggerDisplay.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(i).Sensor, clIXRARIX1401H), hasQlook)
                                 End If
                                 If clIXRARIX1400Core.ScannedSensors(i).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1404 Then
-                                    dlgres = Logger04Display.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(i).Sensor, clIXRARIX1404), hasQlook)
+                                    Logger04Display.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(i).Sensor, clIXRARIX1404), hasQlook)
                                 End If
                             Next i
                         End If
@@ -483,24 +482,23 @@ Public Class fTVmain
     ' # Start individual Sensor-Setup-Dialog, to change some TEDS-values 
     ' # like name of measurement location, having observed the sensor ...
     Public Sub EditTedsRequest(ByVal idx As Integer)
-        Dim dlgres As DialogResult
         ' Only checks that sensors exist, and idx must still be in range of ScannedSensors. Types
         ' without a setup dialog do nothing.
         If clIXRARIX1400Core.NumSensors.Total = 0 Then Exit Sub
         If clIXRARIX1400Core.ScannedSensors(idx).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1401AT Then
-            dlgres = TiltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIXTiltSensor))
+            TiltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIXTiltSensor))
         Else
             If clIXRARIX1400Core.ScannedSensors(idx).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1402 Then
-                dlgres = TiltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIXTiltSensor))
+                TiltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIXTiltSensor))
             Else
                 If clIXRARIX1400Core.ScannedSensors(idx).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1401H Then
-                    dlgres = LoggerSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1401H))
+                    LoggerSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1401H))
                 Else
                     If clIXRARIX1400Core.ScannedSensors(idx).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1404 Then
-                        dlgres = Logger1404SetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1404))
+                        Logger1404SetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1404))
                     Else
                         If clIXRARIX1400Core.ScannedSensors(idx).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1403 Then
-                            dlgres = BeltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1403))
+                            BeltSetupDialog.ShowDialog(Me, CType(clIXRARIX1400Core.ScannedSensors(idx).Sensor, clIXRARIX1403))
                         End If
                     End If
                 End If
@@ -564,23 +562,18 @@ Public Class fTVmain
     Private Sub StatusBar1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles StatusBar1.Click
         ' # This is a hidden test for debug only ...
 
-        Dim Ixrarix As clIXRARIX1401H
         Dim Ixrarix04 As clIXRARIX1404
-        Dim t, h, c As Single
         Dim m As Single()
 
         ' Needs at least one scanned sensor, because element 0 is read directly.
         If clIXRARIX1400Core.NumSensors.Total = 0 Then Exit Sub
         If clIXRARIX1400Core.ScannedSensors(0).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1401H Then
-            Ixrarix = clIXRARIX1400Core.ScannedSensors(0).Sensor
             m = CType(clIXRARIX1400Core.ScannedSensors(0).Sensor, clIXRARIXLogger).ReadMeasurement(5)
             System.Diagnostics.Debug.WriteLine(m(0).ToString)
 
         ElseIf clIXRARIX1400Core.ScannedSensors(0).Type = clIXRARIX1400Core.eSensorTypes.IXRARIX1404 Then
             Ixrarix04 = clIXRARIX1400Core.ScannedSensors(0).Sensor
-            ' The And with -1 keeps every bit, so this is nonzero whenever any LogSensors bit is
-            ' set.
-            If (Ixrarix04.LoggerTeds.LogSensors And CType(-1, clIXRARIXLogger.eLogSensor)) <> 0 Then
+            If Ixrarix04.LoggerTeds.LogSensors <> 0 Then
                 m = CType(clIXRARIX1400Core.ScannedSensors(0).Sensor, clIXRARIXLogger).ReadMeasurement(13)
                 ' The array from ReadMeasurement(13) must hold at least 4 values, since index 3 is
                 ' read.

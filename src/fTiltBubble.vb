@@ -61,8 +61,8 @@ Public Class fTiltBubble
     Private TiltXstr As String
     Private TiltYstr As String '---- string expression of TiltX/Y
     Private CenterXstr As String
-    Private CenterYstr As String   '---- string expression of TiltX/Y
-    Private IsBubbleInside As Boolean  '---- if bubbled is drew within rectangle
+    Private CenterYstr As String   '---- string expression of CenterX/Y
+    Private IsBubbleInside As Boolean  '---- if bubble is drawn within the tolerance circle
     '---------------  bubble position values ---------------
     ''  X and Y of the bubble giving display.  It is computed by the actual
     ''  tilt-values and center values (offset), divided by the tolerance-value
@@ -76,7 +76,7 @@ Public Class fTiltBubble
     ''' Pixels per display unit: Width / DisplayWidth, set on resize.
     ''' </summary>
     Private f As Single
-    '-----------------average and median values-----------------
+    '-----------------mean values-----------------
     Private MeanTiltX() As Single   ' when RoundStyle = 0.01
     Private MeanTiltY() As Single   ' when RoundStyle = 0.01
 
@@ -145,8 +145,8 @@ Public Class fTiltBubble
     ''' </summary>
     Public Sub UpdateDisplay(ByVal SensorIndex As Integer, ByVal TiltByX As Single, ByVal TiltByY As Single, ByVal Temperature As Single)
     Dim R As Single, i As Integer, RadialFactor As Single
-        '---- 'Tx/YStr' is string expression of 'Tilt' value, which keeps UPDATE and REFRESH consistant.
-        '---- 'Tx/y' used to determine if bubble is within rectangle.
+        '---- 'TiltX/Ystr' is string expression of 'Tilt' value, which keeps UPDATE and REFRESH consistent.
+        '---- 'TiltX/Y' used to determine if bubble is within the tolerance circle.
         If RoundStyle = "1.0" Then
             TiltX = RoundNearest(TiltByX, 0)
             TiltY = RoundNearest(TiltByY, 0)
@@ -211,7 +211,7 @@ Public Class fTiltBubble
         ' Past 1.5 the bubble shrinks in proportion: R 3 gives 0.275, and the 0.2 floor is reached
         ' from R of about 4.1.
         If R > BubbleCenterLimit Then
-            'Calculating bubble center ratio
+            'Shrinking the bubble radius
             BubbleRadius = BubbleRadius * (BubbleCenterLimit / R)
         End If
         If (BubbleRadius < BubbleMinRadius) Then BubbleRadius = BubbleMinRadius
@@ -242,7 +242,7 @@ Public Class fTiltBubble
 
     Private Sub TiltBubble_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
     Dim g As Graphics : g = e.Graphics
-    Dim StrSize As SizeF, LSize As SizeF
+    Dim StrSize As SizeF, TemplateSize As SizeF
     Dim BorderPen As Pen, LinePen As Pen
     Dim x0 As Single, y0 As Single, w As Single
     'Drawing offset location for big bubble
@@ -263,7 +263,7 @@ Public Class fTiltBubble
             Text = UserString & " - "
             '---------  draw user string in gray  ----------
             StrSize = g.MeasureString(LocationString, LocFont)
-            g.DrawString(UserString, UsrFont, GrayBrush, 5, CSng(5 + StrSize.Height + 1))
+            g.DrawString(UserString, UsrFont, GrayBrush, 5, 5 + StrSize.Height + 1)
         End If
         Text = Text & LocationString
         If LocationVisible Then
@@ -271,28 +271,28 @@ Public Class fTiltBubble
             g.DrawString(LocationString, LocFont, BlackBrush, 5, 3)
         End If
         If BigDigitsVisible Then
-            '----------  'LSize' is length of 'CX:'; align purpose  ----------
+            '----------  'TemplateSize' is the size of a full reading; align purpose  ----------
             If RoundStyle = "0.01" Then
                 ' The width of a fixed template puts the X: and Y: prefixes in one column. Values
                 ' are right-aligned 3 px from the edge.
-                LSize = g.MeasureString("X:-55,55°", DigitsFont)
+                TemplateSize = g.MeasureString("X:-55,55°", DigitsFont)
             Else
-                LSize = g.MeasureString("X:-55,5°", DigitsFont)
+                TemplateSize = g.MeasureString("X:-55,5°", DigitsFont)
             End If
             StrSize = g.MeasureString(TiltXstr, DigitsFont)
             TxtPt.X = ClientSize.Width - StrSize.Width - 3
             TxtPt.Y = 3
-            '---------------  draw number in surcharge dark  ---------------
+            '---------------  draw number in black  ---------------
             g.DrawString(TiltXstr, DigitsFont, BlackBrush, TxtPt)
-            TxtPt.X = ClientSize.Width - LSize.Width - 3
+            TxtPt.X = ClientSize.Width - TemplateSize.Width - 3
             '-------------------  draw prefix in gray  -------------------
             g.DrawString("X:", DigitsFont, GrayBrush, TxtPt)
-            TxtPt.Y = TxtPt.Y + (StrSize.Height + 0)
+            TxtPt.Y = TxtPt.Y + StrSize.Height
 
             StrSize = g.MeasureString(TiltYstr, DigitsFont)
             TxtPt.X = ClientSize.Width - StrSize.Width - 3
             g.DrawString(TiltYstr, DigitsFont, BlackBrush, TxtPt)
-            TxtPt.X = ClientSize.Width - LSize.Width - 3
+            TxtPt.X = ClientSize.Width - TemplateSize.Width - 3
             g.DrawString("Y:", DigitsFont, GrayBrush, TxtPt)
         Else
             Me.Text = Text & " (" & TiltXstr & " " & TiltYstr & ")"
@@ -325,7 +325,7 @@ Public Class fTiltBubble
 
         '-----------------  draw bubble level borders  -----------------
         BorderPen = LevelBorderPen
-        w = CSng(1 * f)
+        w = f
         g.DrawEllipse(BorderPen, cX - w, cY - w, 2 * w, 2 * w)
         '--------------------  draw the bubble  --------------------
         If IsBubbleInside Then
@@ -370,7 +370,7 @@ Public Class fTiltBubble
             Height = ClientSize.Width + (Height - ClientSize.Height)
         End If
         ' f uses the outer Width, border included.
-        f = CSng(Width / DisplayWidth)
+        f = Width / DisplayWidth
         ' The fonts of the previous size are released before the new ones replace them.
         If Not LocFont Is Nothing Then
             LocFont.Dispose()
@@ -378,10 +378,10 @@ Public Class fTiltBubble
             AxFont.Dispose()
             UsrFont.Dispose()
         End If
-        LocFont = New Font("MS SansSerif", CSng(18) * f * FontDefaultScale, FontStyle.Underline Or FontStyle.Bold)
-        DigitsFont = New Font("MsSansSerif", CSng(18) * f * FontDefaultScale, FontStyle.Regular)
-        AxFont = New Font("mssansserif", CSng(12) * f * FontDefaultScale, FontStyle.Regular)
-        UsrFont = New Font("MsSansSerif", CSng(15) * f * FontDefaultScale, FontStyle.Regular)
+        LocFont = New Font("Microsoft Sans Serif", 18 * f * FontDefaultScale, FontStyle.Underline Or FontStyle.Bold)
+        DigitsFont = New Font("Microsoft Sans Serif", 18 * f * FontDefaultScale, FontStyle.Regular)
+        AxFont = New Font("Microsoft Sans Serif", 12 * f * FontDefaultScale, FontStyle.Regular)
+        UsrFont = New Font("Microsoft Sans Serif", 15 * f * FontDefaultScale, FontStyle.Regular)
 
         Invalidate()
     End Sub
