@@ -50,7 +50,7 @@ Public Class clIXRARIX1404
     Overrides Sub ReadTedsFromSensor()
         Dim Ans As String = ""
         'get firmware revision letter
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "i", Ans, 2000, True)
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "i", Ans, 2000, True)
         ' The identify answer must be exactly 9 characters starting with "1404". Character 8 is
         ' the revision letter that selects the record layout used by ParseTedsFromString.
         If (Ans.Length <> 9) OrElse (Ans.Substring(0, 4) <> "1404") Then
@@ -59,7 +59,7 @@ Public Class clIXRARIX1404
         Teds1404.FirmwareRev = CChar(Ans.Substring(8, 1))
         'get channel availability bitmap for version b
         If Teds1404.FirmwareRev = "B"c Then
-            bif.Query(" #" & Me.BaseTeds.MyAdr & "v", Ans, 2000, True)
+            Bif.Query(" #" & Me.BaseTeds.MyAdr & "v", Ans, 2000, True)
             If Ans.Length <> 2 Then
                 Throw New IXRARIX1400Exception("[RDT10] IDFY read error: " & Ans)
             End If
@@ -70,7 +70,7 @@ Public Class clIXRARIX1404
             Me.LoggerTeds.ChannelsAvail = CType(63, clIXRARIXLogger.eLogSensor)
         End If
         'get TEDS strings
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "e", Ans, 2000)
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "e", Ans, 2000)
         ' The logger answer has no leading "!", which ParseTedsFromString requires.
         ParseTedsFromString("!" & Ans)
         ' An intact record sums to 0 mod 256 because ChkSum balances the other fields. A corrupted
@@ -96,7 +96,7 @@ Public Class clIXRARIX1404
         'prepare string to send
         TedsStr = Me.TedsToString
         'upload TEDS
-        bif.Query(" #" & SensAdr & "$" & TedsStr, Ans, 6500, True)
+        Bif.Query(" #" & SensAdr & "$" & TedsStr, Ans, 6500, True)
         If Ans <> "OK" Then
             Throw New IXRARIX1400Exception("[WRT04] TEDS write error: " & Ans)
         End If
@@ -445,7 +445,7 @@ Public Class clIXRARIX1404
         x(4) = &HFFFFI : x(5) = &HFFFFI
         'single shot temperature/humidity
         SensorMask = CByte(SensorMask Or clIXRARIXLogger.eLogSensor.Tempr Or clIXRARIXLogger.eLogSensor.Humi)
-        bif.Query("  #" & Me.BaseTeds.MyAdr & "M" & SensorMask.ToString("X02"), Ans, 2500)
+        Bif.Query("  #" & Me.BaseTeds.MyAdr & "M" & SensorMask.ToString("X02"), Ans, 2500)
         ' Answer layout: 4 hex temperature, one separator, 2 hex humidity, one separator, then 4
         ' hex plus a separator for each requested Pt1000 channel, in order. The last value needs
         ' no trailing separator.
@@ -487,8 +487,8 @@ Public Class clIXRARIX1404
     Sub StartQuickRead1()
         Dim Ans As String = ""
         ReadoutInfo.SensorsRequested = clIXRARIXLogger.eLogSensor.Tempr
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000) ' Get logger time, re-set logger buffer to index=0
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "L0101", Ans, 2000) ' Format & Fühler setzen
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000) ' Get logger time, re-set logger buffer to index=0
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "L0101", Ans, 2000) ' Format & Fühler setzen
     End Sub
 
     '=====================================================================
@@ -498,7 +498,7 @@ Public Class clIXRARIX1404
         Dim Ans As String = ""
         ' The start index is sent as 4 hex digits, so it must be within 0..65535. A short answer
         ' or a failed checksum returns 0.
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "l" & startidx.ToString("X04"), Ans, 4000, True)
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "l" & startidx.ToString("X04"), Ans, 4000, True)
         Return Me.DecodeRecordFormat1(Ans, 0)
     End Function
 
@@ -770,7 +770,7 @@ Public Class clIXRARIX1404
         End If
 
         ' Get logger time, re-set logger buffer to index=0, read-out buffer
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000)
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "d", Ans, 2000)
         ' The newest sample is timed by the PC clock right after the logger time query.
         Me.ReadoutInfo.DateTimeLatestSample = Now
 
@@ -780,17 +780,17 @@ Public Class clIXRARIX1404
             ' logger echoes it with "OK" when it accepts.
             LogFmt = CByte(Me.ReadoutInfo.SensorsRequested)
             GetFmt = LogFmt.ToString("X02") & "00"
-            bif.Query(" #" & Me.BaseTeds.MyAdr & "L" & GetFmt, Ans, 2000)
+            Bif.Query(" #" & Me.BaseTeds.MyAdr & "L" & GetFmt, Ans, 2000)
             If Ans <> (GetFmt & "OK") Then Throw New System.Exception("The logger does not support the requested readout format " & GetFmt & ".")
             Me.ReadoutInfo.SensorsInProgress = Me.ReadoutInfo.SensorsRequested
-            bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l0000", 100, 2500, 2, _
+            Bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l0000", 100, 2500, 2, _
                             AddressOf ReadoutMethod0Callback)
         ElseIf Method = clIXRARIXLogger.eReadoutMethod.compressed Then
             ' Compressed readout uses the fixed format "0101" whatever SensorMask holds.
             GetFmt = "0101"
-            bif.Query(" #" & Me.BaseTeds.MyAdr & "L" & GetFmt, Ans, 2000)
+            Bif.Query(" #" & Me.BaseTeds.MyAdr & "L" & GetFmt, Ans, 2000)
             If Ans <> (GetFmt & "OK") Then Throw New System.Exception("The logger does not support the requested readout format " & GetFmt & ".")
-            bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l0000", 100, 2500, 2, _
+            Bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l0000", 100, 2500, 2, _
                             AddressOf ReadoutMethod1Callback)
         End If
     End Sub
@@ -807,10 +807,10 @@ Public Class clIXRARIX1404
         ReadoutTimer.Enabled = False
         If Me.ReadoutInfo.ReadoutMethod = clIXRARIXLogger.eReadoutMethod.standard Then
             ' Resumes at the number of points already decoded, sent as 4 hex digits.
-            bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l" & Me.ReadoutInfo.DataPointsAvailable.ToString("X04"), 100, 2500, 2, _
+            Bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l" & Me.ReadoutInfo.DataPointsAvailable.ToString("X04"), 100, 2500, 2, _
                             AddressOf ReadoutMethod0Callback)
         ElseIf Me.ReadoutInfo.ReadoutMethod = clIXRARIXLogger.eReadoutMethod.compressed Then
-            bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l" & Me.ReadoutInfo.DataPointsAvailable.ToString("X04"), 100, 2500, 2, _
+            Bif.BeginQuery(" #" & Me.BaseTeds.MyAdr & "l" & Me.ReadoutInfo.DataPointsAvailable.ToString("X04"), 100, 2500, 2, _
                             AddressOf ReadoutMethod1Callback)
         End If
     End Sub
@@ -934,7 +934,7 @@ Public Class clIXRARIX1404
     '---------------------------------
     Overrides Sub ResetLoggerUpTime()
         Dim Ans As String = ""
-        bif.Query(" #" & Me.BaseTeds.MyAdr & "<<>>", Ans, 2000)
+        Bif.Query(" #" & Me.BaseTeds.MyAdr & "<<>>", Ans, 2000)
         ' The logger confirms the uptime reset with "OK"; any other answer throws.
         If Ans <> "OK" Then Throw New IXRARIX1400Exception("[RSL02] Reset Logger failed: " & Ans)
     End Sub

@@ -62,7 +62,7 @@ Public Class fBeltTensionScale
     Private ScaleStr1 As String = "00" 'tension sc. CE-tol
     Private ScaleStr2 As String = "00" 'tension sc. CE
     Private ScaleStr3 As String = "00" 'tension sc. CE+tol
-    Private f As Single         'scale Factor Newtons to Pixels
+    Private f As Single         'pixels per scale step, a fifth of the tolerance
 
     Private DisplayRect As Rectangle
     Private MyParent As Control
