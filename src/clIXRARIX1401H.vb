@@ -297,12 +297,12 @@ Public Class clIXRARIX1401H
         Teds1401H.RemainingLife = CShort(runtime)
 
         pos = s.IndexOf(":")
-        ' Location runs from index 36 to the first colon. A missing colon or an empty location
-        ' throws.
+        ' Location runs from index 36 to the first colon. TedsToString pads it to 8 characters,
+        ' which are trimmed here. A missing colon or an empty field throws.
         If pos < 37 Then
             Throw New IXRARIX1400Exception("[PTST03] Teds format error: " + s)
         End If
-        BaseTeds.Location = s.Substring(36, pos - 36)
+        BaseTeds.Location = s.Substring(36, pos - 36).TrimEnd(" "c)
         pos2 = s.IndexOf(":", pos + 1)
         ' pos2 is only below pos when IndexOf returns -1, meaning there is no second colon.
         If pos2 < pos Then
@@ -452,8 +452,7 @@ Public Class clIXRARIX1401H
         TedsStr = TedsStr + lu.ToString("X2")
         TedsStr = TedsStr + auxs.ToString("X2")
         TedsStr = TedsStr + chksum.ToString("X2")
-        BaseTeds.Location.PadRight(8)
-        TedsStr = TedsStr + BaseTeds.Location
+        TedsStr = TedsStr + BaseTeds.Location.PadRight(8)
         TedsStr = TedsStr + ":"
         TedsStr = TedsStr + BaseTeds.CalDate.ToString("yyyy-MM-dd")
         TedsStr = TedsStr + ":"

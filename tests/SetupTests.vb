@@ -109,6 +109,16 @@ Public Class SetupTests
             Assert.Equal("Belt right|U1403-01", Belt.BaseTeds.Location & "|" & Belt.BaseTeds.UserStr)
             Assert.Equal("Roof|30|seconds|13", L1404.BaseTeds.Location & "|" & L1404.LoggerTeds.LogIntervalValue & "|" & L1404.LoggerTeds.LogIntervalUnit.ToString & "|" & CInt(L1404.LoggerTeds.LogSensors))
             Assert.Equal("Seat6|5|hours", L1401H.BaseTeds.Location & "|" & L1401H.Teds1401H.LogIntervalValue & "|" & L1401H.Teds1401H.LogIntervalUnit.ToString)
+            ' A cleared 1401H location reads back empty, and its dialog opens again.
+            Edit(Of fLogSetup)(Main, 4, Sub(d)
+                d.TextBoxLocation.Text = ""
+                d.ButtonOK.PerformClick()
+            End Sub)
+            Edit(Of fLogSetup)(Main, 4, Sub(d)
+                Shown.Add("[" & d.TextBoxLocation.Text & "]")
+                d.ButtonCancel.PerformClick()
+            End Sub)
+            Assert.Equal("[]", Shown.Last)
             Assert.Equal(0, Messages)
 
             ' Backups keep negative calibration words, and the 1401AT writes them back to the sensor.
